@@ -25,7 +25,7 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCFDI", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function consultarCFDI(ByVal apikey As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaConsultarCFDI
+        Function consultarCFDI(ByVal apikey As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaConsultarCFDI
         
         ''' <summary>
         ''' Task-based twin of consultarCFDI. For a Task-returning method WCF drops the Async suffix
@@ -34,7 +34,7 @@ Namespace facturalopluspruebas
         ''' Faults reach the caller through the returned task when it is awaited.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCFDI", ReplyAction:="*")>  _
-        Function consultarCFDIAsync(ByVal apikey As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaConsultarCFDI)
+        Function consultarCFDIAsync(ByVal apikey As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaConsultarCFDI)
         
         ''' <summary>
         ''' timbrar and timbrar3 take the same two strings and return the same type. Only the action
@@ -42,38 +42,38 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrar(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrar(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         ''' <summary>
         ''' Pairs with timbrar under the same rule as consultarCFDIAsync; the actions must stay
         ''' equal.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar", ReplyAction:="*")>  _
-        Function timbrarAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Same inputs and result as timbrar, sent under its own action.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrar3(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrar3(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
-        Function timbrar3Async(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrar3Async(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarTFD(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarTFD(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
-        Function timbrarTFDAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarTFDAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarConSello(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarConSello(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
-        Function timbrarConSelloAsync(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarConSelloAsync(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' timbrarJSON and timbrarJSON3 share the same four-string signature. Because every
@@ -82,10 +82,10 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarJSON(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarJSON(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON", ReplyAction:="*")>  _
-        Function timbrarJSONAsync(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarJSONAsync(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Same as timbrarJSON with plantilla added as the last parameter.
@@ -93,18 +93,18 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON2", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarJSON2(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, _
-                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON2", ReplyAction:="*")>  _
         Function timbrarJSON2Async(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, _
-                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON3", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarJSON3(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarJSON3(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarJSON3", ReplyAction:="*")>  _
-        Function timbrarJSON3Async(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarJSON3Async(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' timbrarTXT and timbrarTXT3 have identical signatures and differ only in action, as with
@@ -112,10 +112,10 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarTXT(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarTXT(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT", ReplyAction:="*")>  _
-        Function timbrarTXTAsync(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarTXTAsync(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Extends timbrarTXT with plantilla and logoB64 at the end. The first four parameters keep
@@ -124,18 +124,18 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT2", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarTXT2(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String, _
-                    ByVal plantilla As String, ByVal logoB64 As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+                    ByVal plantilla As String, ByVal logoB64 As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT2", ReplyAction:="*")>  _
         Function timbrarTXT2Async(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String, _
-                    ByVal plantilla As String, ByVal logoB64 As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+                    ByVal plantilla As String, ByVal logoB64 As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT3", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarTXT3(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarTXT3(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTXT3", ReplyAction:="*")>  _
-        Function timbrarTXT3Async(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarTXT3Async(ByVal apikey As String, ByVal txtB64 As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Here total is a Double, while consultarEstadoSAT takes it as a String. The XmlSerializer
@@ -148,7 +148,7 @@ Namespace facturalopluspruebas
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function cancelar(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         ''' <summary>
         ''' Pairs with cancelar. Any change to the parameter list or action has to be made to both
@@ -157,7 +157,7 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelar", ReplyAction:="*")>  _
         Function cancelarAsync(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
         ''' Same signature as cancelar. Only the action differs, so the two cannot be told apart by
@@ -167,12 +167,12 @@ Namespace facturalopluspruebas
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function cancelar2(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelar2", ReplyAction:="*")>  _
         Function cancelar2Async(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
         ''' filePFX and passPFX take the place of cancelar's separate key, certificate and password
@@ -182,12 +182,12 @@ Namespace facturalopluspruebas
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function cancelarPFX(ByVal apikey As String, ByVal filePFX As String, ByVal passPFX As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarPFX", ReplyAction:="*")>  _
         Function cancelarPFXAsync(ByVal apikey As String, ByVal filePFX As String, ByVal passPFX As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
         ''' Same signature as cancelarPFX; only the action differs.
@@ -196,12 +196,12 @@ Namespace facturalopluspruebas
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function cancelarPFX2(ByVal apikey As String, ByVal filePFX As String, ByVal passPFX As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarPFX2", ReplyAction:="*")>  _
         Function cancelarPFX2Async(ByVal apikey As String, ByVal filePFX As String, ByVal passPFX As String, _
                     ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As Double, _
-                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+                    ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
         ''' Here total is a String and is sent exactly as the caller formats it. No culture-neutral
@@ -211,30 +211,30 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarEstadoSAT", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function consultarEstadoSAT(ByVal apikey As String, ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaEstatusSAT
+        Function consultarEstadoSAT(ByVal apikey As String, ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaEstatusSAT
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarEstadoSAT", ReplyAction:="*")>  _
-        Function consultarEstadoSATAsync(ByVal apikey As String, ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaEstatusSAT)
+        Function consultarEstadoSATAsync(ByVal apikey As String, ByVal uuid As String, ByVal rfcEmisor As String, ByVal rfcReceptor As String, ByVal total As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaEstatusSAT)
         
         ''' <summary>
         ''' Only the apikey is sent; no certificate material is involved.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCreditosDisponibles", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function consultarCreditosDisponibles(ByVal apikey As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCreditos
+        Function consultarCreditosDisponibles(ByVal apikey As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCreditos
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCreditosDisponibles", ReplyAction:="*")>  _
-        Function consultarCreditosDisponiblesAsync(ByVal apikey As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCreditos)
+        Function consultarCreditosDisponiblesAsync(ByVal apikey As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCreditos)
         
         ''' <summary>
         ''' Takes keyPEM and cerPEM but no password, unlike the cancelar family with passCSD.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCfdisRelacionados", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function consultarCfdisRelacionados(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal rfcEmisor As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaRelacionados
+        Function consultarCfdisRelacionados(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal rfcEmisor As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaRelacionados
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarCfdisRelacionados", ReplyAction:="*")>  _
-        Function consultarCfdisRelacionadosAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal rfcEmisor As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaRelacionados)
+        Function consultarCfdisRelacionadosAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal rfcEmisor As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaRelacionados)
         
         ''' <summary>
         ''' Takes the certificate pair without a uuid, so the query is scoped only by the
@@ -242,20 +242,20 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarAutorizacionesPendientes", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function consultarAutorizacionesPendientes(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaPendientes
+        Function consultarAutorizacionesPendientes(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaPendientes
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#consultarAutorizacionesPendientes", ReplyAction:="*")>  _
-        Function consultarAutorizacionesPendientesAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaPendientes)
+        Function consultarAutorizacionesPendientesAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaPendientes)
         
         ''' <summary>
         ''' The contract does not limit the values of respuesta. Any string is sent as given.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#autorizarCancelacion", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function autorizarCancelacion(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal respuesta As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaAutorizar
+        Function autorizarCancelacion(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal respuesta As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaAutorizar
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#autorizarCancelacion", ReplyAction:="*")>  _
-        Function autorizarCancelacionAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal respuesta As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaAutorizar)
+        Function autorizarCancelacionAsync(ByVal apikey As String, ByVal keyPEM As String, ByVal cerPEM As String, ByVal uuid As String, ByVal respuesta As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaAutorizar)
         
         ''' <summary>
         ''' The parameter is named xml, not xmlCFDI as in timbrar. Under RPC style this name is the
@@ -263,20 +263,20 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencion", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarRetencion(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarRetencion(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencion", ReplyAction:="*")>  _
-        Function timbrarRetencionAsync(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarRetencionAsync(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Same inputs as timbrarRetencion; only the action differs.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencionTFD", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarRetencionTFD(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+        Function timbrarRetencionTFD(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencionTFD", ReplyAction:="*")>  _
-        Function timbrarRetencionTFDAsync(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+        Function timbrarRetencionTFDAsync(ByVal apikey As String, ByVal xml As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' Has the same five-string shape as timbrarJSON2. Both compile with the same arguments,
@@ -285,11 +285,11 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencionJSON", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarRetencionJSON(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, _
-                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
+                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarRetencionJSON", ReplyAction:="*")>  _
         Function timbrarRetencionJSONAsync(ByVal apikey As String, ByVal jsonB64 As String, ByVal keyPEM As String, _
-                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
+                    ByVal cerPEM As String, ByVal plantilla As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>
         ''' rfcEmisor comes before uuid here, the reverse of cancelar, and there is no rfcReceptor
@@ -299,7 +299,7 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarRetencionCSD", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function cancelarRetencionCSD(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
-                    ByVal rfcEmisor As String, ByVal uuid As String, ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+                    ByVal rfcEmisor As String, ByVal uuid As String, ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         ''' <summary>
         ''' Pairs with cancelarRetencionCSD. Keep its parameter order in step with the synchronous
@@ -307,18 +307,18 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarRetencionCSD", ReplyAction:="*")>  _
         Function cancelarRetencionCSDAsync(ByVal apikey As String, ByVal keyCSD As String, ByVal cerCSD As String, ByVal passCSD As String, _
-                    ByVal rfcEmisor As String, ByVal uuid As String, ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+                    ByVal rfcEmisor As String, ByVal uuid As String, ByVal motivo As String, ByVal folioSustitucion As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
-        ''' Takes the same inputs as timbrar but returns RespuestaTimbradoSP. Code that handles
-        ''' RespuestaTimbrado cannot take this result unchanged.
+        ''' Takes the same inputs as timbrar but returns facturaloplus.RespuestaTimbradoSP. Code that handles
+        ''' facturaloplus.RespuestaTimbrado cannot take this result unchanged.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarSP", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function timbrarSP(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbradoSP
+        Function timbrarSP(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbradoSP
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarSP", ReplyAction:="*")>  _
-        Function timbrarSPAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbradoSP)
+        Function timbrarSPAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbradoSP)
         
         ''' <summary>
         ''' No key, certificate or password is sent, only apikey, rfcEmisor and uuid. As in
@@ -326,24 +326,24 @@ Namespace facturalopluspruebas
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarSP", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function cancelarSP(ByVal apikey As String, ByVal rfcEmisor As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaCancelar
+        Function cancelarSP(ByVal apikey As String, ByVal rfcEmisor As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaCancelar
         
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#cancelarSP", ReplyAction:="*")>  _
-        Function cancelarSPAsync(ByVal apikey As String, ByVal rfcEmisor As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaCancelar)
+        Function cancelarSPAsync(ByVal apikey As String, ByVal rfcEmisor As String, ByVal uuid As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaCancelar)
         
         ''' <summary>
-        ''' Takes the same two strings as timbrar but returns RespuestaValidacion. A call meant for
-        ''' timbrar that lands here compiles only if the result is not used as RespuestaTimbrado.
+        ''' Takes the same two strings as timbrar but returns facturaloplus.RespuestaValidacion. A call meant for
+        ''' timbrar that lands here compiles only if the result is not used as facturaloplus.RespuestaTimbrado.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#validar", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
-        Function validar(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaValidacion
+        Function validar(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaValidacion
         
         ''' <summary>
         ''' Pairs with validar; the actions must stay equal.
         ''' </summary>
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#validar", ReplyAction:="*")>  _
-        Function validarAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaValidacion)
+        Function validarAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaValidacion)
         
     End Interface
     
