@@ -224,7 +224,7 @@ Partial Public Class generacionfactura
                 Dim datosCerEMS As Byte() = ReadFile(raiz1)
                 ' The .cer file at APL.CertFile supplies the Certificado attribute as base64 of
                 ' its raw DER data.
-                cert.Import(datosCerEMS)
+                cert = New X509Certificate2(datosCerEMS)
 
                 'Convirtiendo el Certificado a String con los Datos
                 Dim certificado As Object = Convert.ToBase64String(cert.GetRawCertData())

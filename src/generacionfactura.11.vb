@@ -252,7 +252,7 @@ Partial Public Class generacionfactura
 
                 Dim cerData As Byte() = ReadFile(rutapemcer)
 
-                cerB64.Import(cerData)
+                cerB64 = New X509Certificate2(cerData)
 
                 Dim certificadoBase64 As Object = Convert.ToBase64String(cerB64.GetRawCertData)
 

@@ -285,7 +285,7 @@ Partial Public Class generacionfactura
                 ' from configuration, not from this certificate, so the two settings must describe
                 ' the same certificate.
                 certificate = ReadFile(certfile)
-                cer.Import(certificate)
+                cer = New X509Certificate2(certificate)
 
                 ' Establece el valor del certificado en comprobante.
                 ' Convierte el certificado en una cadena de Base64.

@@ -230,7 +230,7 @@ Partial Public Class generacionfactura
                 Dim spath As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString()
 
                 Dim bytes As Byte() = ReadFile(spath)
-                oX509.Import(bytes)
+                oX509 = New X509Certificate2(bytes)
                 ' Certificado holds the base64 of the raw certificate read from APL.CertFile.
                 ' APL.CertNumber must belong to this same certificate.
                 Dim cadenaPublicKey = System.Convert.ToBase64String(oX509.GetRawCertData())

@@ -278,7 +278,7 @@ Partial Public Class generacionfactura
                 Dim array() As Byte = ReadFile(certificadopath)
                 ' Only the public certificate is loaded here, and its raw bytes go into
                 ' Certificado as base64. The private key comes separately from the PFX.
-                oCertificate.Import(array) 'Agregamos nuestro certificado
+                oCertificate = New X509Certificate2(array) 'Agregamos nuestro certificado
 
                 'Se obtiene el certificado en base 64 para agregarlo al xml
                 Dim certificado As Object = Convert.ToBase64String(oCertificate.GetRawCertData) 'Convertimos el objeto del certificado a base64

@@ -314,7 +314,7 @@ Partial Public Class generacionfactura
                 Dim Rutacertificado As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim rawCert() As Byte = ReadFile(Rutacertificado)
 
-                certificado.Import(rawCert)
+                certificado = New X509Certificate2(rawCert)
                 Dim cert64 As Object = Convert.ToBase64String(certificado.GetRawCertData)
                 comprobante.Certificado = cert64
                 Dim num_certificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString

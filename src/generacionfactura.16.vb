@@ -372,7 +372,7 @@ Partial Public Class generacionfactura
                 Dim bytCer() As Byte
                 'leer archivo certificado
                 bytCer = ReadFile(Rutacert)
-                WX509Certificate2.Import(bytCer)
+                WX509Certificate2 = New X509Certificate2(bytCer)
                 ' Certificado carries the whole DER-encoded certificate in Base64, not only the
                 ' public key.
                 Dim LlavePublica As Object = Convert.ToBase64String(WX509Certificate2.GetRawCertData)

@@ -283,7 +283,7 @@ Partial Public Class generacionfactura
                 Dim cert As New X509Certificate2()
                 Dim arRutaCer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
                 Dim cf As Byte() = ReadFile(arRutaCer)
-                cert.Import(cf)
+                cert = New X509Certificate2(cf)
 
                 ' 1) Certificado 
                 Dim cert2 = Convert.ToBase64String(cert.GetRawCertData())
@@ -358,6 +358,7 @@ Partial Public Class generacionfactura
 
 
                 If Vemitir = True Then
+                    timbre = clientfacfa.timbrar(varApikey, xmlDoctmp.InnerXml)
                     ' An empty stamp response is written to a .bit file in APL.BITPath,
                     ' overwriting any earlier one for this folio, and then raised.
                     If timbre.data.Length = 0 Then

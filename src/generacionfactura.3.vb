@@ -170,7 +170,7 @@ Partial Public Class generacionfactura
                 Dim cert As New X509Certificate2()
                 Dim Localcer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
                 Dim k As Byte() = ReadFile(Localcer)
-                cert.Import(k)
+                cert = New X509Certificate2(k)
 
                 Dim CertBase64 = Convert.ToBase64String(cert.GetRawCertData)
                 Comprobante.Certificado = CertBase64

@@ -478,7 +478,7 @@ Partial Public Class generacionfactura
                     ' carga el certificado del archivo cert en formato binario
                     Dim binCert = ReadFile(pathCert)
                     ' obtiene el certificado como Objeto X509Certificate2
-                    cert.Import(binCert)
+                    cert = New X509Certificate2(binCert)
                     ' Certificado is the Base64 of the certificate's DER bytes. NoCertificado
                     ' comes from configuration, not from this certificate, so APL.CertFile and
                     ' APL.CertNumber must describe the same certificate.

@@ -143,7 +143,7 @@ Partial Public Class generacionfactura
                 Dim Certificado As New X509Certificate2
                 Dim Certifica = ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim Data() As Byte = ReadFile(Certifica)
-                Certificado.Import(Data)
+                Certificado = New X509Certificate2(Data)
                 ' Certificado holds the Base64 of the DER bytes from APL.CertFile. NoCertificado
                 ' comes from configuration, not from this certificate, so APL.CertNumber must be
                 ' kept in step with APL.CertFile.

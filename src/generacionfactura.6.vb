@@ -232,7 +232,7 @@ Partial Public Class generacionfactura
                 Dim sCerFile As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim aBinCert As Byte() = ReadFile(sCerFile)
                 Dim b64cert As Object
-                key.Import(aBinCert)
+                key = New X509Certificate2(aBinCert)
                 ' Certificado holds the base64 of the raw DER certificate from the .cer file.
                 b64cert = Convert.ToBase64String(key.GetRawCertData)
                 'Indicamos el Certificado  

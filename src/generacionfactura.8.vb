@@ -153,7 +153,7 @@ Partial Public Class generacionfactura
                 Dim cert As New X509Certificate2
                 Dim digCertPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim derBuffer As Byte() = ReadFile(digCertPath)
-                cert.Import(derBuffer)
+                cert = New X509Certificate2(derBuffer)
                 Dim noCert As Object = Convert.ToBase64String(cert.GetRawCertData())
                 ' Certificado is the Base64 of the DER certificate read from APL.CertFile.
                 comprobante.Certificado = noCert

@@ -185,7 +185,7 @@ Partial Public Class generacionfactura
 
                 Dim BufferCertificado As Byte()
                 BufferCertificado = ReadFile(rutaCertificado)
-                certificado.Import(BufferCertificado)
+                certificado = New X509Certificate2(BufferCertificado)
 
                 Dim base64Certificado As Object
                 base64Certificado = Convert.ToBase64String(certificado.GetRawCertData())

@@ -521,7 +521,7 @@ Partial Public Class generacionfactura
                     Dim Archivocertificado As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString()
                     Dim binCert As Byte() = ReadFile(Archivocertificado)
 
-                    certificate.Import(binCert)
+                    certificate = New X509Certificate2(binCert)
 
                     Dim certstring As Object = System.Convert.ToBase64String(certificate.GetRawCertData())
                     ' Certificado is the Base64 of the DER certificate read from APL.CertFile;

@@ -129,7 +129,7 @@ Partial Public Class generacionfactura
                 Dim vcontraseña As Byte() = ReadFile(vcertificados)
                 ' Only the public certificate is read here. GetRawCertData returns its DER bytes,
                 ' which go base64-encoded into Certificado.
-                certFile.Import(vcontraseña) 'Clave en tu certificado
+                certFile = New X509Certificate2(vcontraseña) 'Clave en tu certificado
                 Dim certText As Object
                 certText = Convert.ToBase64String(certFile.GetRawCertData()) 'extrae certificado
                 oComprobante.Certificado = certText  'debe estar el certificado previamente!!
