@@ -113,6 +113,7 @@ Partial Public Class generacionfactura
                          .Traslados = New ComprobanteImpuestosTraslado() {
                              New ComprobanteImpuestosTraslado() With {'-Definiendo Totales de Traslado de Impuestos
                                 .Impuesto = c_Impuesto.Item002,
+                                .TasaOCuotaSpecified = True, .ImporteSpecified = True,
                                 .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True),
                                 .Importe = FormatCurrency(tIVA, 2, TriState.True, TriState.True),
                                 .TipoFactor = c_TipoFactor.Tasa

@@ -240,6 +240,7 @@ Partial Public Class generacionfactura
                         .Traslados = New ComprobanteImpuestosTraslado() {New ComprobanteImpuestosTraslado With
                               {
                                 .Impuesto = c_Impuesto.Item002,
+                                .TasaOCuotaSpecified = True, .ImporteSpecified = True,
                                 .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True),
                                 .Importe = FormatCurrency(impuestostrasladados, 2, TriState.True, TriState.True),
                                 .TipoFactor = c_TipoFactor.Tasa

@@ -124,7 +124,7 @@ Partial Public Class generacionfactura
                     ' up to rounding at 2 decimals.
                     sSubtotal += (comprobantesDAT.Importe - (comprobantesDAT.Importe - comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)))
                     comprobante.Impuestos = New ComprobanteImpuestos With {
-                        .Traslados = {New ComprobanteImpuestosTraslado With {.Impuesto = c_Impuesto.Item002,
+                        .Traslados = {New ComprobanteImpuestosTraslado With {.Impuesto = c_Impuesto.Item002, .TasaOCuotaSpecified = True, .ImporteSpecified = True,
                                                                            .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault),
                                                                            .Importe = FormatCurrency((sIvaVenta), 2, TriState.True, TriState.True, TriState.UseDefault),
                                                                            .TipoFactor = c_TipoFactor.Tasa
