@@ -297,7 +297,7 @@ Partial Public Class generacionfactura
                     ' with no extra rounding drift.
                     montodist = montodist + nombrecte
                     totaldist = totaldist + Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
-                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.Id = wcomprobanteOriginal)(0).Id
+                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.IdComprobante = wcomprobanteOriginal)(0).Id
                     Dim iCont = 0
                     ' NumParcialidad is the 1-based position of this payment among the invoice's
                     ' payments ordered by Id. Example: Ids 5, 8 and 12 with IdPago 8 give 2. If
