@@ -191,6 +191,7 @@ Partial Public Class generacionfactura
                                 xComprobante.Conceptos(x).ClaveProdServ = comprobantesDAT.Conceptos.Item(x).CveProdServ
                                 xComprobante.Conceptos(x).Descripcion = detalleConc.Descripcion
                                 xComprobante.Conceptos(x).ClaveUnidad = comprobantesDAT.Conceptos.Item(x).CveUnidad
+                                xComprobante.Conceptos(x).ObjetoImp = c_ObjetoImp.Item02
                                 xComprobante.Conceptos(x).DescuentoSpecified = False
                                 ' Each ImporteTotal is gross, tax included. Example: ImporteTotal
                                 ' 232, Cantidad 2 and PorcentajeImpuesto 0.16 give Importe

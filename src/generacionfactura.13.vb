@@ -165,6 +165,7 @@ Partial Public Class generacionfactura
                                 oComprobante.Conceptos(cont).ClaveProdServ = comprobantesDAT.Conceptos(cont).CveProdServ
                                 oComprobante.Conceptos(cont).Descripcion = item.Descripcion
                                 oComprobante.Conceptos(cont).ClaveUnidad = comprobantesDAT.Conceptos(cont).CveUnidad
+                                oComprobante.Conceptos(cont).ObjetoImp = c_ObjetoImp.Item02
                                 oComprobante.Conceptos(cont).DescuentoSpecified = False
                                 ' Each line's ImporteTotal is tax-inclusive. Cantidad must be
                                 ' nonzero. For example, ImporteTotal 232, Cantidad 2 and rate 0.16
