@@ -57,8 +57,11 @@ Public Class PagosYNotasPruebas
         recibo.Importe = 1500D
         Dim p1 = Pago(71, 500, 1000D), p2 = Pago(72, 500, 500D)
         recibo.Pagos.AddRange({p1, p2})
+        ' F-901: 3000 less the earlier 1000 leaves 2000, this 1000 is the 2nd instalment and leaves 1000.
+        ' F-902: 500.50 paid with 500, within 0.9 of the balance, is settled. Each invoice's payments hold
+        ' this receipt's (IdComprobante 500), which CrearXmlpagosvarios looks up.
         recibo.Relacionado.Add(Factura(901, 3000D, Pago(60, 400, 1000D), p1))
-        recibo.Relacionado.Add(Factura(902, 500D, p2))
+        recibo.Relacionado.Add(Factura(902, 500.5D, p2))
 
         Dim r = generacionfactura.clscfd.FACTURAdatos(recibo)
 
@@ -146,5 +149,40 @@ Public Class PagosYNotasPruebas
         Assert.Contains("piefoliofiscal: " & r.Timbre.UUID, pdf)
         Assert.Contains("tituuid: " & nc.Relacionado(0).Timbre.UUID, pdf)
         Assert.Contains("pietotal: 348.00", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub CrearXmlpagosSinUltracreditoCuentaTambienLosPagosTipo1Y2EnElSaldoAnterior()
+        Dim recibo = ReciboUltracredito("PDOS800101AB1", 9202)
+        recibo.EsUltracredito = False
+
+        Dim r = generacionfactura.clscfd.CrearXmlpagos(recibo, False)
+
+        Assert.Null(r.Timbre)
+        Dim docto = Nodos(Xml("bit/" & r.NombreXML), Pago20, "DoctoRelacionado").Single()
+        Assert.Equal("5", docto.GetAttribute("NumParcialidad"))
+        Assert.Equal({9700D, 1160D, 8540D}, Importes({docto}, "ImpSaldoAnt", "ImpPagado", "ImpSaldoInsoluto"))
+        Dim pdf = Entorno.TextoPdf("pdf/" & r.NombrePDF)
+        Assert.Contains("Report: pagosedocuentacfdi40stimbre.rpt", pdf)
+        Assert.Contains("piemensualidad: 0", pdf)
+    End Sub
+
+    <Theory>
+    <InlineData("NQ", "AP 15", 2, "Anticipo del Bien o Servicio", "03")>
+    <InlineData("NT", "AP 15", 2, "Anticipo del Bien o Servicio", "07")>
+    <InlineData("NC", "AP 15", 2, "Anticipo del Bien o Servicio", "03")>
+    <InlineData("NQ", "", 0, "BONIFICACION QUEBRANTO", "01")>
+    <InlineData("NT", "", 0, "Aplicacion de anticipo", "07")>
+    <InlineData("NC", "", 0, "BONIFICACION", "01")>
+    Public Sub NotaCreditoAnticipoOTipoRelacion0DaUnSoloConceptoPorElImporte(serie As String, observaciones As String, tipoRelacion As Integer, descripcion As String, relacion As String)
+        Dim nc = Nota("NCON800101AB1", serie, 9310 + tipoRelacion, tipoRelacion, observaciones)
+
+        Dim d = Xml("xml/" & generacionfactura.clscfd.FACTURAdatos(nc).NombreXML)
+
+        Dim concepto = Nodos(d, Cfdi, "Concepto").Single()
+        Assert.Equal({descripcion, "02"}, {concepto.GetAttribute("Descripcion"), concepto.GetAttribute("ObjetoImp")})
+        Assert.Equal({300D}, Importes({concepto}, "Importe"))
+        Assert.Equal({300D, 348D}, Importes(Nodos(d, Cfdi, "Comprobante"), "SubTotal", "Total"))
+        Assert.Equal(relacion, Nodos(d, Cfdi, "CfdiRelacionados")(0).GetAttribute("TipoRelacion"))
     End Sub
 End Class
