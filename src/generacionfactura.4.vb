@@ -1200,8 +1200,8 @@ Partial Public Class generacionfactura
                 tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facxml, moneda, "1.0", metadopago, "MXN", "")
 
                 comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
-                        .UUID = 11111,
-                            .Fecha = Date.Today,
+                        .UUID = uuid,
+                            .Fecha = fechacertificado,
                             .IdComprobante = comprobantesDAT.Id
                             }
 

@@ -179,7 +179,7 @@ Partial Public Class generacionfactura
                         Dim ContOrg As Object = 0
                         ' One group per distinct pair of origin and destination branch ids;
                         ' each group needs two locations.
-                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {.idso = k.SucursalOrigen.Id, .idsf = k.SucursalDestino.Id})
+                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.SucursalDestino.Id})
 
                             ContOrg += 1
                         Next
@@ -193,7 +193,7 @@ Partial Public Class generacionfactura
                         Dim indOR As Integer = 0
                         Dim indDE As Integer = 0
 
-                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {.idso = k.SucursalOrigen.Id, .idsf = k.SucursalDestino.Id})
+                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.SucursalDestino.Id})
 
                             ' Both timestamps come from FechaSalida, so departure and arrival
                             ' are written with the same date and time.
@@ -230,7 +230,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb + 1) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb + 1).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
 
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & Forden.Entregas(indDE).SucursalOrigen.Direccion.
+                            Cpta.Ubicaciones(indUb + 1).IDUbicacion = "DE" & Forden.Entregas(indDE).SucursalOrigen.Direccion.
                             UbicacionSat.PadLeft(6, "0")
 
 
@@ -343,7 +343,7 @@ Partial Public Class generacionfactura
                         ' Home deliveries are grouped by origin branch and delivery address
                         ' id, so several deliveries to one address from one branch share a
                         ' pair of locations.
-                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {.idso = k.SucursalOrigen.Id, .idsf = k.Direccion.Id})
+                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.Direccion.Id})
 
                             ContOrg += 1
                         Next
@@ -353,7 +353,7 @@ Partial Public Class generacionfactura
                         Dim indOR As Integer = 0
 
 
-                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {.idso = k.SucursalOrigen.Id, .idsf = k.Direccion.Id})
+                        For Each kvp In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.Direccion.Id})
 
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             ' In this branch each group writes its origin first and its
