@@ -81,10 +81,12 @@ Public Class CorreoPruebas
 
     <Fact>
     Public Sub UnaClaveSmtpRechazadaDaFalseEnMandarcorreoYUnaExcepcionEnMandarcorreosolicitud()
+        ' Files of their own: Mono's MailMessage.Dispose leaves the attachment files open.
         Dim para = Destinatario()
+        Dim pdf = Archivo("pdf/", "correo-rechazo.pdf")
         Assert.False(generacionfactura.clscfd.mandarcorreo(De, para, Host, Entorno.UsuarioSmtp, "otra-clave",
-            Archivo("pdf/", "correo-factura.pdf"), Archivo("xml/", "correo-factura.xml"), "R", "A-1", "2024-05-03", 1D))
-        Dim ex = Assert.Throws(Of Exception)(Function() generacionfactura.clscfd.mandarcorreoSolicitud(De, para, Host, Entorno.UsuarioSmtp, "otra-clave", Archivo("pdf/", "correo-solicitud.pdf")))
+            pdf, Archivo("xml/", "correo-rechazo.xml"), "R", "A-1", "2024-05-03", 1D))
+        Dim ex = Assert.Throws(Of Exception)(Function() generacionfactura.clscfd.mandarcorreoSolicitud(De, para, Host, Entorno.UsuarioSmtp, "otra-clave", pdf))
         Assert.StartsWith("535", ex.Message)
         Assert.DoesNotContain(Directory.GetFiles("correo", "*.eml"), Function(f) File.ReadAllText(f).Contains(para))
     End Sub
