@@ -7,17 +7,10 @@ Public Class CancelacionPruebas
     Private Const Rfc As String = "CAN800101AA1"
     Private Const Desconocido As String = "00000000-0000-0000-0000-0000000000AA"
 
-    ''' <summary>Stamps a two-concept invoice through FACTURAdatos; gives its UUID and its Total.</summary>
+    ''' <summary>Stamps the two-concept invoice of FacturasPruebas through FACTURAdatos; gives its UUID and its Total.</summary>
     Private Shared Function Timbrar(folio As Integer) As (UUID As String, Total As Decimal)
-        Dim expide As New Direccion With {.CodigoPostal = "44100", .Ciudad = New Ciudad With {.Nombre = "GUADALAJARA"}, .Estado = New Estado With {.Nombre = "JALISCO"}}
-        Dim factura As New EmisionComprobante With {
-            .Id = folio, .Tipo = TipoComprobante.Factura, .Serie = "CAN", .Folio = folio, .Fecha = Now,
-            .RFC = Rfc, .RazonSocial = "Cliente de cancelacion", .Regimenfiscal = "612",
-            .UsoCFDI = UsoCFDI.G03, .FormaPagoEnum = FormaPago.Efectivo, .MetodoPago = "0",
-            .PorcentajeImpuesto = 0.16D, .FacturacionDir = expide, .FormaCredito = New FormaCredito With {.Nombre = "Contado"},
-            .Direccion = New Direccion With {.Indicaciones = "CALLE 5", .CodigoPostal = "6700", .Ciudad = New Ciudad With {.Nombre = "ZAPOPAN"}, .Estado = New Estado With {.Nombre = "JALISCO"}}}
-        factura.Conceptos.Add(New Concepto With {.Cantidad = 2, .ImporteTotal = 2320D, .CveProdServ = "52141501", .CveUnidad = "H87", .DescripcionCorta = "Refrigerador"})
-        factura.Conceptos.Add(New Concepto With {.Cantidad = 1, .ImporteTotal = 580D, .CveProdServ = "52141502", .CveUnidad = "H87", .DescripcionCorta = "Horno"})
+        Dim factura = FacturasPruebas.Factura("CAN", Rfc)
+        factura.Folio = folio
         Dim r = generacionfactura.clscfd.FACTURAdatos(factura)
         Dim xml As New XmlDocument()
         xml.Load("xml/" & r.NombreXML)

@@ -22,7 +22,7 @@ Public Class FacturasPruebas
         {"ANTICIPO33", Function(c, v) clscfd.CrearXmlFACTURAANTICIPO33(c, v)}}
 
     ''' <summary>An invoice of 174.00: concepts of 116 and 58, tax included at 16%.</summary>
-    Private Shared Function Factura(serie As String, Optional rfc As String = "COSC8001137NA") As EmisionComprobante
+    Friend Shared Function Factura(serie As String, Optional rfc As String = "COSC8001137NA") As EmisionComprobante
         Dim c As New EmisionComprobante With {
             .Id = 7, .Tipo = TipoComprobante.Factura, .Serie = serie, .Folio = 70, .Fecha = New Date(2024, 5, 10, 9, 30, 0),
             .RFC = rfc, .RazonSocial = "Carlos Cortes Soto", .Regimenfiscal = "612", .UsoCFDI = UsoCFDI.G03,
