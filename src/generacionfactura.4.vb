@@ -15,7 +15,7 @@ Partial Public Class generacionfactura
         ''' <summary>
         ''' This function builds, seals and stamps a transfer voucher with its waybill complement
         ''' for Forden, or reuses the stamped XML if it is already on disk. It then renders the QR
-        ''' code and PDF, and returns the same comprobantesDAT with Timbre, NombreXML and NombrePDF
+        ''' code and PDF, and returns the same comprobantesDAT with NombreXML, NombrePDF and (when Vemitir) Timbre
         ''' set. Any failure is logged to APL.BITPath and rethrown.
         ''' </summary>
         Public Shared Function CrearXmlFACTURATRASLADOconcomplemento(ByVal comprobantesDAT As Nyx.Entities.EmisionComprobante, Optional ByVal Vemitir As Boolean = True, Optional ByVal ticket As Boolean = False, Optional ByVal Forden As Nyx.Entities.OrdenTransporte = Nothing)
@@ -1199,11 +1199,13 @@ Partial Public Class generacionfactura
 
                 tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facxml, moneda, "1.0", metadopago, "MXN", "")
 
+                If Vemitir = True Then
                 comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
                         .UUID = uuid,
                             .Fecha = fechacertificado,
                             .IdComprobante = comprobantesDAT.Id
                             }
+                End If
 
                 ' Only bare file names are stored, without a directory; callers pair them with
                 ' APL.XMLPath and APL.PDFPath.

@@ -203,7 +203,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
                             Dim ubicacionSatPreDestB = kvp(indDE).SucursalOrigen.Direccion.UbicacionSat
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "OR" & ubicacionSatPreDestB.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestB.PadLeft(6, "0")
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).SucursalDestino.Nombre
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
@@ -230,7 +230,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb + 1) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb + 1).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
 
-                            Cpta.Ubicaciones(indUb + 1).IDUbicacion = "DE" & Forden.Entregas(indDE).SucursalOrigen.Direccion.
+                            Cpta.Ubicaciones(indUb + 1).IDUbicacion = "OR" & Forden.Entregas(indDE).SucursalOrigen.Direccion.
                             UbicacionSat.PadLeft(6, "0")
 
 

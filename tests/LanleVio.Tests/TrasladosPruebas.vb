@@ -79,6 +79,8 @@ Public Class TrasladosPruebas
         Assert.NotEmpty(xml.Root.@Sello)
         Assert.All(xml.Descendants(Cfdi + "Concepto"), Sub(x) Assert.Equal(300D, CDec(x.@Importe)))
         Assert.Empty(xml.Descendants(Tfd + "TimbreFiscalDigital"))
+        Dim impuestos = xml.Root.Element(Cfdi + "Impuestos")
+        Assert.Equal(CDec(impuestos.@TotalImpuestosTrasladados), CDec(impuestos.Descendants(Cfdi + "Traslado").Single().@Importe))
         Assert.Equal("repcfdi" & Rfc & "TB1.pdf", c.NombrePDF)
         Assert.Contains("DataTable1: 3 rows", Pdf(c))
     End Sub
@@ -100,6 +102,15 @@ Public Class TrasladosPruebas
     End Sub
 
     <Fact>
+    Public Sub ConComplementoSinEmitirImprimeSinTimbre()
+        File.Delete(Path.Combine("xml", "cfdi" & Rfc & "TG1.xml"))
+        Dim c = generacionfactura.clscfd.CrearXmlFACTURATRASLADOconcomplemento(Comprobante("TG", 1), False, False, OrdenSucursales())
+        Assert.Null(c.Timbre)
+        Assert.Equal("cfdi" & Rfc & "TG1.xml", c.NombreXML)
+        Assert.True(File.Exists(Path.Combine("pdf", c.NombrePDF)))
+    End Sub
+
+    <Fact>
     Public Sub IndividualTimbraLaCartaPorteAgrupada()
         Dim c = Emitir(Comprobante("TD", 1), "3", OrdenSucursales())
         Dim xml = Leer("xml", c)
@@ -107,7 +118,7 @@ Public Class TrasladosPruebas
         Dim carta = xml.Descendants(Cp + "CartaPorte").Single()
         Dim ubicaciones = carta.Descendants(Cp + "Ubicacion").ToList()
         Assert.Equal({"Destino", "Origen", "Destino", "Origen"}, ubicaciones.Select(Function(u) u.@TipoUbicacion))
-        Assert.All(ubicaciones, Sub(u) Assert.NotNull(u.@IDUbicacion))
+        Assert.All(ubicaciones, Sub(u) Assert.StartsWith(If(u.@TipoUbicacion = "Origen", "OR", "DE"), u.@IDUbicacion))
         Assert.Equal(42.5D, CDec(carta.@TotalDistRec))
         Assert.Equal(3, carta.Descendants(Cp + "Mercancia").Count())
         Dim texto = Pdf(c)
@@ -139,10 +150,18 @@ Public Class TrasladosPruebas
         Dim primero = Emitir(Comprobante("TF" & idtipo, 1), idtipo, OrdenSucursales())
         Dim ruta = Path.Combine("xml", primero.NombreXML)
         Dim contenido = File.ReadAllText(ruta)
+        Dim original = Cadena(Pdf(primero))
         File.Delete(Path.Combine("pdf", primero.NombrePDF))
         Dim segundo = Emitir(Comprobante("TF" & idtipo, 1), idtipo, Orden(Entrega(1, 2, 5D, "HORNO")), reusar:=True)
         Assert.Equal(primero.Timbre.UUID, segundo.Timbre.UUID)
         Assert.Equal(contenido, File.ReadAllText(ruta))
         Assert.Contains("DataTable1: 3 rows", Pdf(segundo))
+        Assert.Equal(original, Cadena(Pdf(segundo)))
+        Assert.DoesNotContain(primero.Timbre.UUID, original)
     End Sub
+
+    ''' <summary>The piecadenaorigina line of a printed PDF.</summary>
+    Private Shared Function Cadena(texto As String) As String
+        Return texto.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Single(Function(l) l.StartsWith("piecadenaorigina: ||"))
+    End Function
 End Class
