@@ -1200,11 +1200,11 @@ Partial Public Class generacionfactura
                 tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facxml, moneda, "1.0", metadopago, "MXN", "")
 
                 If Vemitir = True Then
-                comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
-                        .UUID = uuid,
-                            .Fecha = fechacertificado,
-                            .IdComprobante = comprobantesDAT.Id
-                            }
+                    comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
+                            .UUID = uuid,
+                                .Fecha = fechacertificado,
+                                .IdComprobante = comprobantesDAT.Id
+                                }
                 End If
 
                 ' Only bare file names are stored, without a directory; callers pair them with

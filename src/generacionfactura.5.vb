@@ -107,7 +107,8 @@ Partial Public Class generacionfactura
                     .Impuestos = New ComprobanteImpuestos With {
                         .Traslados = New ComprobanteImpuestosTraslado() {
                             New ComprobanteImpuestosTraslado With {
-                                .Impuesto = c_Impuesto.Item002, .TasaOCuotaSpecified = True, .ImporteSpecified = True,
+                                .Impuesto = c_Impuesto.Item002,
+                                .TasaOCuotaSpecified = True, .ImporteSpecified = True,
                                 .TasaOCuota = FormatCurrency(16, 6),
                                 .Importe = FormatCurrency(Total_Impuesto, 2),
                                 .TipoFactor = c_TipoFactor.Tasa
