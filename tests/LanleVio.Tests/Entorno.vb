@@ -65,6 +65,13 @@ Public Class Entorno
             Return UglyToad.PdfPig.DocumentLayoutAnalysis.TextExtractor.ContentOrderTextExtractor.GetText(doc.GetPage(1))
         End Using
     End Function
+
+    ''' <summary>The text that a QR image written by a job encodes.</summary>
+    Public Shared Function TextoQr(ruta As String) As String
+        Using imagen As New Drawing.Bitmap(ruta)
+            Return New ZXing.BarcodeReader().Decode(imagen).Text
+        End Using
+    End Function
 End Class
 
 <CollectionDefinition("Servicios")>
