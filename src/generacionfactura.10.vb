@@ -559,8 +559,8 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("titcodcomprobante", tipodecomp)
 
                 'datos del cliente
-                rpt.SetParameterValue("secnombrecliente", rfcreceptorxml)
-                rpt.SetParameterValue("secrfc", nombrereceptorxml)
+                rpt.SetParameterValue("secnombrecliente", nombrereceptorxml)
+                rpt.SetParameterValue("secrfc", rfcreceptorxml)
                 rpt.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 rpt.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -616,10 +616,10 @@ Partial Public Class generacionfactura
 
                 '************************Generamos el Codigo QR
                 Dim barcodeWriter As Gma.QrCodeNet.Encoding.QrEncoder = New Gma.QrCodeNet.Encoding.QrEncoder(Gma.QrCodeNet.Encoding.ErrorCorrectionLevel.H)
-                ' The QR text carries the stamped UUID, the receiver RFC from comprobantesDAT and
-                ' from the XML, the total and the last 8 characters of the issuer seal. Right
+                ' The QR text carries the stamped UUID, the issuer RFC of the settings, the receiver
+                ' RFC from the XML, the total and the last 8 characters of the issuer seal. Right
                 ' returns the whole seal when it is shorter than 8 characters.
-                Dim textextra As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + (uuidxml) + "&re=" + (comprobantesDAT.RFC) + "&rr=" + (rfcreceptorxml) + Str(Val(totalxml)) + Right(sellocfd, 8)
+                Dim textextra As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + (uuidxml) + "&re=" + (GetAppSetting("Facturacion.RFC").ToString) + "&rr=" + (rfcreceptorxml) + "&tt=" + Trim(Str(Val(totalxml))) + "&fe=" + Right(sellocfd, 8)
                 Dim qrCode As Gma.QrCodeNet.Encoding.QrCode = barcodeWriter.Encode(textextra)
                 Dim filenamepicture As String
                 Dim PathQr As String

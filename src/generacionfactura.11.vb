@@ -683,8 +683,8 @@ Partial Public Class generacionfactura
                 reporte.SetParameterValue("titfecha", fecha) 'fecha emision
                 reporte.SetParameterValue("titcodcomprobante", tipocomprobante)
 
-                reporte.SetParameterValue("secnombrecliente", rfccte) 'cliente
-                reporte.SetParameterValue("secrfc", nombcte) 'rfc cliente
+                reporte.SetParameterValue("secnombrecliente", nombcte) 'cliente
+                reporte.SetParameterValue("secrfc", rfccte) 'rfc cliente
                 reporte.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Indicaciones) 'direccion cliente
                 reporte.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre) 'ciudad cliente
                 reporte.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre) 'estado cliente
@@ -750,14 +750,14 @@ Partial Public Class generacionfactura
                 ' Error correction level H lets the printed code survive more damage at the cost
                 ' of a denser matrix.
                 Dim encoderQr As New QrEncoder(ErrorCorrectionLevel.H)
-                Dim CadenaQR As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" +
+                Dim CadenaQR As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" +
                                                                 foliofiscal_2 +
-                                                                "&re=" + comprobantesDAT.RFC +
+                                                                "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() +
                                                                 "&rr=" + rfccte +
-                                                                Str(Val(total)) +
-                                                                Right(sellos, 8)
+                                                                "&tt=" + Trim(Str(Val(total))) +
+                                                                "&fe=" + Right(sellos, 8)
 
-                ' Every value appended after id comes from the XML just read. Without a stamp,
+                ' Every value appended after id but the issuer RFC comes from the XML just read. Without a stamp,
                 ' foliofiscal_2 is "", so the code still encodes, just without a UUID.
                 Dim Qr As QrCode = encoderQr.Encode(CadenaQR)
                 Dim rutaqr = ResourceHelper.GetAppSetting("APL.QRPath").ToString()

@@ -684,8 +684,8 @@ Partial Public Class generacionfactura
                 reportfacturaE.SetParameterValue("titfecha", varfecha)
                 reportfacturaE.SetParameterValue("titcodcomprobante", varTipoDeComprobante)
 
-                reportfacturaE.SetParameterValue("secnombrecliente", varRfcR)
-                reportfacturaE.SetParameterValue("secrfc", VarNombreR)
+                reportfacturaE.SetParameterValue("secnombrecliente", VarNombreR)
+                reportfacturaE.SetParameterValue("secrfc", varRfcR)
 
                 reportfacturaE.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 reportfacturaE.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
@@ -759,10 +759,10 @@ Partial Public Class generacionfactura
 
 
                 ' The QR text is built from the UUID, both RFC values, the total and the last 8
-                ' characters of the seal read back from the document. Str puts a space before the
-                ' total. In an unstamped run the UUID part is empty.
-                Dim qrCodeString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" + "&id=" + varfoliof + "&re=" +
-                    comprobantesDAT.RFC + "&rr=" + varRfcR + Str(Val(vartotal)) + Right(varsello, 8)
+                ' characters of the seal read back from the document, the total trimmed of the space
+                ' Str puts before it. In an unstamped run the UUID part is empty.
+                Dim qrCodeString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" + "?id=" + varfoliof + "&re=" +
+                    Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() + "&rr=" + varRfcR + "&tt=" + Trim(Str(Val(vartotal))) + "&fe=" + Right(varsello, 8)
 
 
                 Dim codigoQr As Gma.QrCodeNet.Encoding.QrCode = encoderQr.Encode(qrCodeString)

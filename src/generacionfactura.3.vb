@@ -560,8 +560,8 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("titfecha", Fecha)
                 rpt.SetParameterValue("titcodcomprobante", TipoDeComprobante)
 
-                rpt.SetParameterValue("secnombrecliente", Rec_Rfc)
-                rpt.SetParameterValue("secrfc", Rec_Nombre)
+                rpt.SetParameterValue("secnombrecliente", Rec_Nombre)
+                rpt.SetParameterValue("secrfc", Rec_Rfc)
                 rpt.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Indicaciones)
                 rpt.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)

@@ -568,8 +568,8 @@ Partial Public Class generacionfactura
                 '******************  Parametros para el sección de Datos del cliente *****************
 
 
-                rpt1.SetParameterValue("secnombrecliente", rfcCliente)
-                rpt1.SetParameterValue("secrfc", nombreCliente)
+                rpt1.SetParameterValue("secnombrecliente", nombreCliente)
+                rpt1.SetParameterValue("secrfc", rfcCliente)
                 rpt1.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Indicaciones)
                 rpt1.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt1.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -631,8 +631,8 @@ Partial Public Class generacionfactura
                 Dim qr As New Gma.QrCodeNet.Encoding.QrEncoder(Gma.QrCodeNet.Encoding.ErrorCorrectionLevel.H)
                 ' The payload joins the UUID, issuer RFC, receiver RFC, the total as text and the
                 ' last eight characters of Sello.
-                Dim uriTimbra As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + UUID + "&re=" +
-                           comprobantesDAT.RFC + "&rr=" + rfcCliente + Str(Val(total)) + Right(sello, 8)
+                Dim uriTimbra As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + UUID + "&re=" +
+                           ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + rfcCliente + "&tt=" + Trim(Str(Val(total))) + "&fe=" + Right(sello, 8)
 
                 Dim qr1 = qr.Encode(uriTimbra)
                 'creamos la ruta y le asingamos Nombre unico

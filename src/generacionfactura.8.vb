@@ -506,8 +506,8 @@ Partial Public Class generacionfactura
                 Rptfactura.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 Rptfactura.SetParameterValue("titfecha", FECHA)
                 Rptfactura.SetParameterValue("titcodcomprobante", tipocomprobante)
-                Rptfactura.SetParameterValue("secnombrecliente", RECRFC)
-                Rptfactura.SetParameterValue("secrfc", RECRazonSocial)
+                Rptfactura.SetParameterValue("secnombrecliente", RECRazonSocial)
+                Rptfactura.SetParameterValue("secrfc", RECRFC)
                 Rptfactura.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 Rptfactura.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 Rptfactura.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -568,8 +568,8 @@ Partial Public Class generacionfactura
                 ' how the QR looks in the report.
                 Dim qrcode = New QrEncoder(ErrorCorrectionLevel.H)
 
-                Dim qrstr As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" +
-                Timbre_UUID + "&re=" + comprobantesDAT.RFC + "&rr=" + RECRFC + Str(Val(TOTAL)) + Microsoft.VisualBasic.Right(SELLO, 8)
+                Dim qrstr As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" +
+                Timbre_UUID + "&re=" + Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + RECRFC + "&tt=" + Trim(Str(Val(TOTAL))) + "&fe=" + Microsoft.VisualBasic.Right(SELLO, 8)
 
                 Dim qrCodeImage = qrcode.Encode(qrstr)
                 Dim qrpath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.QRPath").ToString

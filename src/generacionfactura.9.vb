@@ -588,8 +588,8 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("titcodcomprobante", TipodeComprobante)
 
 
-                rpt.SetParameterValue("secnombrecliente", RfcReceptor)
-                rpt.SetParameterValue("secrfc", NombreReceptor)
+                rpt.SetParameterValue("secnombrecliente", NombreReceptor)
+                rpt.SetParameterValue("secrfc", RfcReceptor)
                 rpt.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Indicaciones)
                 rpt.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -645,7 +645,7 @@ Partial Public Class generacionfactura
                 Dim cadenaqr As String
 
                 ' fe takes the last 8 characters of the seal as read from the stamped XML.
-                cadenaqr = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "&id=" & TimbreFIscalDigital_UUID & "&re=" & comprobantesDAT.RFC & "&rr=" & RfcReceptor & "&tt=" + Str((Val(Total))) & "&fe=" & Right(Sello, 8)
+                cadenaqr = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?id=" & TimbreFIscalDigital_UUID & "&re=" & Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() & "&rr=" & RfcReceptor & "&tt=" + Trim(Str((Val(Total)))) & "&fe=" & Right(Sello, 8)
 
                 Dim qr As QrCode
                 ' Level H lets the code be read with roughly 30% of its modules damaged. The image

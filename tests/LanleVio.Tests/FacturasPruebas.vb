@@ -66,7 +66,8 @@ Public Class FacturasPruebas
 
     ''' <summary>
     ''' Checks a stamped job: Timbre from the stamped XML under xml/, totals of 174.00 (the tax
-    ''' summary included), the concepts, the QR image and the PDF's report, folio fiscal and total.
+    ''' summary included), the concepts, the QR's verification text and the PDF's report, folio fiscal,
+    ''' total and customer name and RFC.
     ''' </summary>
     Private Shared Function Comprobar(r As EmisionComprobante, conceptosEsperados As String(), reporte As String) As XmlElement
         Dim x = Cargar("xml/" & r.NombreXML)
@@ -77,11 +78,15 @@ Public Class FacturasPruebas
         Assert.Equal({"150.00", "174.00"}, {x.GetAttribute("SubTotal"), x.GetAttribute("Total")})
         Assert.Equal({"0.160000", "24.00"}, {Nodo(x, "Traslado").GetAttribute("TasaOCuota"), Nodo(x, "Traslado").GetAttribute("Importe")})
         Assert.Equal(conceptosEsperados, Conceptos(x))
-        Assert.True(File.Exists("qr/" & Path.ChangeExtension(r.NombreXML, ".png")))
+        Dim receptor = Nodo(x, "Receptor")
+        Assert.Equal($"https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id={r.Timbre.UUID}&re=XYZ010101AB1&rr={receptor.GetAttribute("Rfc")}&tt=174&fe={Right(x.GetAttribute("Sello"), 8)}",
+                     Entorno.TextoQr("qr/" & Path.ChangeExtension(r.NombreXML, ".png")))
         Dim pdf = Entorno.TextoPdf("pdf/" & r.NombrePDF)
         Assert.Contains("Report: " & reporte, pdf)
         Assert.Contains("piefoliofiscal: " & r.Timbre.UUID, pdf)
         Assert.Contains("pietotal: 174.00", pdf)
+        Assert.Contains("secnombrecliente: " & receptor.GetAttribute("Nombre") & vbLf, pdf)
+        Assert.Contains("secrfc: " & receptor.GetAttribute("Rfc") & vbLf, pdf)
         Return x
     End Function
 
