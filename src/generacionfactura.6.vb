@@ -192,28 +192,28 @@ Partial Public Class generacionfactura
 
                         ' There is one relation block listing every advance. The Item01 value is
                         ' replaced by Item07 two lines below, so the block goes out as 07. The
-                        ' list has one slot per entry in Descuentos.
+                        ' list has one slot per advance that carries its voucher.
                         cfd.CfdiRelacionados = New ComprobanteCfdiRelacionados(0) {}
                         cfd.CfdiRelacionados(0) = New ComprobanteCfdiRelacionados
                         cfd.CfdiRelacionados(0).TipoRelacion = c_TipoRelacion.Item01
                         cfd.CfdiRelacionados(0).CfdiRelacionado = New ComprobanteCfdiRelacionadosCfdiRelacionado(0) {}
-                        cfd.CfdiRelacionados(0).CfdiRelacionado = New ComprobanteCfdiRelacionadosCfdiRelacionado(comprobantesDAT.Descuentos.Count - 1) {}
+                        cfd.CfdiRelacionados(0).CfdiRelacionado = New ComprobanteCfdiRelacionadosCfdiRelacionado(comprobantesDAT.Descuentos.Where(Function(d) d.Comprobante IsNot Nothing).Count - 1) {}
                         cfd.CfdiRelacionados(0).TipoRelacion = c_TipoRelacion.Item07
                         Dim cfddesc As Integer = 0
                         For Each cdc In comprobantesDAT.Descuentos
 
-                            cfd.CfdiRelacionados(0).CfdiRelacionado(cfddesc) = New ComprobanteCfdiRelacionadosCfdiRelacionado
                             If cdc.Comprobante Is Nothing Then
 
                             Else
+                                cfd.CfdiRelacionados(0).CfdiRelacionado(cfddesc) = New ComprobanteCfdiRelacionadosCfdiRelacionado
                                 cfd.CfdiRelacionados(0).CfdiRelacionado(cfddesc).UUID = cdc.Comprobante.Timbre.UUID
                                 ' These rows feed the report's DataTable1_1 subtable of related
                                 ' advances.
                                 dtcartaporte.Rows.Add(New Object() {"07-CFDI por aplicacion de anticipo", cdc.Comprobante.Timbre.UUID, cdc.Comprobante.Serie, cdc.Comprobante.Folio})
+                                cfddesc = cfddesc + 1
                             End If
 
 
-                            cfddesc = cfddesc + 1
                         Next
                     End If
                     '3. apartir de aki creamos la cadena original y el sello
@@ -294,8 +294,8 @@ Partial Public Class generacionfactura
                 Dim Apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim timbresFac As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim RespuestaTimbre As New facturaloplus.RespuestaTimbrado
-                ' The signed XML is sent as text, not the base64 form.
-                RespuestaTimbre = timbresFac.timbrar(Apifacturalo, xmlDoc.InnerXml)
+                ' The signed XML is sent as text, not the base64 form, and only to emit.
+                If Vemitir Then RespuestaTimbre = timbresFac.timbrar(Apifacturalo, xmlDoc.InnerXml)
                 Dim xmlFilePath = ResourceHelper.GetAppSetting("APL.XMLPath").ToString
                 If Vemitir Then
 

@@ -271,9 +271,8 @@ Partial Public Class generacionfactura
                 Dim clienteWs As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim respuesta As New facturaloplus.RespuestaTimbrado
 
-                ' The stamping call is made whether or not Vemitir is set. Only the handling of
-                ' its answer depends on that flag.
-                respuesta = clienteWs.timbrar(usuariofacturalo, documentoxml.InnerXml)
+                ' The stamping call is made only when Vemitir is set.
+                If Vemitir = True Then respuesta = clienteWs.timbrar(usuariofacturalo, documentoxml.InnerXml)
                 Dim pathSalidaXml As String
 
                 pathSalidaXml = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString

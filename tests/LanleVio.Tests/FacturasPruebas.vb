@@ -105,10 +105,13 @@ Public Class FacturasPruebas
 
     <Fact>
     Public Sub FACTURAdatosConAnticiposTimbraLaFacturaRelacionada()
-        Dim r = clscfd.FACTURAdatos(ConAnticipo(Factura("FC")))
+        Dim c = ConAnticipo(Factura("FC"))
+        ' An advance without its own voucher is not related.
+        c.Descuentos.Insert(0, New Pago With {.Id = 4, .Importe = 10D})
+        Dim r = clscfd.FACTURAdatos(c)
         Dim x = Comprobar(r, {"Refrigerador=100.000000", "Horno=50.000000"}, "factura-Anticiposcfdi40.rpt")
         Assert.Equal("07", Nodo(x, "CfdiRelacionados").GetAttribute("TipoRelacion"))
-        Assert.Equal("11111111-2222-3333-4444-555555555555", Nodo(x, "CfdiRelacionado").GetAttribute("UUID"))
+        Assert.Equal({"11111111-2222-3333-4444-555555555555"}, x.GetElementsByTagName("CfdiRelacionado", Cfdi).Cast(Of XmlElement).Select(Function(e) e.GetAttribute("UUID")))
         Assert.Contains("Table DataTable1_1: 1 rows", Entorno.TextoPdf("pdf/" & r.NombrePDF))
     End Sub
 
