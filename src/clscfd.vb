@@ -174,6 +174,8 @@ Partial Public Class generacionfactura
             Dim req As New LanleVio.ServiceTimbox.cancelar_cfdi_result
             Dim PACpass = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
             req = cliente.cancelar_cfdi("XYZ010101AB1", "YOUR_PAC_PASSWORD", "XYZ010101AB1", nuevo, base64, "YOUR_PFX_PASSWORD")
+            ' An empty or missing acknowledgement cancels nothing.
+            If req.acuse_cancelacion = Nothing Then Return False
             Dim doc As New XmlDocument()
             doc.LoadXml(req.acuse_cancelacion)
             Dim des As XmlNodeList = doc.GetElementsByTagName("Folios")
@@ -186,7 +188,7 @@ Partial Public Class generacionfactura
                     varstatus = elmento.InnerText
                 Next
             End If
-            ' The acknowledgement is written on every call, before the status is judged, and
+            ' The acknowledgement is written on every call that gets one, before the status is judged, and
             ' XmlDocument.Save overwrites any earlier file for the same UUID. A rejected one
             ' is also saved with the status appended, so UUID "A1" with status "205" also
             ' gives "A1205.xml".

@@ -43,29 +43,28 @@ Namespace facturaloplus
         Function timbrar3Async(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
         
         ''' <summary>
-        ''' timbrarTFD sends the SOAPAction urn:ServicioTimbradoWS#timbrar3, the same as timbrar3
-        ''' and timbrarConSello. The header alone does not tell these three apart; the Rpc wrapper
-        ''' element carries the operation name. An edit to one of these Actions changes what the
-        ''' service receives for that method only.
+        ''' timbrarTFD sends the SOAPAction urn:ServicioTimbradoWS#timbrarTFD, its own, as timbrar3
+        ''' and timbrarConSello do; the Rpc wrapper element carries the operation name as well. An
+        ''' edit to one of these Actions changes what the service receives for that method only.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTFD", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarTFD(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
         
         ''' <summary>
-        ''' This pairs with timbrarTFD through the same timbrar3 Action and the name without Async.
+        ''' This pairs with timbrarTFD through the same timbrarTFD Action and the name without Async.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTFD", ReplyAction:="*")>  _
         Function timbrarTFDAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
         
         ''' <summary>
-        ''' keyPEM is a third part on top of timbrar3's two, under the same timbrar3 Action.
+        ''' keyPEM is a third part on top of timbrar3's two, under its own timbrarConSello Action.
         ''' </summary>
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarConSello", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarConSello(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> RespuestaTimbrado
         
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarConSello", ReplyAction:="*")>  _
         Function timbrarConSelloAsync(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of RespuestaTimbrado)
         
         ''' <summary>

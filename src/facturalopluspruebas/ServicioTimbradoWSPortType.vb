@@ -61,18 +61,18 @@ Namespace facturalopluspruebas
         <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
         Function timbrar3Async(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTFD", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarTFD(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarTFD", ReplyAction:="*")>  _
         Function timbrarTFDAsync(ByVal apikey As String, ByVal xmlCFDI As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*"),  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarConSello", ReplyAction:="*"),  _
          System.ServiceModel.XmlSerializerFormatAttribute(Style:=System.ServiceModel.OperationFormatStyle.Rpc, SupportFaults:=true, Use:=System.ServiceModel.OperationFormatUse.Encoded)>  _
         Function timbrarConSello(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> facturaloplus.RespuestaTimbrado
         
-        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrar3", ReplyAction:="*")>  _
+        <System.ServiceModel.OperationContractAttribute(Action:="urn:ServicioTimbradoWS#timbrarConSello", ReplyAction:="*")>  _
         Function timbrarConSelloAsync(ByVal apikey As String, ByVal xmlCFDI As String, ByVal keyPEM As String) As <System.ServiceModel.MessageParameterAttribute(Name:="return")> System.Threading.Tasks.Task(Of facturaloplus.RespuestaTimbrado)
         
         ''' <summary>

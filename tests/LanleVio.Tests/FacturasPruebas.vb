@@ -240,6 +240,17 @@ Public Class FacturasPruebas
         Assert.False(File.Exists($"xml/cfdi{c.RFC}{c.Serie}70.xml"))
     End Sub
 
+    ''' <summary>Each stamping operation of both service contracts goes out under its own SOAPAction.</summary>
+    <Fact>
+    Public Sub TimbrarTFDYTimbrarConSelloLlevanSuPropiaAccion()
+        For Each contrato In {GetType(facturaloplus.ServicioTimbradoWSPortType), GetType(facturalopluspruebas.ServicioTimbradoWSPortType)}
+            Dim operaciones = ServiceModel.Description.ContractDescription.GetContract(contrato).Operations
+            For Each nombre In {"timbrarTFD", "timbrarConSello"}
+                Assert.Equal("urn:ServicioTimbradoWS#" & nombre, operaciones.Find(nombre).Messages(0).Action)
+            Next
+        Next
+    End Sub
+
     <Fact>
     Public Sub LosDespachadoresRechazanElTipoDesconocido()
         Dim c = Factura("T")
