@@ -135,7 +135,8 @@ Partial Public Class generacionfactura
 
             Catch ex As Exception
                 ' Only send errors land here. The exception is discarded, so the caller learns
-                ' only that the message was not sent.
+                ' only that the message was not sent. The message is disposed to release its files.
+                correo.Dispose()
                 Return False
             End Try
 
@@ -160,7 +161,7 @@ Partial Public Class generacionfactura
                                 "  <!DOCTYPE html><html xmlns='http://www.w3.org/1999/xhtml'><head>    " & _
                                 "<title>CORREO TorrevelWeb CFDI</title> </head>  " & _
                                 "<body><SPAN STYLE='color:black; font-style:italic'>" & _
-                                "ORDEN DE TRANSPORTE</span>, <br/><br/> Cfdi  <SPAN STYLE='color:black; font-style:italic'> Factura Electronica </span>Se ha generado un comprobante en el sitio, dando la instruccion de enviarte la informacion por correo Electrónico , los datos son los siguientes <span style='color:black; font-weight:bold'></span>.<br/><br/><br/> <span style='color:black;font-weight:bold'>Orden de Transporte .- </span>" & varnumorden & "<br/> <span style='color:black;font-weight:bold'>Fecha.- </span>" & varserie & "<br/> <span style='color:black;font-weight:bold'>Fecha.- </span>" & _
+                                "ORDEN DE TRANSPORTE</span>, <br/><br/> Cfdi  <SPAN STYLE='color:black; font-style:italic'> Factura Electronica </span>Se ha generado un comprobante en el sitio, dando la instruccion de enviarte la informacion por correo Electrónico , los datos son los siguientes <span style='color:black; font-weight:bold'></span>.<br/><br/><br/> <span style='color:black;font-weight:bold'>Orden de Transporte .- </span>" & varnumorden & "<br/> <span style='color:black;font-weight:bold'>Serie.- </span>" & varserie & "<br/> <span style='color:black;font-weight:bold'>Fecha.- </span>" & _
                                  varfecha & "<br/> <span style='color:black;font-weight:bold'>Chofer.- </span>" & _
                                   varchofer & "<br/> <span style='color:black;font-weight:bold'>Vehiculo.- </span>" & varvehiculo & "<br/>"
             'asignamos una dirección de acceso al archivo a transmitir
@@ -214,6 +215,7 @@ Partial Public Class generacionfactura
 
             Catch ex As Exception
                 ' Any send error is reduced to False, and its details are not kept.
+                correo.Dispose()
                 Return False
             End Try
 
@@ -294,6 +296,7 @@ Partial Public Class generacionfactura
             Catch ex As Exception
                 ' The rethrown exception keeps only the message. The original exception type,
                 ' inner exception and stack trace do not reach the caller.
+                correo.Dispose()
                 Throw New Exception(ex.Message)
             End Try
 
@@ -373,6 +376,7 @@ Partial Public Class generacionfactura
 
             Catch ex As Exception
                 ' As in mandarcorreoSolicitud, only the message survives the rethrow.
+                correo.Dispose()
                 Throw New Exception(ex.Message)
             End Try
 

@@ -49,7 +49,7 @@ Public Class CorreoPruebas
             Archivo("pdf/", "correo-orden.pdf"), Archivo("xml/", "correo-orden.xml"), "OT-55", "T", "2024-05-03", "Pedro Páez", "Camion 3"))
         Dim m = Recibido(para)
         Assert.Equal("Nyx Distribucion | Cfdi", m.Asunto)
-        Assert.Contains("Orden de Transporte .- </span>OT-55<br/> <span style='color:black;font-weight:bold'>Fecha.- </span>T<br/> " &
+        Assert.Contains("Orden de Transporte .- </span>OT-55<br/> <span style='color:black;font-weight:bold'>Serie.- </span>T<br/> " &
                         "<span style='color:black;font-weight:bold'>Fecha.- </span>2024-05-03<br/> " &
                         "<span style='color:black;font-weight:bold'>Chofer.- </span>Pedro Páez<br/> " &
                         "<span style='color:black;font-weight:bold'>Vehiculo.- </span>Camion 3<br/>", m.Cuerpo)
