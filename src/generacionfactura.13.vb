@@ -570,8 +570,8 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("titfecha", cxmlfecha)
                 rDoc.SetParameterValue("titcodcomprobante", cxmlTipoDeComprobante)
 
-                rDoc.SetParameterValue("secnombrecliente", cxmlrfcr)
-                rDoc.SetParameterValue("secrfc", cxmlnombrer)
+                rDoc.SetParameterValue("secnombrecliente", cxmlnombrer)
+                rDoc.SetParameterValue("secrfc", cxmlrfcr)
                 rDoc.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 rDoc.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rDoc.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)

@@ -757,8 +757,8 @@ Partial Public Class generacionfactura
                 oReportDocument.SetParameterValue("titfecha", fechaloc)
                 oReportDocument.SetParameterValue("titcodcomprobante", tipocomprobante)
 
-                oReportDocument.SetParameterValue("secnombrecliente", rfcreceptorloc)
-                oReportDocument.SetParameterValue("secrfc", nombrereceptor)
+                oReportDocument.SetParameterValue("secnombrecliente", nombrereceptor)
+                oReportDocument.SetParameterValue("secrfc", rfcreceptorloc)
                 oReportDocument.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 oReportDocument.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 oReportDocument.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)

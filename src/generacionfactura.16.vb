@@ -893,8 +893,8 @@ Partial Public Class generacionfactura
 
                 localReportPie.SetParameterValue("titcodcomprobante", CFDIVersion)
                 'Cliente
-                localReportPie.SetParameterValue("secnombrecliente", CFDIReceptorRFC)
-                localReportPie.SetParameterValue("secrfc", Receptor)
+                localReportPie.SetParameterValue("secnombrecliente", Receptor)
+                localReportPie.SetParameterValue("secrfc", CFDIReceptorRFC)
 
                 localReportPie.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 localReportPie.SetParameterValue("secciudad", CType(comprobantesDAT.Direccion, Direccion).Ciudad.Nombre)
