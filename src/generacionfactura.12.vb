@@ -708,8 +708,8 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("leyenda3", "")
                 Dim encoder As New QrEncoder(ErrorCorrectionLevel.H)
                 Dim qrCode As QrCode
-                Dim text As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + foliofiscal + "&re=" +
-                                             comprobantesDAT.RFC + "&rr=" + rfcreceptor + Str(Val(total)) + Right(selloCFD, 8)
+                Dim text As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + foliofiscal + "&re=" +
+                                             Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() + "&rr=" + rfcreceptor + "&tt=" + Trim(Str(Val(total))) + "&fe=" + Right(selloCFD, 8)
 
                 qrCode = encoder.Encode(text)
                 Dim qrPathSave As String

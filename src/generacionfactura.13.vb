@@ -622,8 +622,8 @@ Partial Public Class generacionfactura
                 ' Error-correction level H keeps the code readable even when part of the printed
                 ' image is damaged.
                 Dim encoderQr As New QrEncoder(ErrorCorrectionLevel.H)
-                Dim qrString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" & uuid &
-                                    "&re=" & comprobantesDAT.RFC & "&rr=" & cxmlrfcr & "&tt=" & Str(Val(cxmlTotal)) & Right(cxmlSello, 8)
+                Dim qrString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid &
+                                    "&re=" & ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() & "&rr=" & cxmlrfcr & "&tt=" & Trim(Str(Val(cxmlTotal))) & "&fe=" & Right(cxmlSello, 8)
                 Dim codigoQr = encoderQr.Encode(qrString)
                 Dim sQRPath As String = ResourceHelper.GetAppSetting("APL.QRPath").ToString()
 

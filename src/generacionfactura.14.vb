@@ -676,7 +676,7 @@ Partial Public Class generacionfactura
                 Dim qrEncoder = New QrEncoder(ErrorCorrectionLevel.H)
                 'elementos que hay que enlazar combinados con los que traemos del xml certificado digital
 
-                Dim QRstr As String = CStr("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?id=" & uuid & "&re=" & emirfc & "&rr=" & rfcrecep & "&tt=" & Str(Val(totalS)) & "&fe=" + Right(CStr(sellol), 8))
+                Dim QRstr As String = CStr("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?id=" & uuid & "&re=" & emirfc & "&rr=" & rfcrecep & "&tt=" & Trim(Str(Val(totalS))) & "&fe=" + Right(CStr(sellol), 8))
                 ' The QR carries the verification URL with the UUID, both RFCs, the total and the
                 ' last 8 characters of the issuer's Sello. Str formats the total with a period as
                 ' the decimal separator regardless of culture.

@@ -845,7 +845,7 @@ Partial Public Class generacionfactura
                 ' Error correction level H, 5-pixel modules and a two-module quiet zone set the QR
                 ' image size and how much damage it can survive.
                 Dim qrEncoder1 As New QrEncoder(ErrorCorrectionLevel.H)
-                Dim qrCode1 As QrCode = qrEncoder1.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + uuidloc + "&re=" + comprobantesDAT.RFC + "&rr=" + rfcreceptorloc + "&tt=" + Str(Val(totloc)) + "&fe=" + Right(selloloc, 8))
+                Dim qrCode1 As QrCode = qrEncoder1.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + uuidloc + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + rfcreceptorloc + "&tt=" + Trim(Str(Val(totloc))) + "&fe=" + Right(selloloc, 8))
 
                 Dim QRpath As String = ResourceHelper.GetAppSetting("APL.QRPath").ToString
                 Dim imagens As String = QRpath & "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString + ".png"

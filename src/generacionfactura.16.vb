@@ -979,7 +979,7 @@ Partial Public Class generacionfactura
 
                 'Creando el codigo QR
                 '-------------------------------------------------------
-                Dim mystring As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + uid + "&re=" + comprobantesDAT.RFC + "&rr=" + CFDIReceptorRFC + Str(Val(CFDITotal)) + Right(CFDISello, 8)
+                Dim mystring As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + uid + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() + "&rr=" + CFDIReceptorRFC + "&tt=" + Trim(Str(Val(CFDITotal))) + "&fe=" + Right(CFDISello, 8)
 
                 ' Error correction level H. The PNG uses 5-pixel modules with a two-module quiet
                 ' zone and is written to QRPath, which is concatenated directly and needs a
