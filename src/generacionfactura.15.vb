@@ -796,7 +796,7 @@ Partial Public Class generacionfactura
 
                 oReportDocument.SetParameterValue("cformapago", "")
 
-                oReportDocument.SetParameterValue("pieletras", Numalet.ToCardinal(totloc))
+                oReportDocument.SetParameterValue("pieletras", Numalet.ToCardinal(montopagoloc))
                 oReportDocument.SetParameterValue("piefechaemision", fechaloc)
                 oReportDocument.SetParameterValue("pienocertificado", certloc)
 
