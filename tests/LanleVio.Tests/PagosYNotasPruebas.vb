@@ -51,6 +51,16 @@ Public Class PagosYNotasPruebas
         Return elementos.SelectMany(Function(e) atributos.Select(Function(a) Decimal.Parse(e.GetAttribute(a), Globalization.CultureInfo.InvariantCulture))).ToArray()
     End Function
 
+    ''' <summary>The customer's name and RFC each in its own report field; the QR holds the SAT verification text.</summary>
+    Private Shared Sub ClienteYQr(r As EmisionComprobante, d As XmlDocument, pdf As String, tt As String)
+        Dim receptor = Nodos(d, Cfdi, "Receptor")(0)
+        Assert.Contains("secnombrecliente: " & receptor.GetAttribute("Nombre"), pdf)
+        Assert.Contains("secrfc: " & receptor.GetAttribute("Rfc"), pdf)
+        Dim sello = Nodos(d, Cfdi, "Comprobante")(0).GetAttribute("Sello")
+        Assert.Equal("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & r.Timbre.UUID & "&re=" & Nodos(d, Cfdi, "Emisor")(0).GetAttribute("Rfc") &
+            "&rr=" & receptor.GetAttribute("Rfc") & "&tt=" & tt & "&fe=" & sello.Substring(sello.Length - 8), Entorno.TextoQr("qr/" & Path.ChangeExtension(r.NombrePDF, "png")))
+    End Sub
+
     <Fact>
     Public Sub FacturadatosPagoConDosFacturasTimbraUnDoctoRelacionadoPorFactura()
         Dim recibo = Documento(TipoComprobante.Pago, "PVAR800101AB1", "P", 9101)
@@ -79,6 +89,7 @@ Public Class PagosYNotasPruebas
         Dim pdf = Entorno.TextoPdf("pdf/" & r.NombrePDF)
         Assert.Contains("Report: pagos2cfdi40.rpt", pdf)
         Assert.Contains("Table DataTable1_1: 2 rows", pdf)
+        ClienteYQr(r, d, pdf, "0")
     End Sub
 
     ''' <summary>Ultracredito payments of one invoice: earlier types 3, 4, 7 count (not 1, nor later ones); this is the 1160.00.</summary>
@@ -111,6 +122,8 @@ Public Class PagosYNotasPruebas
         Assert.Contains("Solicitud: SOL-0001", pdf)
         Assert.Contains("Subreport 0 Table Pagoedocuentaopcion2: 6 rows", pdf)
         Assert.Contains("piemensualidad: 2", pdf)
+        Assert.Contains("pieletras: mil ciento sesenta pesos 00/100 M.N.", pdf)
+        ClienteYQr(r, d, pdf, "0")
     End Sub
 
     ''' <summary>A credit note on invoice F-904 (stamped, PPD) with the given series, relation type and observations.</summary>
@@ -149,6 +162,7 @@ Public Class PagosYNotasPruebas
         Assert.Contains("piefoliofiscal: " & r.Timbre.UUID, pdf)
         Assert.Contains("tituuid: " & nc.Relacionado(0).Timbre.UUID, pdf)
         Assert.Contains("pietotal: 348.00", pdf)
+        ClienteYQr(r, d, pdf, "348")
     End Sub
 
     <Fact>
