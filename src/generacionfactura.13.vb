@@ -577,7 +577,7 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
                 rDoc.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 rDoc.SetParameterValue("seccodusocfdi", cxmlcUsoCfdi)
-                rDoc.SetParameterValue("secnombreusocfdi", "Devoluciones,Descuentos o Bonificaciones")
+                rDoc.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 rDoc.SetParameterValue("seccodformapago", cxmlcformapago)
                 rDoc.SetParameterValue("secmoneda", cxmlMoneda)
 
@@ -589,7 +589,7 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("piefoliofiscal", uuid)
                 rDoc.SetParameterValue("piefechadecertificado", cxmlfechaT)
                 rDoc.SetParameterValue("pienocertificadosat", cxmlNcertificadoSat)
-                rDoc.SetParameterValue("piecodmetododepago", cxmlcformapago)
+                rDoc.SetParameterValue("piecodmetododepago", cxlmetodopago)
                 rDoc.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
 
                 rDoc.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)

@@ -635,7 +635,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("seccodusocfdi", usocfdi)
-                crDoc.SetParameterValue("secnombreusocfdi", CStr("Devoluciones,Descuentos o Bonificaciones"))
+                crDoc.SetParameterValue("secnombreusocfdi", CStr(If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones")))
                 crDoc.SetParameterValue("seccodformapago", formapago)
                 crDoc.SetParameterValue("secmoneda", monedaT)
                 crDoc.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
@@ -648,7 +648,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("piefechadecertificado", fechatimb)
                 crDoc.SetParameterValue("pienocertificadosat", nocertsat)
 
-                crDoc.SetParameterValue("piecodmetododepago", formapago)
+                crDoc.SetParameterValue("piecodmetododepago", metodopago)
                 crDoc.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
                 crDoc.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 crDoc.SetParameterValue("pieregimen", "General Ley de Personas Morales")

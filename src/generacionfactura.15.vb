@@ -787,7 +787,7 @@ Partial Public Class generacionfactura
                 oReportDocument.SetParameterValue("relserie", serieloc1)
                 oReportDocument.SetParameterValue("relfolio", folioloc1)
                 oReportDocument.SetParameterValue("relmoneda", monedadrloc)
-                oReportDocument.SetParameterValue("reltipodecambio", comprobantesDAT.Pagos.Where(Function(o) o.IdComprobante = idcomprobante)(0).Id)
+                oReportDocument.SetParameterValue("reltipodecambio", "1")
                 oReportDocument.SetParameterValue("relmetododepago", 0)
                 oReportDocument.SetParameterValue("relparcialidad", pago001.Pago(0).DoctoRelacionado(0).NumParcialidad)
                 oReportDocument.SetParameterValue("relimpsaldant", pago001.Pago(0).DoctoRelacionado(0).ImpSaldoAnt)

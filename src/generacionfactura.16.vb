@@ -725,7 +725,7 @@ Partial Public Class generacionfactura
                             ' Each related document must have at least one transfer; the ones
                             ' built above always have exactly one.
                             BaseDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).BaseDR)
-                            ImpuestoDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).ImpuestoDR)
+                            ImpuestoDR = CDbl(Right(drelb.ImpuestosDR.TrasladosDR(0).ImpuestoDR.ToString(), 3))
                             TipoFactorDR = CStr(drelb.ImpuestosDR.TrasladosDR(0).TipoFactorDR)
                             TasaOCuotaDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).TasaOCuotaDR)
                             ImporteDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).ImporteDR)
