@@ -666,14 +666,14 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 documento.SetParameterValue("titfecha", fechaCFD)
                 documento.SetParameterValue("titcodcomprobante", TipoDeComprobante)
-                documento.SetParameterValue("secnombrecliente", rfcreceptor)
-                documento.SetParameterValue("secrfc", NombreReceptor)
+                documento.SetParameterValue("secnombrecliente", NombreReceptor)
+                documento.SetParameterValue("secrfc", rfcreceptor)
                 documento.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 documento.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 documento.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
                 documento.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 documento.SetParameterValue("seccodusocfdi", usocfdi)
-                documento.SetParameterValue("secnombreusocfdi", "Devoluciones,Descuentos o Bonificaciones")
+                documento.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 documento.SetParameterValue("seccodformapago", formadepago)
                 documento.SetParameterValue("secmoneda", moneda)
                 documento.SetParameterValue("cformapago", CType(comprobantesDAT.Relacionado, List(Of EmisionComprobante))(0).FormaPago)
@@ -685,7 +685,7 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("piefoliofiscal", foliofiscal)
                 documento.SetParameterValue("piefechadecertificado", fechatimbrado)
                 documento.SetParameterValue("pienocertificadosat", tfdNoCertificado)
-                documento.SetParameterValue("piecodmetododepago", formadepago)
+                documento.SetParameterValue("piecodmetododepago", metododepago)
                 documento.SetParameterValue("pienombremetodo", CType(comprobantesDAT.Relacionado, List(Of EmisionComprobante))(0).MetodoPagoNombre)
                 documento.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 documento.SetParameterValue("pieregimen", "General Ley de Personas Morales")
@@ -708,8 +708,8 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("leyenda3", "")
                 Dim encoder As New QrEncoder(ErrorCorrectionLevel.H)
                 Dim qrCode As QrCode
-                Dim text As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + foliofiscal + "&re=" +
-                                             comprobantesDAT.RFC + "&rr=" + rfcreceptor + Str(Val(total)) + Right(selloCFD, 8)
+                Dim text As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + foliofiscal + "&re=" +
+                                             Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() + "&rr=" + rfcreceptor + "&tt=" + Trim(Str(Val(total))) + "&fe=" + Right(selloCFD, 8)
 
                 qrCode = encoder.Encode(text)
                 Dim qrPathSave As String

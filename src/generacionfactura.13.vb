@@ -570,14 +570,14 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("titfecha", cxmlfecha)
                 rDoc.SetParameterValue("titcodcomprobante", cxmlTipoDeComprobante)
 
-                rDoc.SetParameterValue("secnombrecliente", cxmlrfcr)
-                rDoc.SetParameterValue("secrfc", cxmlnombrer)
+                rDoc.SetParameterValue("secnombrecliente", cxmlnombrer)
+                rDoc.SetParameterValue("secrfc", cxmlrfcr)
                 rDoc.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 rDoc.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rDoc.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
                 rDoc.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 rDoc.SetParameterValue("seccodusocfdi", cxmlcUsoCfdi)
-                rDoc.SetParameterValue("secnombreusocfdi", "Devoluciones,Descuentos o Bonificaciones")
+                rDoc.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 rDoc.SetParameterValue("seccodformapago", cxmlcformapago)
                 rDoc.SetParameterValue("secmoneda", cxmlMoneda)
 
@@ -589,7 +589,7 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("piefoliofiscal", uuid)
                 rDoc.SetParameterValue("piefechadecertificado", cxmlfechaT)
                 rDoc.SetParameterValue("pienocertificadosat", cxmlNcertificadoSat)
-                rDoc.SetParameterValue("piecodmetododepago", cxmlcformapago)
+                rDoc.SetParameterValue("piecodmetododepago", cxlmetodopago)
                 rDoc.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
 
                 rDoc.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
@@ -622,8 +622,8 @@ Partial Public Class generacionfactura
                 ' Error-correction level H keeps the code readable even when part of the printed
                 ' image is damaged.
                 Dim encoderQr As New QrEncoder(ErrorCorrectionLevel.H)
-                Dim qrString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" & uuid &
-                                    "&re=" & comprobantesDAT.RFC & "&rr=" & cxmlrfcr & "&tt=" & Str(Val(cxmlTotal)) & Right(cxmlSello, 8)
+                Dim qrString As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid &
+                                    "&re=" & ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() & "&rr=" & cxmlrfcr & "&tt=" & Trim(Str(Val(cxmlTotal))) & "&fe=" & Right(cxmlSello, 8)
                 Dim codigoQr = encoderQr.Encode(qrString)
                 Dim sQRPath As String = ResourceHelper.GetAppSetting("APL.QRPath").ToString()
 

@@ -628,14 +628,14 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 crDoc.SetParameterValue("titfecha", fecha)
                 crDoc.SetParameterValue("titcodcomprobante", tipocomprobante)
-                crDoc.SetParameterValue("secnombrecliente", rfcrecep)
-                crDoc.SetParameterValue("secrfc", nomrecep)
+                crDoc.SetParameterValue("secnombrecliente", nomrecep)
+                crDoc.SetParameterValue("secrfc", rfcrecep)
                 crDoc.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 crDoc.SetParameterValue("secciudad", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Ciudad.Nombre)
                 crDoc.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("seccodusocfdi", usocfdi)
-                crDoc.SetParameterValue("secnombreusocfdi", CStr("Devoluciones,Descuentos o Bonificaciones"))
+                crDoc.SetParameterValue("secnombreusocfdi", CStr(If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones")))
                 crDoc.SetParameterValue("seccodformapago", formapago)
                 crDoc.SetParameterValue("secmoneda", monedaT)
                 crDoc.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
@@ -648,7 +648,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("piefechadecertificado", fechatimb)
                 crDoc.SetParameterValue("pienocertificadosat", nocertsat)
 
-                crDoc.SetParameterValue("piecodmetododepago", formapago)
+                crDoc.SetParameterValue("piecodmetododepago", metodopago)
                 crDoc.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
                 crDoc.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 crDoc.SetParameterValue("pieregimen", "General Ley de Personas Morales")
@@ -676,7 +676,7 @@ Partial Public Class generacionfactura
                 Dim qrEncoder = New QrEncoder(ErrorCorrectionLevel.H)
                 'elementos que hay que enlazar combinados con los que traemos del xml certificado digital
 
-                Dim QRstr As String = CStr("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?id=" & uuid & "&re=" & emirfc & "&rr=" & rfcrecep & "&tt=" & Str(Val(totalS)) & "&fe=" + Right(CStr(sellol), 8))
+                Dim QRstr As String = CStr("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?id=" & uuid & "&re=" & emirfc & "&rr=" & rfcrecep & "&tt=" & Trim(Str(Val(totalS))) & "&fe=" + Right(CStr(sellol), 8))
                 ' The QR carries the verification URL with the UUID, both RFCs, the total and the
                 ' last 8 characters of the issuer's Sello. Str formats the total with a period as
                 ' the decimal separator regardless of culture.

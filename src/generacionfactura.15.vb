@@ -757,8 +757,8 @@ Partial Public Class generacionfactura
                 oReportDocument.SetParameterValue("titfecha", fechaloc)
                 oReportDocument.SetParameterValue("titcodcomprobante", tipocomprobante)
 
-                oReportDocument.SetParameterValue("secnombrecliente", rfcreceptorloc)
-                oReportDocument.SetParameterValue("secrfc", nombrereceptor)
+                oReportDocument.SetParameterValue("secnombrecliente", nombrereceptor)
+                oReportDocument.SetParameterValue("secrfc", rfcreceptorloc)
                 oReportDocument.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 oReportDocument.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 oReportDocument.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -787,7 +787,7 @@ Partial Public Class generacionfactura
                 oReportDocument.SetParameterValue("relserie", serieloc1)
                 oReportDocument.SetParameterValue("relfolio", folioloc1)
                 oReportDocument.SetParameterValue("relmoneda", monedadrloc)
-                oReportDocument.SetParameterValue("reltipodecambio", comprobantesDAT.Pagos.Where(Function(o) o.IdComprobante = idcomprobante)(0).Id)
+                oReportDocument.SetParameterValue("reltipodecambio", "1")
                 oReportDocument.SetParameterValue("relmetododepago", 0)
                 oReportDocument.SetParameterValue("relparcialidad", pago001.Pago(0).DoctoRelacionado(0).NumParcialidad)
                 oReportDocument.SetParameterValue("relimpsaldant", pago001.Pago(0).DoctoRelacionado(0).ImpSaldoAnt)
@@ -796,7 +796,7 @@ Partial Public Class generacionfactura
 
                 oReportDocument.SetParameterValue("cformapago", "")
 
-                oReportDocument.SetParameterValue("pieletras", Numalet.ToCardinal(totloc))
+                oReportDocument.SetParameterValue("pieletras", Numalet.ToCardinal(montopagoloc))
                 oReportDocument.SetParameterValue("piefechaemision", fechaloc)
                 oReportDocument.SetParameterValue("pienocertificado", certloc)
 
@@ -845,7 +845,7 @@ Partial Public Class generacionfactura
                 ' Error correction level H, 5-pixel modules and a two-module quiet zone set the QR
                 ' image size and how much damage it can survive.
                 Dim qrEncoder1 As New QrEncoder(ErrorCorrectionLevel.H)
-                Dim qrCode1 As QrCode = qrEncoder1.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + uuidloc + "&re=" + comprobantesDAT.RFC + "&rr=" + rfcreceptorloc + "&tt=" + Str(Val(totloc)) + "&fe=" + Right(selloloc, 8))
+                Dim qrCode1 As QrCode = qrEncoder1.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + uuidloc + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + rfcreceptorloc + "&tt=" + Trim(Str(Val(totloc))) + "&fe=" + Right(selloloc, 8))
 
                 Dim QRpath As String = ResourceHelper.GetAppSetting("APL.QRPath").ToString
                 Dim imagens As String = QRpath & "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString + ".png"

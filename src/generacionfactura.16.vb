@@ -725,7 +725,7 @@ Partial Public Class generacionfactura
                             ' Each related document must have at least one transfer; the ones
                             ' built above always have exactly one.
                             BaseDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).BaseDR)
-                            ImpuestoDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).ImpuestoDR)
+                            ImpuestoDR = CDbl(Right(drelb.ImpuestosDR.TrasladosDR(0).ImpuestoDR.ToString(), 3))
                             TipoFactorDR = CStr(drelb.ImpuestosDR.TrasladosDR(0).TipoFactorDR)
                             TasaOCuotaDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).TasaOCuotaDR)
                             ImporteDR = CDbl(drelb.ImpuestosDR.TrasladosDR(0).ImporteDR)
@@ -893,8 +893,8 @@ Partial Public Class generacionfactura
 
                 localReportPie.SetParameterValue("titcodcomprobante", CFDIVersion)
                 'Cliente
-                localReportPie.SetParameterValue("secnombrecliente", CFDIReceptorRFC)
-                localReportPie.SetParameterValue("secrfc", Receptor)
+                localReportPie.SetParameterValue("secnombrecliente", Receptor)
+                localReportPie.SetParameterValue("secrfc", CFDIReceptorRFC)
 
                 localReportPie.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 localReportPie.SetParameterValue("secciudad", CType(comprobantesDAT.Direccion, Direccion).Ciudad.Nombre)
@@ -979,7 +979,7 @@ Partial Public Class generacionfactura
 
                 'Creando el codigo QR
                 '-------------------------------------------------------
-                Dim mystring As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + uid + "&re=" + comprobantesDAT.RFC + "&rr=" + CFDIReceptorRFC + Str(Val(CFDITotal)) + Right(CFDISello, 8)
+                Dim mystring As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + uid + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString() + "&rr=" + CFDIReceptorRFC + "&tt=" + Trim(Str(Val(CFDITotal))) + "&fe=" + Right(CFDISello, 8)
 
                 ' Error correction level H. The PNG uses 5-pixel modules with a two-module quiet
                 ' zone and is written to QRPath, which is concatenated directly and needs a
