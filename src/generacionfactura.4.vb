@@ -1043,8 +1043,8 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("titversion", ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 rpt.SetParameterValue("titfecha", fecha)
                 rpt.SetParameterValue("titcodcomprobante", tipodecomprobante)
-                rpt.SetParameterValue("secnombrecliente", rfcc)
-                rpt.SetParameterValue("secrfc", nombrec)
+                rpt.SetParameterValue("secnombrecliente", nombrec)
+                rpt.SetParameterValue("secrfc", rfcc)
                 rpt.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion) 'de la sumin o del cli
                 rpt.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)

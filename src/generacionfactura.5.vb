@@ -285,12 +285,11 @@ Partial Public Class generacionfactura
                 nodos = DocXML.GetElementsByTagName("cfdi:Receptor")
                 If nodos.Count > 0 Then
                     For Each nodoXML In nodos
-                        ' nombre2 receives the receptor's Rfc attribute and rfc2 its Nombre. The
-                        ' QR code and the vault link below use nombre2, so they carry the Rfc
-                        ' value. UsoCFDI read from the Comprobante node above is replaced by the
-                        ' receptor's value.
-                        nombre2 = VarXml(nodoXML, "Rfc")
-                        rfc2 = VarXml(nodoXML, "Nombre")
+                        ' nombre2 receives the receptor's Nombre attribute and rfc2 its Rfc. The
+                        ' QR code and the vault link below use rfc2. UsoCFDI read from the
+                        ' Comprobante node above is replaced by the receptor's value.
+                        nombre2 = VarXml(nodoXML, "Nombre")
+                        rfc2 = VarXml(nodoXML, "Rfc")
                         UsoCFDI = VarXml(nodoXML, "UsoCFDI")
                     Next
                 End If
@@ -545,7 +544,7 @@ Partial Public Class generacionfactura
                 dir = "https://nyx.example/Vault/"
 
                 ttipo = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
-                cadenaacod = nombre2 & ":" & serie
+                cadenaacod = rfc2 & ":" & serie
 
                 Dim cadenabytes As Byte() = Encoding.UTF8.GetBytes(cadenaacod)
                 Dim codificada As String = Convert.ToBase64String(cadenabytes)
@@ -556,8 +555,8 @@ Partial Public Class generacionfactura
 
                 Dim qr = New QrEncoder(ErrorCorrectionLevel.H)
                 ' Str reserves a leading space for the sign, so a positive total appears with a
-                ' space after nombre2. Only the last 8 characters of Sello are appended.
-                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "&" & "id=" & UUID & "&re=" & comprobantesDAT.RFC & "&rr=" & nombre2 & Str(Val(TOTAL)) & Microsoft.VisualBasic.Right(Sello, 8))
+                ' space after rfc2. Only the last 8 characters of Sello are appended.
+                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "&" & "id=" & UUID & "&re=" & comprobantesDAT.RFC & "&rr=" & rfc2 & Str(Val(TOTAL)) & Microsoft.VisualBasic.Right(Sello, 8))
 
                 Dim picturepath As String
                 Dim dirqr As String

@@ -68,6 +68,7 @@ Public Class TrasladosPruebas
         Dim texto = Pdf(c)
         Assert.Contains("facturacfdi40.rpt", texto)
         Assert.Contains("DataTable1: 3 rows", texto)
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", texto)
     End Sub
 
     <Fact>
@@ -83,6 +84,7 @@ Public Class TrasladosPruebas
         Assert.Equal(CDec(impuestos.@TotalImpuestosTrasladados), CDec(impuestos.Descendants(Cfdi + "Traslado").Single().@Importe))
         Assert.Equal("repcfdi" & Rfc & "TB1.pdf", c.NombrePDF)
         Assert.Contains("DataTable1: 3 rows", Pdf(c))
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", Pdf(c))
     End Sub
 
     <Fact>
@@ -99,6 +101,7 @@ Public Class TrasladosPruebas
         Dim texto = Pdf(c)
         Assert.Contains("Subreport 0 Table DataTable2: 4 rows", texto)
         Assert.Contains("Subreport 0 Table DataTable3: 3 rows", texto)
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", texto)
     End Sub
 
     <Fact>
