@@ -554,9 +554,9 @@ Partial Public Class generacionfactura
                 doctoReporte.SetParameterValue("leyenda3", url)
 
                 Dim qr = New QrEncoder(ErrorCorrectionLevel.H)
-                ' Str reserves a leading space for the sign, so a positive total appears with a
-                ' space after rfc2. Only the last 8 characters of Sello are appended.
-                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "&" & "id=" & UUID & "&re=" & comprobantesDAT.RFC & "&rr=" & rfc2 & Str(Val(TOTAL)) & Microsoft.VisualBasic.Right(Sello, 8))
+                ' Str reserves a leading space for the sign, which Trim removes. Only the last 8
+                ' characters of Sello are appended.
+                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?" & "id=" & UUID & "&re=" & ResourceHelper.GetAppSetting("Facturacion.RFC").ToString & "&rr=" & rfc2 & "&tt=" & Trim(Str(Val(TOTAL))) & "&fe=" & Trim(Microsoft.VisualBasic.Right(Sello, 8)))
 
                 Dim picturepath As String
                 Dim dirqr As String

@@ -552,8 +552,8 @@ Partial Public Class generacionfactura
 
                 ' The verification text uses the stamp UUID, both RFCs, the total and the last 8
                 ' characters of the issuer's sello. Str puts a leading space before non-negative
-                ' numbers, so a total of 0 contributes " 0".
-                Dim qrtext As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + vUUID + "&re=" + comprobantesDAT.RFC + "&rr=" + vRfcReceptor + Str(Val(vcTotal)) + Right(vcSello, 8) 'recupera los ultimos 8 caracteres del sello
+                ' numbers, which Trim removes, so a total of 0 contributes "0".
+                Dim qrtext As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + vUUID + "&re=" + Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + vRfcReceptor + "&tt=" + Trim(Str(Val(vcTotal))) + "&fe=" + Trim(Right(vcSello, 8)) 'recupera los ultimos 8 caracteres del sello
                 codigoQR = codificadorQR.Encode(qrtext)
 
                 Dim rutaQR As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.QRPath").ToString

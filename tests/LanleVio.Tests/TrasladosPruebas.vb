@@ -69,6 +69,7 @@ Public Class TrasladosPruebas
         Assert.Contains("facturacfdi40.rpt", texto)
         Assert.Contains("DataTable1: 3 rows", texto)
         Assert.Contains("secnombrecliente: Carlos Cortes Soto", texto)
+        Assert.Equal(Verificacion(c.Timbre.UUID, xml, "0"), Entorno.TextoQr(Path.Combine("qr", "cfdi" & Rfc & "TA1.png")))
     End Sub
 
     <Fact>
@@ -85,6 +86,7 @@ Public Class TrasladosPruebas
         Assert.Equal("repcfdi" & Rfc & "TB1.pdf", c.NombrePDF)
         Assert.Contains("DataTable1: 3 rows", Pdf(c))
         Assert.Contains("secnombrecliente: Carlos Cortes Soto", Pdf(c))
+        Assert.Equal(Verificacion("", xml, "1044"), Entorno.TextoQr(Path.Combine("qr", "cfdi" & Rfc & "TB1.png")))
     End Sub
 
     <Fact>
@@ -162,6 +164,12 @@ Public Class TrasladosPruebas
         Assert.Equal(original, Cadena(Pdf(segundo)))
         Assert.DoesNotContain(primero.Timbre.UUID, original)
     End Sub
+
+    ''' <summary>The SAT verification text a job's QR should carry for a document read back as xml.</summary>
+    Private Shared Function Verificacion(uuid As String, xml As XDocument, total As String) As String
+        Return "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid & "&re=" & xml.Root.Element(Cfdi + "Emisor").@Rfc &
+            "&rr=" & Rfc & "&tt=" & total & "&fe=" & Right(xml.Root.@Sello, 8)
+    End Function
 
     ''' <summary>The piecadenaorigina line of a printed PDF.</summary>
     Private Shared Function Cadena(texto As String) As String
