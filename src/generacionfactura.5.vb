@@ -91,7 +91,7 @@ Partial Public Class generacionfactura
                                     .ImporteSpecified = True,
                                     .Importe = FormatCurrency((row.costo * row.Cantidad) + (row.costo * row.Cantidad) * 0.16 - (row.costo * row.Cantidad), 6),
                                     .TasaOCuotaSpecified = True,
-                                    .TasaOCuota = FormatCurrency(16, 6),
+                                    .TasaOCuota = FormatCurrency(0.16, 6),
                                     .Impuesto = c_Impuesto.Item002
                                 }
                             }
@@ -109,7 +109,7 @@ Partial Public Class generacionfactura
                             New ComprobanteImpuestosTraslado With {
                                 .Impuesto = c_Impuesto.Item002,
                                 .TasaOCuotaSpecified = True, .ImporteSpecified = True,
-                                .TasaOCuota = FormatCurrency(16, 6),
+                                .TasaOCuota = FormatCurrency(0.16, 6),
                                 .Importe = FormatCurrency(Total_Impuesto, 2),
                                 .TipoFactor = c_TipoFactor.Tasa
                             }

@@ -83,6 +83,7 @@ Public Class TrasladosPruebas
         Assert.Empty(xml.Descendants(Tfd + "TimbreFiscalDigital"))
         Dim impuestos = xml.Root.Element(Cfdi + "Impuestos")
         Assert.Equal(CDec(impuestos.@TotalImpuestosTrasladados), CDec(impuestos.Descendants(Cfdi + "Traslado").Single().@Importe))
+        Assert.All(xml.Descendants(Cfdi + "Traslado"), Sub(t) Assert.Equal(0.16D, CDec(t.@TasaOCuota)))
         Assert.Equal("repcfdi" & Rfc & "TB1.pdf", c.NombrePDF)
         Assert.Contains("DataTable1: 3 rows", Pdf(c))
         Assert.Contains("secnombrecliente: Carlos Cortes Soto", Pdf(c))
