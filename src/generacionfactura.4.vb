@@ -169,10 +169,9 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(countfact).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
                                 ' PadLeft pads to six characters with zeros but never truncates:
                                 ' "4521" becomes "OR004521", while "1234567" becomes "OR1234567".
-                                ' This ID is read from the order's delivery at the group's index,
-                                ' while the address fields below come from the group's first
-                                ' delivery.
-                                .Ubicaciones(countfact).IDUbicacion = "OR" + Forden.Entregas(contfac).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
+                                ' This ID, like the address fields below, comes from the group's
+                                ' first delivery.
+                                .Ubicaciones(countfact).IDUbicacion = "OR" + entregas(conttras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(countfact).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(countfact).NombreRemitenteDestinatario = "Comercial Ficticia SA"
                                 .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -329,10 +328,9 @@ Partial Public Class generacionfactura
                             For Each entregas In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.Direccion.Id})
                                 .Ubicaciones(contfac) = New CartaPorteUbicacion()
                                 .Ubicaciones(contfac).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
-                                ' As in the other branch, this ID is read from the order's
-                                ' delivery at the group's index, while the fields below come from
+                                ' As in the other branch, this ID and the fields below come from
                                 ' the group's first delivery.
-                                .Ubicaciones(contfac).IDUbicacion = "OR" + Forden.Entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
+                                .Ubicaciones(contfac).IDUbicacion = "OR" + entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(contfac).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(contfac).NombreRemitenteDestinatario = "COMFIC"
                                 .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))

@@ -202,7 +202,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
-                            Dim ubicacionSatPreDestB = kvp(indDE).SucursalOrigen.Direccion.UbicacionSat
+                            Dim ubicacionSatPreDestB = kvp(indDE).SucursalDestino.Direccion.UbicacionSat
                             Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestB.PadLeft(6, "0")
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).SucursalDestino.Nombre
@@ -230,7 +230,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb + 1) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb + 1).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
 
-                            Cpta.Ubicaciones(indUb + 1).IDUbicacion = "OR" & Forden.Entregas(indDE).SucursalOrigen.Direccion.
+                            Cpta.Ubicaciones(indUb + 1).IDUbicacion = "OR" & kvp(indDE).SucursalOrigen.Direccion.
                             UbicacionSat.PadLeft(6, "0")
 
 
@@ -239,8 +239,8 @@ Partial Public Class generacionfactura
                                 "Empresa Emisora S.A. de C.V."
                             Cpta.Ubicaciones(indUb + 1).FechaHoraSalidaLlegada =
                                 Convert.ToDateTime(ddateLlegada).ToString("yyyy-MM-ddTHH:mm:ss")
-                            Cpta.Ubicaciones(indUb + 1).DistanciaRecorridaSpecified = True
-                            Cpta.Ubicaciones(indUb + 1).DistanciaRecorrida = kvp(indOR).KmCalculado
+                            Cpta.Ubicaciones(indUb).DistanciaRecorridaSpecified = True
+                            Cpta.Ubicaciones(indUb).DistanciaRecorrida = kvp(indOR).KmCalculado
                             ' TotalDistRec is the sum of each group's first-delivery
                             ' KmCalculado, e.g. 12.5 km and 30 km give 42.5.
                             DistanciaTotalTraslado = DistanciaTotalTraslado + CDbl(kvp(indOR).KmCalculado)
@@ -360,7 +360,7 @@ Partial Public Class generacionfactura
                             ' destination right after it.
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
 
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "OR" & Forden.Entregas(indOR).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "OR" & kvp(indOR).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
 
 
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "AAA010101AAA"

@@ -150,6 +150,24 @@ Public Class TrasladosPruebas
     End Sub
 
     <Theory>
+    <InlineData("2", False)>
+    <InlineData("3", False)>
+    <InlineData("2", True)>
+    <InlineData("3", True)>
+    Public Sub CadaUbicacionLlevaElIdDeSuGrupoYElDestinoSuDistancia(idtipo As String, domicilio As Boolean)
+        Dim c = Comprobante("TH" & idtipo & If(domicilio, "D", "S"), 1)
+        Dim o = Orden(Entrega(1, 2, 10D, "REFRIGERADOR", domicilio), Entrega(1, 2, 10D, "ESTUFA", domicilio), Entrega(3, 4, 20D, "LAVADORA", domicilio))
+        Emitir(c, idtipo, o)
+        Dim carta = Leer("xml", c).Descendants(Cp + "CartaPorte").Single()
+        Dim origenes = carta.Descendants(Cp + "Ubicacion").Where(Function(u) u.@TipoUbicacion = "Origen")
+        Dim destinos = carta.Descendants(Cp + "Ubicacion").Where(Function(u) u.@TipoUbicacion = "Destino")
+        Assert.Equal({"OR000001", "OR000003"}, origenes.Select(Function(u) u.@IDUbicacion))
+        Assert.Equal({"DE000002", "DE000004"}, destinos.Select(Function(u) u.@IDUbicacion))
+        Assert.Equal({10D, 20D}, destinos.Select(Function(u) CDec(u.@DistanciaRecorrida)))
+        Assert.All(origenes, Sub(u) Assert.Null(u.@DistanciaRecorrida))
+    End Sub
+
+    <Theory>
     <InlineData("2")>
     <InlineData("3")>
     Public Sub UnTimbradoExistenteSeReusaSinTimbrarOtraVez(idtipo As String)
