@@ -246,7 +246,7 @@ Partial Public Class generacionfactura
                             ' The other branch uses exactly the DISPONIBLE ones.
                             .Mercancias.NumTotalMercancias = Forden.Entregas.Where(Function(x) x.Tipo <> Nyx.Entities.TipoEntrega.DISPONIBLE).Count
                             .Mercancias.UnidadPeso = "KGM"
-                            Dim pesoenkg = 0
+                            Dim pesoenkg As Double = 0.0
                             .Mercancias.Mercancia = New CartaPorteMercanciasMercancia(Forden.Entregas.Count - 1) {}
                             Dim cont2 = 0
                             For Each detorden As Nyx.Entities.EntregaOrigen In Forden.Entregas.Where(Function(x) x.Tipo <> Nyx.Entities.TipoEntrega.DISPONIBLE)

@@ -270,7 +270,7 @@ Partial Public Class generacionfactura
                         Cpta.Mercancias.NumTotalMercancias = Forden.Entregas.Where(Function(x) x.Tipo <> TipoEntrega.Domicilio).Count
                         ' KGM is the unit for every PesoEnKg and for PesoBrutoTotal.
                         Cpta.Mercancias.UnidadPeso = "KGM"
-                        Dim acumuladopeso = 0
+                        Dim acumuladopeso = 0.0
                         Cpta.Mercancias.Mercancia = New CartaPorteMercanciasMercancia(Forden.Entregas.Count - 1) {}
                         Dim indME As Integer = 0
 

@@ -157,6 +157,7 @@ Public Class TrasladosPruebas
     Public Sub CadaUbicacionLlevaElIdDeSuGrupoYElDestinoSuDistancia(idtipo As String, domicilio As Boolean)
         Dim c = Comprobante("TH" & idtipo & If(domicilio, "D", "S"), 1)
         Dim o = Orden(Entrega(1, 2, 10D, "REFRIGERADOR", domicilio), Entrega(1, 2, 10D, "ESTUFA", domicilio), Entrega(3, 4, 20D, "LAVADORA", domicilio))
+        o.Entregas.ForEach(Sub(e) e.Pesoenkg = 2.5D)
         Emitir(c, idtipo, o)
         Dim carta = Leer("xml", c).Descendants(Cp + "CartaPorte").Single()
         Dim origenes = carta.Descendants(Cp + "Ubicacion").Where(Function(u) u.@TipoUbicacion = "Origen")
@@ -165,6 +166,7 @@ Public Class TrasladosPruebas
         Assert.Equal({"DE000002", "DE000004"}, destinos.Select(Function(u) u.@IDUbicacion))
         Assert.Equal({10D, 20D}, destinos.Select(Function(u) CDec(u.@DistanciaRecorrida)))
         Assert.All(origenes, Sub(u) Assert.Null(u.@DistanciaRecorrida))
+        Assert.Equal(7.5D, CDec(carta.Descendants(Cp + "Mercancias").Single().@PesoBrutoTotal))
     End Sub
 
     <Theory>
