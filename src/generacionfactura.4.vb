@@ -26,7 +26,7 @@ Partial Public Class generacionfactura
                 ' cfdiXT15.png. If this file exists in APL.XMLPath, the voucher is treated as
                 ' already stamped and is never sent to the stamping service again.
                 Dim rutacomp = Path.Combine(origrutaxml, "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".xml")
-                Dim origrutaxmlA As String
+                Dim origrutaxmlA As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 Dim cadenaOriginal As String
                 ' Reaching this branch means the stamped XML is already on disk. Nothing is built,
                 ' sealed or sent again; only the report, QR image and PDF below are regenerated

@@ -114,6 +114,8 @@ Public Class TrasladosPruebas
         Assert.Null(c.Timbre)
         Assert.Equal("cfdi" & Rfc & "TG1.xml", c.NombreXML)
         Assert.True(File.Exists(Path.Combine("pdf", c.NombrePDF)))
+        ' Once stamped, a second call without emitting prints again from the files on disk.
+        Assert.Null(generacionfactura.clscfd.CrearXmlFACTURATRASLADOconcomplemento(Comprobante("TG", 1), False, False, OrdenSucursales()).Timbre)
     End Sub
 
     <Fact>
