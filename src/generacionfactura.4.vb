@@ -1122,7 +1122,7 @@ Partial Public Class generacionfactura
                 Dim hash1 As Byte()
                 hash1 = System.Text.Encoding.UTF8.GetBytes(hash)
                 Dim rfc1 As String = Convert.ToBase64String(hash1)
-                Dim ruta1 = origrutaxml10 + "/" + rfc1
+                Dim ruta1 = key + rfc1
                 rpt.SetParameterValue("leyenda3", ruta1)
 
                 ' Level H is the highest QR error-correction level and tolerates about 30 %

@@ -549,7 +549,7 @@ Partial Public Class generacionfactura
                 Dim cadenabytes As Byte() = Encoding.UTF8.GetBytes(cadenaacod)
                 Dim codificada As String = Convert.ToBase64String(cadenabytes)
                 Dim url As String
-                url = dir & "/" & codificada
+                url = ttipo & codificada
 
                 doctoReporte.SetParameterValue("leyenda3", url)
 

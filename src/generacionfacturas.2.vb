@@ -1175,7 +1175,7 @@ Partial Public Class generacionfactura
 
                 Dim accessdata As String = System.Convert.ToBase64String(byAppdata)
 
-                Dim fullurl As String = urlpath & "/" & accessdata
+                Dim fullurl As String = urldir & accessdata
 
                 rprfac.SetParameterValue("leyenda3", fullurl)
 

@@ -544,7 +544,7 @@ Partial Public Class generacionfactura
                 Dim dataFromBase64 As String = vRfcReceptor + ":" + vcSerie
                 Dim dataAsBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(dataFromBase64)
                 Dim base64 As String = Convert.ToBase64String(dataAsBytes)
-                Dim linkFromBase64 As String = UrlVault + "/" + base64
+                Dim linkFromBase64 As String = PDFKey + base64
 
                 reporteFactura.SetParameterValue("leyenda3", linkFromBase64)
                 Dim codificadorQR As QrEncoder = New QrEncoder(ErrorCorrectionLevel.H)
