@@ -26,7 +26,7 @@ Partial Public Class generacionfactura
                 ' cfdiXT15.png. If this file exists in APL.XMLPath, the voucher is treated as
                 ' already stamped and is never sent to the stamping service again.
                 Dim rutacomp = Path.Combine(origrutaxml, "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".xml")
-                Dim origrutaxmlA As String
+                Dim origrutaxmlA As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 Dim cadenaOriginal As String
                 ' Reaching this branch means the stamped XML is already on disk. Nothing is built,
                 ' sealed or sent again; only the report, QR image and PDF below are regenerated
@@ -169,10 +169,9 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(countfact).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
                                 ' PadLeft pads to six characters with zeros but never truncates:
                                 ' "4521" becomes "OR004521", while "1234567" becomes "OR1234567".
-                                ' This ID is read from the order's delivery at the group's index,
-                                ' while the address fields below come from the group's first
-                                ' delivery.
-                                .Ubicaciones(countfact).IDUbicacion = "OR" + Forden.Entregas(contfac).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
+                                ' This ID, like the address fields below, comes from the group's
+                                ' first delivery.
+                                .Ubicaciones(countfact).IDUbicacion = "OR" + entregas(conttras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(countfact).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(countfact).NombreRemitenteDestinatario = "Comercial Ficticia SA"
                                 .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -247,7 +246,7 @@ Partial Public Class generacionfactura
                             ' The other branch uses exactly the DISPONIBLE ones.
                             .Mercancias.NumTotalMercancias = Forden.Entregas.Where(Function(x) x.Tipo <> Nyx.Entities.TipoEntrega.DISPONIBLE).Count
                             .Mercancias.UnidadPeso = "KGM"
-                            Dim pesoenkg = 0
+                            Dim pesoenkg As Double = 0.0
                             .Mercancias.Mercancia = New CartaPorteMercanciasMercancia(Forden.Entregas.Count - 1) {}
                             Dim cont2 = 0
                             For Each detorden As Nyx.Entities.EntregaOrigen In Forden.Entregas.Where(Function(x) x.Tipo <> Nyx.Entities.TipoEntrega.DISPONIBLE)
@@ -329,10 +328,9 @@ Partial Public Class generacionfactura
                             For Each entregas In Forden.Entregas.GroupBy(Function(k) New With {Key .idso = k.SucursalOrigen.Id, Key .idsf = k.Direccion.Id})
                                 .Ubicaciones(contfac) = New CartaPorteUbicacion()
                                 .Ubicaciones(contfac).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
-                                ' As in the other branch, this ID is read from the order's
-                                ' delivery at the group's index, while the fields below come from
+                                ' As in the other branch, this ID and the fields below come from
                                 ' the group's first delivery.
-                                .Ubicaciones(contfac).IDUbicacion = "OR" + Forden.Entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
+                                .Ubicaciones(contfac).IDUbicacion = "OR" + entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(contfac).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(contfac).NombreRemitenteDestinatario = "COMFIC"
                                 .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -1043,8 +1041,8 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("titversion", ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 rpt.SetParameterValue("titfecha", fecha)
                 rpt.SetParameterValue("titcodcomprobante", tipodecomprobante)
-                rpt.SetParameterValue("secnombrecliente", rfcc)
-                rpt.SetParameterValue("secrfc", nombrec)
+                rpt.SetParameterValue("secnombrecliente", nombrec)
+                rpt.SetParameterValue("secrfc", rfcc)
                 rpt.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion) 'de la sumin o del cli
                 rpt.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
                 rpt.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
@@ -1124,7 +1122,7 @@ Partial Public Class generacionfactura
                 Dim hash1 As Byte()
                 hash1 = System.Text.Encoding.UTF8.GetBytes(hash)
                 Dim rfc1 As String = Convert.ToBase64String(hash1)
-                Dim ruta1 = origrutaxml10 + "/" + rfc1
+                Dim ruta1 = key + rfc1
                 rpt.SetParameterValue("leyenda3", ruta1)
 
                 ' Level H is the highest QR error-correction level and tolerates about 30 %

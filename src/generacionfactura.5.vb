@@ -91,7 +91,7 @@ Partial Public Class generacionfactura
                                     .ImporteSpecified = True,
                                     .Importe = FormatCurrency((row.costo * row.Cantidad) + (row.costo * row.Cantidad) * 0.16 - (row.costo * row.Cantidad), 6),
                                     .TasaOCuotaSpecified = True,
-                                    .TasaOCuota = FormatCurrency(16, 6),
+                                    .TasaOCuota = FormatCurrency(0.16, 6),
                                     .Impuesto = c_Impuesto.Item002
                                 }
                             }
@@ -109,7 +109,7 @@ Partial Public Class generacionfactura
                             New ComprobanteImpuestosTraslado With {
                                 .Impuesto = c_Impuesto.Item002,
                                 .TasaOCuotaSpecified = True, .ImporteSpecified = True,
-                                .TasaOCuota = FormatCurrency(16, 6),
+                                .TasaOCuota = FormatCurrency(0.16, 6),
                                 .Importe = FormatCurrency(Total_Impuesto, 2),
                                 .TipoFactor = c_TipoFactor.Tasa
                             }
@@ -285,12 +285,11 @@ Partial Public Class generacionfactura
                 nodos = DocXML.GetElementsByTagName("cfdi:Receptor")
                 If nodos.Count > 0 Then
                     For Each nodoXML In nodos
-                        ' nombre2 receives the receptor's Rfc attribute and rfc2 its Nombre. The
-                        ' QR code and the vault link below use nombre2, so they carry the Rfc
-                        ' value. UsoCFDI read from the Comprobante node above is replaced by the
-                        ' receptor's value.
-                        nombre2 = VarXml(nodoXML, "Rfc")
-                        rfc2 = VarXml(nodoXML, "Nombre")
+                        ' nombre2 receives the receptor's Nombre attribute and rfc2 its Rfc. The
+                        ' QR code and the vault link below use rfc2. UsoCFDI read from the
+                        ' Comprobante node above is replaced by the receptor's value.
+                        nombre2 = VarXml(nodoXML, "Nombre")
+                        rfc2 = VarXml(nodoXML, "Rfc")
                         UsoCFDI = VarXml(nodoXML, "UsoCFDI")
                     Next
                 End If
@@ -545,19 +544,19 @@ Partial Public Class generacionfactura
                 dir = "https://nyx.example/Vault/"
 
                 ttipo = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
-                cadenaacod = nombre2 & ":" & serie
+                cadenaacod = rfc2 & ":" & serie
 
                 Dim cadenabytes As Byte() = Encoding.UTF8.GetBytes(cadenaacod)
                 Dim codificada As String = Convert.ToBase64String(cadenabytes)
                 Dim url As String
-                url = dir & "/" & codificada
+                url = ttipo & codificada
 
                 doctoReporte.SetParameterValue("leyenda3", url)
 
                 Dim qr = New QrEncoder(ErrorCorrectionLevel.H)
-                ' Str reserves a leading space for the sign, so a positive total appears with a
-                ' space after nombre2. Only the last 8 characters of Sello are appended.
-                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "&" & "id=" & UUID & "&re=" & comprobantesDAT.RFC & "&rr=" & nombre2 & Str(Val(TOTAL)) & Microsoft.VisualBasic.Right(Sello, 8))
+                ' Str reserves a leading space for the sign, which Trim removes. Only the last 8
+                ' characters of Sello are appended.
+                Dim code = qr.Encode("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx" & "?" & "id=" & UUID & "&re=" & ResourceHelper.GetAppSetting("Facturacion.RFC").ToString & "&rr=" & rfc2 & "&tt=" & Trim(Str(Val(TOTAL))) & "&fe=" & Trim(Microsoft.VisualBasic.Right(Sello, 8)))
 
                 Dim picturepath As String
                 Dim dirqr As String

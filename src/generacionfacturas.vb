@@ -488,8 +488,8 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 reporteFactura.SetParameterValue("titfecha", vcFecha)
                 reporteFactura.SetParameterValue("titcodcomprobante", vcTipoDeComprobante)
-                reporteFactura.SetParameterValue("secnombrecliente", vRfcReceptor)
-                reporteFactura.SetParameterValue("secrfc", vNombreReceptor)
+                reporteFactura.SetParameterValue("secnombrecliente", vNombreReceptor)
+                reporteFactura.SetParameterValue("secrfc", vRfcReceptor)
                 reporteFactura.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
                 reporteFactura.SetParameterValue("secciudad", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Ciudad.Nombre)
                 reporteFactura.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
@@ -544,7 +544,7 @@ Partial Public Class generacionfactura
                 Dim dataFromBase64 As String = vRfcReceptor + ":" + vcSerie
                 Dim dataAsBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(dataFromBase64)
                 Dim base64 As String = Convert.ToBase64String(dataAsBytes)
-                Dim linkFromBase64 As String = UrlVault + "/" + base64
+                Dim linkFromBase64 As String = PDFKey + base64
 
                 reporteFactura.SetParameterValue("leyenda3", linkFromBase64)
                 Dim codificadorQR As QrEncoder = New QrEncoder(ErrorCorrectionLevel.H)
@@ -552,8 +552,8 @@ Partial Public Class generacionfactura
 
                 ' The verification text uses the stamp UUID, both RFCs, the total and the last 8
                 ' characters of the issuer's sello. Str puts a leading space before non-negative
-                ' numbers, so a total of 0 contributes " 0".
-                Dim qrtext As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx&id=" + vUUID + "&re=" + comprobantesDAT.RFC + "&rr=" + vRfcReceptor + Str(Val(vcTotal)) + Right(vcSello, 8) 'recupera los ultimos 8 caracteres del sello
+                ' numbers, which Trim removes, so a total of 0 contributes "0".
+                Dim qrtext As String = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" + vUUID + "&re=" + Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + vRfcReceptor + "&tt=" + Trim(Str(Val(vcTotal))) + "&fe=" + Trim(Right(vcSello, 8)) 'recupera los ultimos 8 caracteres del sello
                 codigoQR = codificadorQR.Encode(qrtext)
 
                 Dim rutaQR As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.QRPath").ToString

@@ -68,6 +68,8 @@ Public Class TrasladosPruebas
         Dim texto = Pdf(c)
         Assert.Contains("facturacfdi40.rpt", texto)
         Assert.Contains("DataTable1: 3 rows", texto)
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", texto)
+        Assert.Equal(Verificacion(c.Timbre.UUID, xml, "0"), Entorno.TextoQr(Path.Combine("qr", "cfdi" & Rfc & "TA1.png")))
     End Sub
 
     <Fact>
@@ -81,8 +83,11 @@ Public Class TrasladosPruebas
         Assert.Empty(xml.Descendants(Tfd + "TimbreFiscalDigital"))
         Dim impuestos = xml.Root.Element(Cfdi + "Impuestos")
         Assert.Equal(CDec(impuestos.@TotalImpuestosTrasladados), CDec(impuestos.Descendants(Cfdi + "Traslado").Single().@Importe))
+        Assert.All(xml.Descendants(Cfdi + "Traslado"), Sub(t) Assert.Equal(0.16D, CDec(t.@TasaOCuota)))
         Assert.Equal("repcfdi" & Rfc & "TB1.pdf", c.NombrePDF)
         Assert.Contains("DataTable1: 3 rows", Pdf(c))
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", Pdf(c))
+        Assert.Equal(Verificacion("", xml, "1044"), Entorno.TextoQr(Path.Combine("qr", "cfdi" & Rfc & "TB1.png")))
     End Sub
 
     <Fact>
@@ -99,6 +104,7 @@ Public Class TrasladosPruebas
         Dim texto = Pdf(c)
         Assert.Contains("Subreport 0 Table DataTable2: 4 rows", texto)
         Assert.Contains("Subreport 0 Table DataTable3: 3 rows", texto)
+        Assert.Contains("secnombrecliente: Carlos Cortes Soto", texto)
     End Sub
 
     <Fact>
@@ -108,6 +114,8 @@ Public Class TrasladosPruebas
         Assert.Null(c.Timbre)
         Assert.Equal("cfdi" & Rfc & "TG1.xml", c.NombreXML)
         Assert.True(File.Exists(Path.Combine("pdf", c.NombrePDF)))
+        ' Once stamped, a second call without emitting prints again from the files on disk.
+        Assert.Null(generacionfactura.clscfd.CrearXmlFACTURATRASLADOconcomplemento(Comprobante("TG", 1), False, False, OrdenSucursales()).Timbre)
     End Sub
 
     <Fact>
@@ -144,6 +152,26 @@ Public Class TrasladosPruebas
     End Sub
 
     <Theory>
+    <InlineData("2", False)>
+    <InlineData("3", False)>
+    <InlineData("2", True)>
+    <InlineData("3", True)>
+    Public Sub CadaUbicacionLlevaElIdDeSuGrupoYElDestinoSuDistancia(idtipo As String, domicilio As Boolean)
+        Dim c = Comprobante("TH" & idtipo & If(domicilio, "D", "S"), 1)
+        Dim o = Orden(Entrega(1, 2, 10D, "REFRIGERADOR", domicilio), Entrega(1, 2, 10D, "ESTUFA", domicilio), Entrega(3, 4, 20D, "LAVADORA", domicilio))
+        o.Entregas.ForEach(Sub(e) e.Pesoenkg = 2.5D)
+        Emitir(c, idtipo, o)
+        Dim carta = Leer("xml", c).Descendants(Cp + "CartaPorte").Single()
+        Dim origenes = carta.Descendants(Cp + "Ubicacion").Where(Function(u) u.@TipoUbicacion = "Origen")
+        Dim destinos = carta.Descendants(Cp + "Ubicacion").Where(Function(u) u.@TipoUbicacion = "Destino")
+        Assert.Equal({"OR000001", "OR000003"}, origenes.Select(Function(u) u.@IDUbicacion))
+        Assert.Equal({"DE000002", "DE000004"}, destinos.Select(Function(u) u.@IDUbicacion))
+        Assert.Equal({10D, 20D}, destinos.Select(Function(u) CDec(u.@DistanciaRecorrida)))
+        Assert.All(origenes, Sub(u) Assert.Null(u.@DistanciaRecorrida))
+        Assert.Equal(7.5D, CDec(carta.Descendants(Cp + "Mercancias").Single().@PesoBrutoTotal))
+    End Sub
+
+    <Theory>
     <InlineData("2")>
     <InlineData("3")>
     Public Sub UnTimbradoExistenteSeReusaSinTimbrarOtraVez(idtipo As String)
@@ -159,6 +187,12 @@ Public Class TrasladosPruebas
         Assert.Equal(original, Cadena(Pdf(segundo)))
         Assert.DoesNotContain(primero.Timbre.UUID, original)
     End Sub
+
+    ''' <summary>The SAT verification text a job's QR should carry for a document read back as xml.</summary>
+    Private Shared Function Verificacion(uuid As String, xml As XDocument, total As String) As String
+        Return "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid & "&re=" & xml.Root.Element(Cfdi + "Emisor").@Rfc &
+            "&rr=" & Rfc & "&tt=" & total & "&fe=" & Right(xml.Root.@Sello, 8)
+    End Function
 
     ''' <summary>The piecadenaorigina line of a printed PDF.</summary>
     Private Shared Function Cadena(texto As String) As String
