@@ -750,7 +750,7 @@ Partial Public Class generacionfactura
                 ' The key is the base64 of the UTF-8 string "RFC:serie"; "AB:C" becomes
                 ' "QUI6Qw==".
                 Dim StrBase64Rfc As String = System.Convert.ToBase64String(StrBytesRfc)
-                Dim StrUrlFormByKey As String = StrUrl + "/" + StrBase64Rfc
+                Dim StrUrlFormByKey As String = CFDPdfFormByKey + StrBase64Rfc
                 reportfacturaE.SetParameterValue("leyenda3", StrUrlFormByKey)
 
 

@@ -626,7 +626,7 @@ Partial Public Class generacionfactura
                 Dim crear As String = Rec_Rfc + ":" + Serie
                 Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(crear)
                 Dim encoded As String = Convert.ToBase64String(bytes)
-                Dim Finaldestino = nyxSucursal + "/" + encoded
+                Dim Finaldestino = formpdf + encoded
                 rpt.SetParameterValue("leyenda3", Finaldestino) ' folio de la venta formato url para descargar pdf ya codeificado 
                 Dim qrEncoder = New Gma.QrCodeNet.Encoding.QrEncoder(Gma.QrCodeNet.Encoding.ErrorCorrectionLevel.H)
                 ' The verification URL uses the UUID, both RFCs, the total and the last 8
