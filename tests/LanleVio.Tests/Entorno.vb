@@ -69,7 +69,10 @@ Public Class Entorno
     ''' <summary>The text that a QR image written by a job encodes.</summary>
     Public Shared Function TextoQr(ruta As String) As String
         Using imagen As New Drawing.Bitmap(ruta)
-            Return New ZXing.BarcodeReader().Decode(imagen).Text
+            ' The image is the code alone with a two-module margin: read it as a pure barcode.
+            Dim lector As New ZXing.BarcodeReader()
+            lector.Options.PureBarcode = True
+            Return lector.Decode(imagen).Text
         End Using
     End Function
 End Class
