@@ -66,6 +66,11 @@ Public Class Entorno
         End Using
     End Function
 
+    ''' <summary>The SAT verification text a stamped document's QR carries; fe is the seal's last 8 characters.</summary>
+    Public Shared Function Verificacion(uuid As String, emisor As String, receptor As String, total As String, sello As String) As String
+        Return $"https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id={uuid}&re={emisor}&rr={receptor}&tt={total}&fe={Right(sello, 8)}"
+    End Function
+
     ''' <summary>The text that a QR image written by a job encodes.</summary>
     Public Shared Function TextoQr(ruta As String) As String
         Using imagen As New Drawing.Bitmap(ruta)

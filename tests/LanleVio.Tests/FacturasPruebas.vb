@@ -79,7 +79,7 @@ Public Class FacturasPruebas
         Assert.Equal({"0.160000", "24.00"}, {Nodo(x, "Traslado").GetAttribute("TasaOCuota"), Nodo(x, "Traslado").GetAttribute("Importe")})
         Assert.Equal(conceptosEsperados, Conceptos(x))
         Dim receptor = Nodo(x, "Receptor")
-        Assert.Equal($"https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id={r.Timbre.UUID}&re=XYZ010101AB1&rr={receptor.GetAttribute("Rfc")}&tt=174&fe={Right(x.GetAttribute("Sello"), 8)}",
+        Assert.Equal(Entorno.Verificacion(r.Timbre.UUID, "XYZ010101AB1", receptor.GetAttribute("Rfc"), "174", x.GetAttribute("Sello")),
                      Entorno.TextoQr("qr/" & Path.ChangeExtension(r.NombreXML, ".png")))
         Dim pdf = Entorno.TextoPdf("pdf/" & r.NombrePDF)
         Assert.Contains("Report: " & reporte, pdf)

@@ -56,9 +56,8 @@ Public Class PagosYNotasPruebas
         Dim receptor = Nodos(d, Cfdi, "Receptor")(0)
         Assert.Contains("secnombrecliente: " & receptor.GetAttribute("Nombre"), pdf)
         Assert.Contains("secrfc: " & receptor.GetAttribute("Rfc"), pdf)
-        Dim sello = Nodos(d, Cfdi, "Comprobante")(0).GetAttribute("Sello")
-        Assert.Equal("https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & r.Timbre.UUID & "&re=" & Nodos(d, Cfdi, "Emisor")(0).GetAttribute("Rfc") &
-            "&rr=" & receptor.GetAttribute("Rfc") & "&tt=" & tt & "&fe=" & sello.Substring(sello.Length - 8), Entorno.TextoQr("qr/" & Path.ChangeExtension(r.NombrePDF, "png")))
+        Assert.Equal(Entorno.Verificacion(r.Timbre.UUID, Nodos(d, Cfdi, "Emisor")(0).GetAttribute("Rfc"), receptor.GetAttribute("Rfc"), tt,
+            Nodos(d, Cfdi, "Comprobante")(0).GetAttribute("Sello")), Entorno.TextoQr("qr/" & Path.ChangeExtension(r.NombrePDF, "png")))
     End Sub
 
     <Fact>

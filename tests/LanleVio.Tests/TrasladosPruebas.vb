@@ -190,8 +190,7 @@ Public Class TrasladosPruebas
 
     ''' <summary>The SAT verification text a job's QR should carry for a document read back as xml.</summary>
     Private Shared Function Verificacion(uuid As String, xml As XDocument, total As String) As String
-        Return "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?id=" & uuid & "&re=" & xml.Root.Element(Cfdi + "Emisor").@Rfc &
-            "&rr=" & Rfc & "&tt=" & total & "&fe=" & Right(xml.Root.@Sello, 8)
+        Return Entorno.Verificacion(uuid, xml.Root.Element(Cfdi + "Emisor").@Rfc, Rfc, total, xml.Root.@Sello)
     End Function
 
     ''' <summary>The piecadenaorigina line of a printed PDF.</summary>
