@@ -1,7 +1,7 @@
 Namespace WebserviceGarlaZo
 
     ''' <summary>
-    ''' Wrapped message types of WSNyxGarlaZoSoap that the generated reference left out. Nothing
+    ''' Wrapped message types of WSNyxGarlaZoSoap. Nothing
     ''' calls this service, so they carry no body members.
     ''' </summary>
     <System.ServiceModel.MessageContractAttribute(WrapperName:="wsInformacionOriginacion", WrapperNamespace:="http://tempuri.org/", IsWrapped:=true)>  _

@@ -1,7 +1,7 @@
 Namespace PruebasTimbox
 
     ''' <summary>
-    ''' Reply types of the test stamping endpoint that the generated reference left out. The two
+    ''' Reply and argument types of the test stamping endpoint. The two
     ''' timbrar results carry the xml string of their neighbours; nothing calls the other
     ''' operations, so their types hold only what the compiler needs.
     ''' </summary>
