@@ -2,7 +2,7 @@ Imports System.Xml.Serialization
 Imports System.ComponentModel
 
 ' xsd-style classes of the Carta Porte 3.1 complement (http://www.sat.gob.mx/CartaPorte31) that
-' Organismo.vb does not hold, only the members the transfer builders use, in CartaPorte31.xsd order.
+' CartaPorteMercancias.vb does not hold, only the members the transfer builders use, in CartaPorte31.xsd order.
 
 <Serializable(), System.CodeDom.Compiler.GeneratedCode("xsd", "4.6.1055.0"), DebuggerStepThrough(), DesignerCategory("code")>
 <XmlType(AnonymousType:=True, Namespace:="http://www.sat.gob.mx/CartaPorte31")>
@@ -150,7 +150,7 @@ Public Enum CartaPorteMercanciasMercanciaMaterialPeligroso
     No
 End Enum
 
-' Catalog enums (catCartaPorte). The last four are only declared by Organismo.vb members that stay
+' Catalog enums (catCartaPorte). The last four are only declared by CartaPorteMercancias.vb members that stay
 ' unwritten (their Specified flags are never set).
 
 <Serializable(), System.CodeDom.Compiler.GeneratedCode("xsd", "4.6.1055.0")>
