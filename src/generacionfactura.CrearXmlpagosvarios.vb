@@ -138,8 +138,8 @@ Partial Public Class generacionfactura
                 ' A single Pago node covers every related invoice.
                 ReDim wpagos.Pago(0)
                 wpagos.Pago(0) = New PagosPago
-                Dim wcomprobanteOriginal As UInteger
-                wcomprobanteOriginal = comprobantesDAT.Id
+                Dim idcomprobante As UInteger
+                idcomprobante = comprobantesDAT.Id
                 'Validacion de cheque
                 Dim wfecha As Object
                 ' Pagos(0) must exist. Method 1 takes FechaPago; any other method reads
@@ -187,10 +187,10 @@ Partial Public Class generacionfactura
                 wpagos.Pago(0).TipoCambioPSpecified = True
                 wpagos.Pago(0).TipoCambioP = CDec("1")
 
-                Dim tbase As Decimal = 0
+                Dim importepago As Decimal = 0
                 Dim TIVA As Decimal = 0
                 Dim ttot As Decimal = 0
-                Dim nombrecte As Decimal = 0
+                Dim importebase As Decimal = 0
                 Dim montodist As Decimal = 0
                 Dim totaldist As Decimal = 0
                 Dim iRel As Integer = 0
@@ -263,16 +263,16 @@ Partial Public Class generacionfactura
                         wpagos.Pago(0).DoctoRelacionado(iRel).ImpPagado = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
                         wpagos.Pago(0).DoctoRelacionado(iRel).ImpSaldoInsoluto = FormatCurrency(importenc - comprobantesDAT.Pagos(iRel).Importe, 2)
                     End If
-                    tbase = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
+                    importepago = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
                     ' The tax base is the payment with VAT removed, so PorcentajeImpuesto is a
                     ' fraction; a rate of 0.16 divides by 1.16. Example: payment 1160.00 at 0.16
                     ' gives base 1000.00 and tax 160.00. FormatCurrency returns culture-formatted
                     ' text that is converted back to Decimal on assignment, so the current culture
                     ' must read its own currency format.
-                    nombrecte = FormatCurrency(CDec(CDec(comprobantesDAT.Pagos(iRel).Importe) / (1 + CDec(comprobantesDAT.PorcentajeImpuesto))), 2)
+                    importebase = FormatCurrency(CDec(CDec(comprobantesDAT.Pagos(iRel).Importe) / (1 + CDec(comprobantesDAT.PorcentajeImpuesto))), 2)
                     ' The tax is computed from the already rounded base and stays unrounded here.
                     ' It is rounded away from zero to two places when written and when totalled.
-                    TIVA = CDec(nombrecte) * CDec(comprobantesDAT.PorcentajeImpuesto)
+                    TIVA = CDec(importebase) * CDec(comprobantesDAT.PorcentajeImpuesto)
 
                     wpagos.Pago(0).DoctoRelacionado(iRel).ObjetoImpDR = c_ObjetoImpp.Item02
                     wpagos.Pago(0).DoctoRelacionado(iRel).EquivalenciaDRSpecified = True
@@ -281,7 +281,7 @@ Partial Public Class generacionfactura
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR(0) {}
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0) = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR
 
-                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = CDec(nombrecte)
+                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = CDec(importebase)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDRSpecified = True
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDR = Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImpuestoDR = c_Impuestop.Item002
@@ -290,14 +290,14 @@ Partial Public Class generacionfactura
                     ' The rate is written with six decimals, so 0.16 becomes 0.160000.
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).TipoFactorDR = c_TipoFactorp.Tasa
-                    ttot = ttot + tbase
+                    ttot = ttot + importepago
 
                     ' The totals add the per-document rounded figures. BaseP, ImporteP and the
                     ' IVA16 totals therefore always equal the sum of the DoctoRelacionado lines,
                     ' with no extra rounding drift.
-                    montodist = montodist + nombrecte
+                    montodist = montodist + importebase
                     totaldist = totaldist + Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
-                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.IdComprobante = wcomprobanteOriginal)(0).Id
+                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.IdComprobante = idcomprobante)(0).Id
                     Dim iCont = 0
                     ' NumParcialidad is the 1-based position of this payment among the invoice's
                     ' payments ordered by Id. Example: Ids 5, 8 and 12 with IdPago 8 give 2. If
@@ -346,7 +346,7 @@ Partial Public Class generacionfactura
                 CreaXMLFP(wcomprobante, xmlFilename, True)
 
                 ' The payments complement is written to the same path as the comprobante file and
-                ' replaces it. It is read back into docLeep before the comprobante is serialized
+                ' replaces it. It is read back into docPagos before the comprobante is serialized
                 ' again, because that second write overwrites the payments file with the full
                 ' comprobante.
                 Dim xmlpagosFilename As String = Path.Combine(filepathxml, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
@@ -357,11 +357,11 @@ Partial Public Class generacionfactura
                 Dim doc = New XmlDocument()
                 doc.Load(xmlFilename)
 
-                Dim docLeep = New XmlDocument()
+                Dim docPagos = New XmlDocument()
                 ' This read has to come before the comprobante is written back to the same path;
                 ' after that the file no longer holds the Pagos element.
-                docLeep.Load(xmlpagosFilename)
-                wcomprobante.Complemento = New ComprobanteComplemento() With {.Any = {TryCast(docLeep.ImportNode(docLeep.DocumentElement, True), XmlElement)}}
+                docPagos.Load(xmlpagosFilename)
+                wcomprobante.Complemento = New ComprobanteComplemento() With {.Any = {TryCast(docPagos.ImportNode(docPagos.DocumentElement, True), XmlElement)}}
 
                 CreaXMLFP(wcomprobante, xmlFilename, True)
                 '------------------------------------------------------------------------------
@@ -483,17 +483,17 @@ Partial Public Class generacionfactura
 
                 Dim mstream As New MemoryStream(byteArray)
 
-                Dim serialExamen As New System.Xml.Serialization.XmlSerializer(GetType(Pagos))
+                Dim serialPagos As New System.Xml.Serialization.XmlSerializer(GetType(Pagos))
                 ' deserializamos nuestro objeto
                 Dim docpago As Pagos
-                docpago = CType(serialExamen.Deserialize(mstream), Pagos)
+                docpago = CType(serialPagos.Deserialize(mstream), Pagos)
 
                 Dim docestamp = New XmlDocument()
                 docestamp.Load(pathgeneraxml & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 ' GetElementsByTagName matches the qualified name, so these lookups only find
                 ' nodes written with the cfdi prefix.
                 Dim nodoObtenido As System.Xml.XmlNodeList = docestamp.GetElementsByTagName("cfdi:Comprobante")
-                Dim CFDIVersion As Object = ""
+                Dim CFDITipoComprobante As Object = ""
                 Dim CFDISerie As Object = ""
                 Dim CFDIFolio As Object = ""
                 Dim Cfecha As Object = ""
@@ -515,9 +515,8 @@ Partial Public Class generacionfactura
                 If nodoObtenido.Count > 0 Then
                     'Se obtiene la informacion del comprobante.-----------------
                     For Each node As XmlElement In nodoObtenido
-                        ' CFDIVersion receives TipoDeComprobante, not Version; it feeds
-                        ' titcodcomprobante in the report.
-                        CFDIVersion = VarXml(node, "TipoDeComprobante")
+                        ' CFDITipoComprobante feeds titcodcomprobante in the report.
+                        CFDITipoComprobante = VarXml(node, "TipoDeComprobante")
                         CFDISerie = VarXml(node, "Serie")
                         CFDIFolio = VarXml(node, "Folio")
                         Cfecha = VarXml(node, "Fecha")
@@ -621,7 +620,7 @@ Partial Public Class generacionfactura
                 Dim ImpSaldoAnt As String = ""
                 Dim ImpPagado As String = ""
                 Dim ImpSaldoInsoluto As String = ""
-                Dim beforev = ""
+                Dim MonedaDR = ""
 
                 Dim TipoCadPago As String = ""
                 Dim CertPago As String = ""
@@ -720,7 +719,7 @@ Partial Public Class generacionfactura
                             ImpSaldoAnt = drelb.ImpSaldoAnt
                             ImpPagado = drelb.ImpPagado
                             ImpSaldoInsoluto = drelb.ImpSaldoInsoluto
-                            beforev = CStr(drelb.MonedaDR)
+                            MonedaDR = CStr(drelb.MonedaDR)
 
                             ' Each related document must have at least one transfer; the ones
                             ' built above always have exactly one.
@@ -743,7 +742,7 @@ Partial Public Class generacionfactura
                             ' columns added above. MetodoDePagoDR is never assigned, so that
                             ' column is always empty.
                             DTRelacionado.Rows.Add("", idDocumento, Serie, Folio, TipoCambioDR, MetodoDePagoDR, NumParcialidad, ImpSaldoAnt, ImpPagado,
-                                              ImpSaldoInsoluto, beforev, BaseDR, ImpuestoDR, TipoFactorDR, TasaOCuotaDR, ImporteDR)
+                                              ImpSaldoInsoluto, MonedaDR, BaseDR, ImpuestoDR, TipoFactorDR, TasaOCuotaDR, ImporteDR)
                         Next
                     Next
                 End If
@@ -828,9 +827,9 @@ Partial Public Class generacionfactura
                 End If
 
                 Dim localReportPie As New ReportDocument
-                Dim ruap As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
+                Dim rutareportes As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
 
-                localReportPie.Load(ruap & "pagos2cfdi40.rpt")
+                localReportPie.Load(rutareportes & "pagos2cfdi40.rpt")
 
                 'Pasando valores al reporte desde el DataTable
                 Dim ds As New DataSet
@@ -891,7 +890,7 @@ Partial Public Class generacionfactura
 
                 localReportPie.SetParameterValue("titfecha", Cfecha)
 
-                localReportPie.SetParameterValue("titcodcomprobante", CFDIVersion)
+                localReportPie.SetParameterValue("titcodcomprobante", CFDITipoComprobante)
                 'Cliente
                 localReportPie.SetParameterValue("secnombrecliente", Receptor)
                 localReportPie.SetParameterValue("secrfc", CFDIReceptorRFC)
@@ -927,7 +926,7 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("reliddocumento", idDocumento)
                 localReportPie.SetParameterValue("relserie", Serie)
                 localReportPie.SetParameterValue("relfolio", Folio)
-                localReportPie.SetParameterValue("relmoneda", beforev) 'Debe ser el codigo de la moneda y no el nombre
+                localReportPie.SetParameterValue("relmoneda", MonedaDR) 'Debe ser el codigo de la moneda y no el nombre
                 localReportPie.SetParameterValue("reltipodecambio", "1")
                 localReportPie.SetParameterValue("relmetododepago", MetodoDePagoDR)
                 localReportPie.SetParameterValue("relparcialidad", NumParcialidad)
@@ -1007,10 +1006,10 @@ Partial Public Class generacionfactura
                 Dim filenameC As Object = "Fact"
                 Dim ajjg As Guid = Guid.NewGuid
 
-                Dim myGuidString As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim filenameNERWE As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
+                Dim rutapdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
+                Dim nombrepdf As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
                 Dim Namepdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                localReportPie.ExportToDisk(ExportFormatType.PortableDocFormat, myGuidString)
+                localReportPie.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
 
                 localReportPie.Close()
                 localReportPie.Dispose()
@@ -1032,10 +1031,10 @@ Partial Public Class generacionfactura
                 DTRE.Columns.Add("METODODEPAGO", Type.GetType("System.String"))
                 Dim strxml As String = "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml"
 
-                DTRE.Rows.Add(CFDIFolio, CFDISerie, CFDISerie + CFDIFolio.ToString(), fechatim, uid, 0, 0, 0, 0, strxml, filenameNERWE, _cfdimoneda, "1.0", CFDIMetodoPago)
+                DTRE.Rows.Add(CFDIFolio, CFDISerie, CFDISerie + CFDIFolio.ToString(), fechatim, uid, 0, 0, 0, 0, strxml, nombrepdf, _cfdimoneda, "1.0", CFDIMetodoPago)
                 'Guardar el timbre del documento
                 comprobantesDAT.Timbre = New Timbre() With {.UUID = uid, .Fecha = fechatim, .IdComprobante = comprobantesDAT.Id}
-                comprobantesDAT.NombrePDF = filenameNERWE
+                comprobantesDAT.NombrePDF = nombrepdf
                 comprobantesDAT.NombreXML = strxml
                 Return comprobantesDAT
             Catch ex As Exception
