@@ -860,11 +860,11 @@ Partial Public Class generacionfactura
                 s = "Fact"
 
                 Dim guid1 As Guid = Guid.NewGuid
-                Dim imagenes As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
+                Dim rutapdf As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 Dim archivo_local As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
                 Dim imagenes1 As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
 
-                oReportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, imagenes)
+                oReportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
                 oReportDocument.Close()
                 oReportDocument.Dispose()
 
