@@ -76,13 +76,9 @@ Partial Public Class generacionfactura
                     Dim cont As Integer
                     ReDim comprobante.Conceptos(0)
                     cont = 0
-                    Dim iva_partida As Object
 
-                    iva_partida = 16
 
-                    Dim ventasdesc As Decimal = 0.0
                     Dim descs As Decimal = 0.0
-                    Dim subin01 As Decimal = 0.0
 
                     comprobante.Conceptos(cont) = New ComprobanteConcepto
                     comprobante.Conceptos(cont).Cantidad = CDec("1")
@@ -162,8 +158,6 @@ Partial Public Class generacionfactura
                 pagosdatos.Pago(0).DoctoRelacionado(0).Folio = comprobantesDAT.Relacionado(0).Folio
                 pagosdatos.Pago(0).DoctoRelacionado(0).MonedaDR = c_Moneda.MXN
 
-                Dim importesemana As Decimal = 0.0
-                Dim importedocto As Decimal = 0.0
                 Dim importebase As Decimal = 0.0
                 Dim impuesto As Decimal = 0.0
                 Dim saldoant As Object
@@ -343,7 +337,6 @@ Partial Public Class generacionfactura
 
 
                 Dim SelloDigital As String = Convert.ToBase64String(firmaLinqDelCFDI)
-                Dim NoAprobacionSAT As String = "1"
 
                 ' The seal is written only after the chain has been computed, and the file is then
                 ' rewritten with it.
@@ -360,8 +353,6 @@ Partial Public Class generacionfactura
                 doc.DocumentElement.SetAttributeNode(schemaLocation_Att)
                 doc.Save(xml)
 
-                Dim myByte As Byte() = System.Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                Dim myBase64 As String = Convert.ToBase64String(myByte)
 
                 Dim usuario_facturalobueno As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim ServicioFacturar As New ServicioTimbradoWSPortTypeClient
@@ -372,7 +363,6 @@ Partial Public Class generacionfactura
                 ' BITPath is used for the preview and for the PDF.
                 If Vemitir Then
                     RespuestaFacturar = ServicioFacturar.timbrar(usuario_facturalobueno, doc.InnerXml)
-                    Dim mensajedos As Object = RespuestaFacturar
 
                     ' An empty data field means the service did not stamp the document. Its
                     ' message is written to the .bit file and raised as an exception.
@@ -451,7 +441,6 @@ Partial Public Class generacionfactura
                 ' wins.
                 xmlnode = xmlDoc.GetElementsByTagName("cfdi:Comprobante")
                 Dim tipocomprobante As Object = ""
-                Dim versioncomp As Object = ""
                 Dim serielocal As Object = ""
                 Dim folioloc As Object = ""
                 Dim fechaloc As Object = ""
@@ -466,7 +455,6 @@ Partial Public Class generacionfactura
                 Dim usocfdiloc As Object = ""
                 Dim codigopostal_locexp As Object = ""
                 Dim descuentoloc As Object = ""
-                Dim tipodocto As Object = "Pago"
                 If xmlnode.Count > 0 Then
                     Dim result As XmlElement = Nothing
 
@@ -856,13 +844,9 @@ Partial Public Class generacionfactura
 
                 oReportDocument.SetParameterValue("picturepath", imagens)
                 Dim Pathfl As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim s As New Object
-                s = "Fact"
 
-                Dim guid1 As Guid = Guid.NewGuid
                 Dim rutapdf As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 Dim archivo_local As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim imagenes1 As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
 
                 oReportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
                 oReportDocument.Close()

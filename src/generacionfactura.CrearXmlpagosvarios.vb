@@ -90,10 +90,7 @@ Partial Public Class generacionfactura
 
 
                 Dim i As Integer = 0
-                Dim IVA As Object = 16
-                Dim ImporteTR As Decimal = 0
                 Dim Descuento As Decimal = 0
-                Dim iTotal As Decimal = 0
 
                 ' A payment receipt carries a single concept with zero amounts. SubTotal and Total
                 ' are also zero; the real amounts live in the payments complement.
@@ -170,11 +167,8 @@ Partial Public Class generacionfactura
                     ''I- SI PAGO CON CHEQUE NACIONAL'
 
                     wpagos.Pago(0).NumOperacion = comprobantesDAT.Pagos(0).Id
-                    Dim iformadepago As UInteger = comprobantesDAT.Pagos(0).Id
-                    Dim inumoperacion As UInteger = comprobantesDAT.Pagos(0).Id
                     'ordenante ,beneficiario
                     wpagos.Pago(0).RfcEmisorCtaOrd = (comprobantesDAT.Pagos(0).Cheque.RFCOrigen)
-                    Dim ictaori As String = comprobantesDAT.Pagos(0).Cheque.Cuenta
                     wpagos.Pago(0).CtaOrdenante = comprobantesDAT.Pagos(0).Cheque.Cuenta
                     wpagos.Pago(0).RfcEmisorCtaBen = comprobantesDAT.Pagos(0).Cheque.RFCDestino
 
@@ -221,8 +215,6 @@ Partial Public Class generacionfactura
                     IdPago = comprobantesDAT.Pagos(iRel).Id
 
                     Dim acumulado As Decimal = 0
-                    Dim TI As Integer = 0
-                    Dim Ti2 As Integer = 0
                     ' For ultracredito accounts acumulado stays zero, so the invoice's recorded
                     ' payments are not summed.
                     If comprobantesDAT.EsUltracredito Then
@@ -406,7 +398,6 @@ Partial Public Class generacionfactura
                 ' string, Base64-encoded for the Sello attribute.
                 digitalSeal = rsa.SignData(Encoding.UTF8.GetBytes(cadenaOriginal), "SHA256")
                 selloDigital = Convert.ToBase64String(digitalSeal)
-                Dim foliosello As String = "1"
                 ' Sello is the last value set before the comprobante is serialized for stamping;
                 ' the serialization right after it writes the signed file.
                 wcomprobante.Sello = selloDigital
@@ -427,8 +418,6 @@ Partial Public Class generacionfactura
                 'PAC
                 '-------------
                 'Llamada al web service para que nos devuelva el timbrado de los atributos del timbrado
-                Dim content As Byte() = System.Text.Encoding.UTF8.GetBytes(docGen.InnerXml)
-                Dim strBase64 As String = System.Convert.ToBase64String(content)
 
                 Dim apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
 
@@ -441,7 +430,6 @@ Partial Public Class generacionfactura
 
 
                 Dim pathgeneraxml As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
-                Dim resultadotimbrado As Object = RespuestaTimbrado
 
 
                 ' An empty data field means stamping failed. The message is written to the .bit
@@ -509,8 +497,6 @@ Partial Public Class generacionfactura
                 Dim UsoCfdi As Object = ""
                 Dim Lugarexp As Object = ""
                 Dim cdescuento As Object = ""
-                Dim Formapagoenca As Object = ""
-                Dim tipodoc As Object = "Pago"
 
                 If nodoObtenido.Count > 0 Then
                     'Se obtiene la informacion del comprobante.-----------------
@@ -774,11 +760,6 @@ Partial Public Class generacionfactura
                 Dim pvalu As String = ""
                 Dim Imp2 As String = ""
                 Dim idesc As String = ""
-                Dim bon As String = ""
-                Dim TipoFactor As String = ""
-                Dim TasaOCuota As String = ""
-                Dim importec As String = ""
-                Dim porDes As String = ""
 
                 Dim DTConceptos As New DataTable
                 DTConceptos.Columns.Add("ClaveProdser", Type.GetType("System.String"))
@@ -835,7 +816,6 @@ Partial Public Class generacionfactura
                 Dim ds As New DataSet
                 Dim DTA As New DataTable
                 Dim dtc As New DataTable
-                Dim dti As New DataTable
 
                 DTA = DTConceptos.Copy
                 ' The table names must match the tables the report was designed against. The
@@ -1003,12 +983,9 @@ Partial Public Class generacionfactura
                 ' named like the XML, so a later run for the same RFC, serie and folio overwrites
                 ' it.
                 pathpdf = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim filenameC As Object = "Fact"
-                Dim ajjg As Guid = Guid.NewGuid
 
                 Dim rutapdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
                 Dim nombrepdf As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim Namepdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
                 localReportPie.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
 
                 localReportPie.Close()
