@@ -31,7 +31,7 @@ Partial Public Class generacionfactura
                 With comprobante
 
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     ' A payment receipt omits FormaPago and MetodoPago at the comprobante level.
@@ -246,7 +246,7 @@ Partial Public Class generacionfactura
                 ' The payment includes VAT, so the base is extracted by dividing by 1 + rate.
                 ' PorcentajeImpuesto must therefore be a fraction, such as 0.16, not 16. For
                 ' example, 1160.00 / 1.16 gives 1000.00.
-                importebase = FormatCurrency(importedoct / (1 + CDec(comprobantesDAT.PorcentajeImpuesto)), 2, TriState.True, TriState.True, TriState.UseDefault)
+                importebase = FormatCurrency(importedoct / (1 + comprobantesDAT.PorcentajeImpuesto), 2, TriState.True, TriState.True, TriState.UseDefault)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).BaseDR = importebase
                 importedoct1 = Math.Round(CDbl(FormatCurrency(importebase, 2, TriState.True, TriState.True, TriState.UseDefault)) * CDbl(FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 2, TriState.True, TriState.True, TriState.UseDefault)), 2)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).ImporteDRSpecified = True
@@ -254,7 +254,7 @@ Partial Public Class generacionfactura
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).ImpuestoDR = c_Impuestop.Item002
 
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDRSpecified = True
-                pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(CDec(comprobantesDAT.PorcentajeImpuesto), 6, TriState.True, TriState.True, TriState.UseDefault)
+                pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TipoFactorDR = c_TipoFactorp.Tasa
 
                 pagosdatos.Pago(0).ImpuestosP = New PagosPagoImpuestosP

@@ -54,7 +54,7 @@ Partial Public Class generacionfactura
 
                 ' The literal T is not a format specifier and is copied as is. The date is written
                 ' without a time zone offset.
-                wcomprobante.Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                wcomprobante.Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                 wcomprobante.Serie = comprobantesDAT.Serie
                 wcomprobante.Folio = comprobantesDAT.Folio
                 ' FormaPago and MetodoPago stay out of the XML for a payment receipt; the form of
@@ -261,10 +261,10 @@ Partial Public Class generacionfactura
                     ' gives base 1000.00 and tax 160.00. FormatCurrency returns culture-formatted
                     ' text that is converted back to Decimal on assignment, so the current culture
                     ' must read its own currency format.
-                    importebase = FormatCurrency(CDec(CDec(comprobantesDAT.Pagos(iRel).Importe) / (1 + CDec(comprobantesDAT.PorcentajeImpuesto))), 2)
+                    importebase = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe / (1 + comprobantesDAT.PorcentajeImpuesto), 2)
                     ' The tax is computed from the already rounded base and stays unrounded here.
                     ' It is rounded away from zero to two places when written and when totalled.
-                    TIVA = CDec(importebase) * CDec(comprobantesDAT.PorcentajeImpuesto)
+                    TIVA = importebase * comprobantesDAT.PorcentajeImpuesto
 
                     wpagos.Pago(0).DoctoRelacionado(iRel).ObjetoImpDR = c_ObjetoImpp.Item02
                     wpagos.Pago(0).DoctoRelacionado(iRel).EquivalenciaDRSpecified = True
@@ -273,7 +273,7 @@ Partial Public Class generacionfactura
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR(0) {}
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0) = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR
 
-                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = CDec(importebase)
+                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = importebase
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDRSpecified = True
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDR = Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImpuestoDR = c_Impuestop.Item002
@@ -859,9 +859,9 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("titnombreexpide", comprobantesDAT.FacturacionDir.Descripcion)
                 localReportPie.SetParameterValue("titdireccionexpide", comprobantesDAT.FacturacionDir.Descripcion)
 
-                localReportPie.SetParameterValue("titciudadexpide", CType(comprobantesDAT.FacturacionDir, Direccion).Ciudad.Nombre)
-                localReportPie.SetParameterValue("titestadoexpide", CType(comprobantesDAT.FacturacionDir, Direccion).Estado.Nombre)
-                localReportPie.SetParameterValue("titcpexpide", CType(comprobantesDAT.FacturacionDir, Direccion).CodigoPostal)
+                localReportPie.SetParameterValue("titciudadexpide", comprobantesDAT.FacturacionDir.Ciudad.Nombre)
+                localReportPie.SetParameterValue("titestadoexpide", comprobantesDAT.FacturacionDir.Estado.Nombre)
+                localReportPie.SetParameterValue("titcpexpide", comprobantesDAT.FacturacionDir.CodigoPostal)
                 localReportPie.SetParameterValue("titcodigoexpedicion", Lugarexp)
 
                 localReportPie.SetParameterValue("tittipodocumento", "Pago")
@@ -876,9 +876,9 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("secrfc", CFDIReceptorRFC)
 
                 localReportPie.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
-                localReportPie.SetParameterValue("secciudad", CType(comprobantesDAT.Direccion, Direccion).Ciudad.Nombre)
-                localReportPie.SetParameterValue("secestado", CType(comprobantesDAT.Direccion, Direccion).Estado.Nombre)
-                localReportPie.SetParameterValue("seccp", CType(comprobantesDAT.Direccion, Direccion).CodigoPostal)
+                localReportPie.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
+                localReportPie.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
+                localReportPie.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
 
 
                 localReportPie.SetParameterValue("seccodusocfdi", UsoCfdi)
@@ -928,7 +928,7 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("piecodmetododepago", metodoDePago)
                 localReportPie.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 localReportPie.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
-                localReportPie.SetParameterValue("pieregimen", CType("601 General Ley de Personas Morales", String))
+                localReportPie.SetParameterValue("pieregimen", "601 General Ley de Personas Morales")
 
                 localReportPie.SetParameterValue("piecadenaorigina", cadenaOriginal)
 
