@@ -743,10 +743,7 @@ Partial Public Class generacionfactura
 
                         For Each xnodo In nodoObtenido.Item(0)
                             If xnodo.LocalName Like "CfdiRelacionado" Then
-                                Dim ely As XmlElement
-                                ely = CType(xnodo, XmlElement)
-                                uuidorre = VarXml(ely, "UUID")
-                                xnodo = ely
+                                uuidorre = VarXml(CType(xnodo, XmlElement), "UUID")
                             End If
                         Next
                     Next
