@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     .LugarExpedicion = comprobantesDAT.FacturacionDir.CodigoPostal
                     .MetodoPagoSpecified = False
                     .Descuento = CDec("0.00")
-                    .Moneda = CInt("173")
+                    .Moneda = c_Moneda.XXX
 
 
                     .Emisor = New ComprobanteEmisor() With {
@@ -174,17 +174,17 @@ Partial Public Class generacionfactura
                     For Each lst As Nyx.Entities.Pago In lista
                         If lst.IdComprobante = idcomprobante Then
                             numpagos += 1
-                            If lst.Tipo = 7 Then
+                            If lst.Tipo = TipoPago.CREDITO Then
                                 numgrupopag += 1
                             End If
                             Exit For
-                        ElseIf lst.Tipo = 3 Then
+                        ElseIf lst.Tipo = TipoPago.ANTICIPO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 4 Then
+                        ElseIf lst.Tipo = TipoPago.DOTPROPIO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 7 Then
+                        ElseIf lst.Tipo = TipoPago.CREDITO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
                             numgrupopag += 1
@@ -199,19 +199,19 @@ Partial Public Class generacionfactura
                         If lst.IdComprobante = idcomprobante Then
                             numpagos += 1
                             Exit For
-                        ElseIf lst.Tipo = 3 Then
+                        ElseIf lst.Tipo = TipoPago.ANTICIPO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 4 Then
+                        ElseIf lst.Tipo = TipoPago.DOTPROPIO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 7 Then
+                        ElseIf lst.Tipo = TipoPago.CREDITO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 1 Then
+                        ElseIf lst.Tipo = TipoPago.TRANSFERENCIA Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 2 Then
+                        ElseIf lst.Tipo = TipoPago.EFECTIVO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
                         End If

@@ -68,7 +68,7 @@ Partial Public Class generacionfactura
                 wcomprobante.MetodoPagoSpecified = False
 
                 wcomprobante.Descuento = "0.00"
-                wcomprobante.Moneda = CInt("173")
+                wcomprobante.Moneda = c_Moneda.XXX
 
                 wcomprobante.Emisor = New ComprobanteEmisor() With {.Rfc = ResourceHelper.GetAppSetting("Facturacion.RFC").ToString(), .Nombre = ResourceHelper.GetAppSetting("Nyx.Company").ToString, .RegimenFiscal = "601"}
 
