@@ -31,7 +31,7 @@ Partial Public Class generacionfactura
                 With comprobante
 
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     ' A payment receipt omits FormaPago and MetodoPago at the comprobante level.
@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     .LugarExpedicion = comprobantesDAT.FacturacionDir.CodigoPostal
                     .MetodoPagoSpecified = False
                     .Descuento = CDec("0.00")
-                    .Moneda = CInt("173")
+                    .Moneda = c_Moneda.XXX
 
 
                     .Emisor = New ComprobanteEmisor() With {
@@ -76,13 +76,9 @@ Partial Public Class generacionfactura
                     Dim cont As Integer
                     ReDim comprobante.Conceptos(0)
                     cont = 0
-                    Dim iva_partida As Object
 
-                    iva_partida = 16
 
-                    Dim ventasdesc As Decimal = 0.0
                     Dim descs As Decimal = 0.0
-                    Dim subin01 As Decimal = 0.0
 
                     comprobante.Conceptos(cont) = New ComprobanteConcepto
                     comprobante.Conceptos(cont).Cantidad = CDec("1")
@@ -162,8 +158,6 @@ Partial Public Class generacionfactura
                 pagosdatos.Pago(0).DoctoRelacionado(0).Folio = comprobantesDAT.Relacionado(0).Folio
                 pagosdatos.Pago(0).DoctoRelacionado(0).MonedaDR = c_Moneda.MXN
 
-                Dim importesemana As Decimal = 0.0
-                Dim importedocto As Decimal = 0.0
                 Dim importebase As Decimal = 0.0
                 Dim impuesto As Decimal = 0.0
                 Dim saldoant As Object
@@ -180,17 +174,17 @@ Partial Public Class generacionfactura
                     For Each lst As Nyx.Entities.Pago In lista
                         If lst.IdComprobante = idcomprobante Then
                             numpagos += 1
-                            If lst.Tipo = 7 Then
+                            If lst.Tipo = TipoPago.CREDITO Then
                                 numgrupopag += 1
                             End If
                             Exit For
-                        ElseIf lst.Tipo = 3 Then
+                        ElseIf lst.Tipo = TipoPago.ANTICIPO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 4 Then
+                        ElseIf lst.Tipo = TipoPago.DOTPROPIO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 7 Then
+                        ElseIf lst.Tipo = TipoPago.CREDITO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
                             numgrupopag += 1
@@ -205,19 +199,19 @@ Partial Public Class generacionfactura
                         If lst.IdComprobante = idcomprobante Then
                             numpagos += 1
                             Exit For
-                        ElseIf lst.Tipo = 3 Then
+                        ElseIf lst.Tipo = TipoPago.ANTICIPO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 4 Then
+                        ElseIf lst.Tipo = TipoPago.DOTPROPIO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 7 Then
+                        ElseIf lst.Tipo = TipoPago.CREDITO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 1 Then
+                        ElseIf lst.Tipo = TipoPago.TRANSFERENCIA Then
                             impmensualidades += lst.Importe
                             numpagos += 1
-                        ElseIf lst.Tipo = 2 Then
+                        ElseIf lst.Tipo = TipoPago.EFECTIVO Then
                             impmensualidades += lst.Importe
                             numpagos += 1
                         End If
@@ -252,7 +246,7 @@ Partial Public Class generacionfactura
                 ' The payment includes VAT, so the base is extracted by dividing by 1 + rate.
                 ' PorcentajeImpuesto must therefore be a fraction, such as 0.16, not 16. For
                 ' example, 1160.00 / 1.16 gives 1000.00.
-                importebase = FormatCurrency(importedoct / (1 + CDec(comprobantesDAT.PorcentajeImpuesto)), 2, TriState.True, TriState.True, TriState.UseDefault)
+                importebase = FormatCurrency(importedoct / (1 + comprobantesDAT.PorcentajeImpuesto), 2, TriState.True, TriState.True, TriState.UseDefault)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).BaseDR = importebase
                 importedoct1 = Math.Round(CDbl(FormatCurrency(importebase, 2, TriState.True, TriState.True, TriState.UseDefault)) * CDbl(FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 2, TriState.True, TriState.True, TriState.UseDefault)), 2)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).ImporteDRSpecified = True
@@ -260,7 +254,7 @@ Partial Public Class generacionfactura
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).ImpuestoDR = c_Impuestop.Item002
 
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDRSpecified = True
-                pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(CDec(comprobantesDAT.PorcentajeImpuesto), 6, TriState.True, TriState.True, TriState.UseDefault)
+                pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault)
                 pagosdatos.Pago(0).DoctoRelacionado(0).ImpuestosDR.TrasladosDR(0).TipoFactorDR = c_TipoFactorp.Tasa
 
                 pagosdatos.Pago(0).ImpuestosP = New PagosPagoImpuestosP
@@ -343,7 +337,6 @@ Partial Public Class generacionfactura
 
 
                 Dim SelloDigital As String = Convert.ToBase64String(firmaLinqDelCFDI)
-                Dim NoAprobacionSAT As String = "1"
 
                 ' The seal is written only after the chain has been computed, and the file is then
                 ' rewritten with it.
@@ -360,8 +353,6 @@ Partial Public Class generacionfactura
                 doc.DocumentElement.SetAttributeNode(schemaLocation_Att)
                 doc.Save(xml)
 
-                Dim myByte As Byte() = System.Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                Dim myBase64 As String = Convert.ToBase64String(myByte)
 
                 Dim usuario_facturalobueno As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim ServicioFacturar As New ServicioTimbradoWSPortTypeClient
@@ -372,7 +363,6 @@ Partial Public Class generacionfactura
                 ' BITPath is used for the preview and for the PDF.
                 If Vemitir Then
                     RespuestaFacturar = ServicioFacturar.timbrar(usuario_facturalobueno, doc.InnerXml)
-                    Dim mensajedos As Object = RespuestaFacturar
 
                     ' An empty data field means the service did not stamp the document. Its
                     ' message is written to the .bit file and raised as an exception.
@@ -451,7 +441,6 @@ Partial Public Class generacionfactura
                 ' wins.
                 xmlnode = xmlDoc.GetElementsByTagName("cfdi:Comprobante")
                 Dim tipocomprobante As Object = ""
-                Dim versioncomp As Object = ""
                 Dim serielocal As Object = ""
                 Dim folioloc As Object = ""
                 Dim fechaloc As Object = ""
@@ -466,7 +455,6 @@ Partial Public Class generacionfactura
                 Dim usocfdiloc As Object = ""
                 Dim codigopostal_locexp As Object = ""
                 Dim descuentoloc As Object = ""
-                Dim tipodocto As Object = "Pago"
                 If xmlnode.Count > 0 Then
                     Dim result As XmlElement = Nothing
 
@@ -856,15 +844,11 @@ Partial Public Class generacionfactura
 
                 oReportDocument.SetParameterValue("picturepath", imagens)
                 Dim Pathfl As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim s As New Object
-                s = "Fact"
 
-                Dim guid1 As Guid = Guid.NewGuid
-                Dim imagenes As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
+                Dim rutapdf As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 Dim archivo_local As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim imagenes1 As String = Pathfl & "cfdi" & comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
 
-                oReportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, imagenes)
+                oReportDocument.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
                 oReportDocument.Close()
                 oReportDocument.Dispose()
 

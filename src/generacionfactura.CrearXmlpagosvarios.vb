@@ -54,7 +54,7 @@ Partial Public Class generacionfactura
 
                 ' The literal T is not a format specifier and is copied as is. The date is written
                 ' without a time zone offset.
-                wcomprobante.Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                wcomprobante.Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                 wcomprobante.Serie = comprobantesDAT.Serie
                 wcomprobante.Folio = comprobantesDAT.Folio
                 ' FormaPago and MetodoPago stay out of the XML for a payment receipt; the form of
@@ -68,7 +68,7 @@ Partial Public Class generacionfactura
                 wcomprobante.MetodoPagoSpecified = False
 
                 wcomprobante.Descuento = "0.00"
-                wcomprobante.Moneda = CInt("173")
+                wcomprobante.Moneda = c_Moneda.XXX
 
                 wcomprobante.Emisor = New ComprobanteEmisor() With {.Rfc = ResourceHelper.GetAppSetting("Facturacion.RFC").ToString(), .Nombre = ResourceHelper.GetAppSetting("Nyx.Company").ToString, .RegimenFiscal = "601"}
 
@@ -90,10 +90,7 @@ Partial Public Class generacionfactura
 
 
                 Dim i As Integer = 0
-                Dim IVA As Object = 16
-                Dim ImporteTR As Decimal = 0
                 Dim Descuento As Decimal = 0
-                Dim iTotal As Decimal = 0
 
                 ' A payment receipt carries a single concept with zero amounts. SubTotal and Total
                 ' are also zero; the real amounts live in the payments complement.
@@ -138,8 +135,8 @@ Partial Public Class generacionfactura
                 ' A single Pago node covers every related invoice.
                 ReDim wpagos.Pago(0)
                 wpagos.Pago(0) = New PagosPago
-                Dim wcomprobanteOriginal As UInteger
-                wcomprobanteOriginal = comprobantesDAT.Id
+                Dim idcomprobante As UInteger
+                idcomprobante = comprobantesDAT.Id
                 'Validacion de cheque
                 Dim wfecha As Object
                 ' Pagos(0) must exist. Method 1 takes FechaPago; any other method reads
@@ -170,11 +167,8 @@ Partial Public Class generacionfactura
                     ''I- SI PAGO CON CHEQUE NACIONAL'
 
                     wpagos.Pago(0).NumOperacion = comprobantesDAT.Pagos(0).Id
-                    Dim iformadepago As UInteger = comprobantesDAT.Pagos(0).Id
-                    Dim inumoperacion As UInteger = comprobantesDAT.Pagos(0).Id
                     'ordenante ,beneficiario
                     wpagos.Pago(0).RfcEmisorCtaOrd = (comprobantesDAT.Pagos(0).Cheque.RFCOrigen)
-                    Dim ictaori As String = comprobantesDAT.Pagos(0).Cheque.Cuenta
                     wpagos.Pago(0).CtaOrdenante = comprobantesDAT.Pagos(0).Cheque.Cuenta
                     wpagos.Pago(0).RfcEmisorCtaBen = comprobantesDAT.Pagos(0).Cheque.RFCDestino
 
@@ -187,10 +181,10 @@ Partial Public Class generacionfactura
                 wpagos.Pago(0).TipoCambioPSpecified = True
                 wpagos.Pago(0).TipoCambioP = CDec("1")
 
-                Dim tbase As Decimal = 0
+                Dim importepago As Decimal = 0
                 Dim TIVA As Decimal = 0
                 Dim ttot As Decimal = 0
-                Dim nombrecte As Decimal = 0
+                Dim importebase As Decimal = 0
                 Dim montodist As Decimal = 0
                 Dim totaldist As Decimal = 0
                 Dim iRel As Integer = 0
@@ -221,8 +215,6 @@ Partial Public Class generacionfactura
                     IdPago = comprobantesDAT.Pagos(iRel).Id
 
                     Dim acumulado As Decimal = 0
-                    Dim TI As Integer = 0
-                    Dim Ti2 As Integer = 0
                     ' For ultracredito accounts acumulado stays zero, so the invoice's recorded
                     ' payments are not summed.
                     If comprobantesDAT.EsUltracredito Then
@@ -263,16 +255,16 @@ Partial Public Class generacionfactura
                         wpagos.Pago(0).DoctoRelacionado(iRel).ImpPagado = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
                         wpagos.Pago(0).DoctoRelacionado(iRel).ImpSaldoInsoluto = FormatCurrency(importenc - comprobantesDAT.Pagos(iRel).Importe, 2)
                     End If
-                    tbase = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
+                    importepago = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe, 2)
                     ' The tax base is the payment with VAT removed, so PorcentajeImpuesto is a
                     ' fraction; a rate of 0.16 divides by 1.16. Example: payment 1160.00 at 0.16
                     ' gives base 1000.00 and tax 160.00. FormatCurrency returns culture-formatted
                     ' text that is converted back to Decimal on assignment, so the current culture
                     ' must read its own currency format.
-                    nombrecte = FormatCurrency(CDec(CDec(comprobantesDAT.Pagos(iRel).Importe) / (1 + CDec(comprobantesDAT.PorcentajeImpuesto))), 2)
+                    importebase = FormatCurrency(comprobantesDAT.Pagos(iRel).Importe / (1 + comprobantesDAT.PorcentajeImpuesto), 2)
                     ' The tax is computed from the already rounded base and stays unrounded here.
                     ' It is rounded away from zero to two places when written and when totalled.
-                    TIVA = CDec(nombrecte) * CDec(comprobantesDAT.PorcentajeImpuesto)
+                    TIVA = importebase * comprobantesDAT.PorcentajeImpuesto
 
                     wpagos.Pago(0).DoctoRelacionado(iRel).ObjetoImpDR = c_ObjetoImpp.Item02
                     wpagos.Pago(0).DoctoRelacionado(iRel).EquivalenciaDRSpecified = True
@@ -281,7 +273,7 @@ Partial Public Class generacionfactura
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR(0) {}
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0) = New PagosPagoDoctoRelacionadoImpuestosDRTrasladoDR
 
-                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = CDec(nombrecte)
+                    wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).BaseDR = importebase
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDRSpecified = True
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImporteDR = Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).ImpuestoDR = c_Impuestop.Item002
@@ -290,14 +282,14 @@ Partial Public Class generacionfactura
                     ' The rate is written with six decimals, so 0.16 becomes 0.160000.
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).TasaOCuotaDR = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6)
                     wpagos.Pago(0).DoctoRelacionado(iRel).ImpuestosDR.TrasladosDR(0).TipoFactorDR = c_TipoFactorp.Tasa
-                    ttot = ttot + tbase
+                    ttot = ttot + importepago
 
                     ' The totals add the per-document rounded figures. BaseP, ImporteP and the
                     ' IVA16 totals therefore always equal the sum of the DoctoRelacionado lines,
                     ' with no extra rounding drift.
-                    montodist = montodist + nombrecte
+                    montodist = montodist + importebase
                     totaldist = totaldist + Math.Round(CDec(TIVA), 2, MidpointRounding.AwayFromZero)
-                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.IdComprobante = wcomprobanteOriginal)(0).Id
+                    Dim IDPAGOPARCIALIDAD = (From o In r.Pagos Where o.IdComprobante = idcomprobante)(0).Id
                     Dim iCont = 0
                     ' NumParcialidad is the 1-based position of this payment among the invoice's
                     ' payments ordered by Id. Example: Ids 5, 8 and 12 with IdPago 8 give 2. If
@@ -346,7 +338,7 @@ Partial Public Class generacionfactura
                 CreaXMLFP(wcomprobante, xmlFilename, True)
 
                 ' The payments complement is written to the same path as the comprobante file and
-                ' replaces it. It is read back into docLeep before the comprobante is serialized
+                ' replaces it. It is read back into docPagos before the comprobante is serialized
                 ' again, because that second write overwrites the payments file with the full
                 ' comprobante.
                 Dim xmlpagosFilename As String = Path.Combine(filepathxml, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
@@ -357,11 +349,11 @@ Partial Public Class generacionfactura
                 Dim doc = New XmlDocument()
                 doc.Load(xmlFilename)
 
-                Dim docLeep = New XmlDocument()
+                Dim docPagos = New XmlDocument()
                 ' This read has to come before the comprobante is written back to the same path;
                 ' after that the file no longer holds the Pagos element.
-                docLeep.Load(xmlpagosFilename)
-                wcomprobante.Complemento = New ComprobanteComplemento() With {.Any = {TryCast(docLeep.ImportNode(docLeep.DocumentElement, True), XmlElement)}}
+                docPagos.Load(xmlpagosFilename)
+                wcomprobante.Complemento = New ComprobanteComplemento() With {.Any = {TryCast(docPagos.ImportNode(docPagos.DocumentElement, True), XmlElement)}}
 
                 CreaXMLFP(wcomprobante, xmlFilename, True)
                 '------------------------------------------------------------------------------
@@ -406,7 +398,6 @@ Partial Public Class generacionfactura
                 ' string, Base64-encoded for the Sello attribute.
                 digitalSeal = rsa.SignData(Encoding.UTF8.GetBytes(cadenaOriginal), "SHA256")
                 selloDigital = Convert.ToBase64String(digitalSeal)
-                Dim foliosello As String = "1"
                 ' Sello is the last value set before the comprobante is serialized for stamping;
                 ' the serialization right after it writes the signed file.
                 wcomprobante.Sello = selloDigital
@@ -427,8 +418,6 @@ Partial Public Class generacionfactura
                 'PAC
                 '-------------
                 'Llamada al web service para que nos devuelva el timbrado de los atributos del timbrado
-                Dim content As Byte() = System.Text.Encoding.UTF8.GetBytes(docGen.InnerXml)
-                Dim strBase64 As String = System.Convert.ToBase64String(content)
 
                 Dim apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
 
@@ -441,7 +430,6 @@ Partial Public Class generacionfactura
 
 
                 Dim pathgeneraxml As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
-                Dim resultadotimbrado As Object = RespuestaTimbrado
 
 
                 ' An empty data field means stamping failed. The message is written to the .bit
@@ -483,17 +471,17 @@ Partial Public Class generacionfactura
 
                 Dim mstream As New MemoryStream(byteArray)
 
-                Dim serialExamen As New System.Xml.Serialization.XmlSerializer(GetType(Pagos))
+                Dim serialPagos As New System.Xml.Serialization.XmlSerializer(GetType(Pagos))
                 ' deserializamos nuestro objeto
                 Dim docpago As Pagos
-                docpago = CType(serialExamen.Deserialize(mstream), Pagos)
+                docpago = CType(serialPagos.Deserialize(mstream), Pagos)
 
                 Dim docestamp = New XmlDocument()
                 docestamp.Load(pathgeneraxml & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 ' GetElementsByTagName matches the qualified name, so these lookups only find
                 ' nodes written with the cfdi prefix.
                 Dim nodoObtenido As System.Xml.XmlNodeList = docestamp.GetElementsByTagName("cfdi:Comprobante")
-                Dim CFDIVersion As Object = ""
+                Dim CFDITipoComprobante As Object = ""
                 Dim CFDISerie As Object = ""
                 Dim CFDIFolio As Object = ""
                 Dim Cfecha As Object = ""
@@ -509,15 +497,12 @@ Partial Public Class generacionfactura
                 Dim UsoCfdi As Object = ""
                 Dim Lugarexp As Object = ""
                 Dim cdescuento As Object = ""
-                Dim Formapagoenca As Object = ""
-                Dim tipodoc As Object = "Pago"
 
                 If nodoObtenido.Count > 0 Then
                     'Se obtiene la informacion del comprobante.-----------------
                     For Each node As XmlElement In nodoObtenido
-                        ' CFDIVersion receives TipoDeComprobante, not Version; it feeds
-                        ' titcodcomprobante in the report.
-                        CFDIVersion = VarXml(node, "TipoDeComprobante")
+                        ' CFDITipoComprobante feeds titcodcomprobante in the report.
+                        CFDITipoComprobante = VarXml(node, "TipoDeComprobante")
                         CFDISerie = VarXml(node, "Serie")
                         CFDIFolio = VarXml(node, "Folio")
                         Cfecha = VarXml(node, "Fecha")
@@ -621,7 +606,7 @@ Partial Public Class generacionfactura
                 Dim ImpSaldoAnt As String = ""
                 Dim ImpPagado As String = ""
                 Dim ImpSaldoInsoluto As String = ""
-                Dim beforev = ""
+                Dim MonedaDR = ""
 
                 Dim TipoCadPago As String = ""
                 Dim CertPago As String = ""
@@ -720,7 +705,7 @@ Partial Public Class generacionfactura
                             ImpSaldoAnt = drelb.ImpSaldoAnt
                             ImpPagado = drelb.ImpPagado
                             ImpSaldoInsoluto = drelb.ImpSaldoInsoluto
-                            beforev = CStr(drelb.MonedaDR)
+                            MonedaDR = CStr(drelb.MonedaDR)
 
                             ' Each related document must have at least one transfer; the ones
                             ' built above always have exactly one.
@@ -743,7 +728,7 @@ Partial Public Class generacionfactura
                             ' columns added above. MetodoDePagoDR is never assigned, so that
                             ' column is always empty.
                             DTRelacionado.Rows.Add("", idDocumento, Serie, Folio, TipoCambioDR, MetodoDePagoDR, NumParcialidad, ImpSaldoAnt, ImpPagado,
-                                              ImpSaldoInsoluto, beforev, BaseDR, ImpuestoDR, TipoFactorDR, TasaOCuotaDR, ImporteDR)
+                                              ImpSaldoInsoluto, MonedaDR, BaseDR, ImpuestoDR, TipoFactorDR, TasaOCuotaDR, ImporteDR)
                         Next
                     Next
                 End If
@@ -758,10 +743,7 @@ Partial Public Class generacionfactura
 
                         For Each xnodo In nodoObtenido.Item(0)
                             If xnodo.LocalName Like "CfdiRelacionado" Then
-                                Dim ely As XmlElement
-                                ely = CType(xnodo, XmlElement)
-                                uuidorre = VarXml(ely, "UUID")
-                                xnodo = ely
+                                uuidorre = VarXml(CType(xnodo, XmlElement), "UUID")
                             End If
                         Next
                     Next
@@ -775,11 +757,6 @@ Partial Public Class generacionfactura
                 Dim pvalu As String = ""
                 Dim Imp2 As String = ""
                 Dim idesc As String = ""
-                Dim bon As String = ""
-                Dim TipoFactor As String = ""
-                Dim TasaOCuota As String = ""
-                Dim importec As String = ""
-                Dim porDes As String = ""
 
                 Dim DTConceptos As New DataTable
                 DTConceptos.Columns.Add("ClaveProdser", Type.GetType("System.String"))
@@ -828,15 +805,14 @@ Partial Public Class generacionfactura
                 End If
 
                 Dim localReportPie As New ReportDocument
-                Dim ruap As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
+                Dim rutareportes As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
 
-                localReportPie.Load(ruap & "pagos2cfdi40.rpt")
+                localReportPie.Load(rutareportes & "pagos2cfdi40.rpt")
 
                 'Pasando valores al reporte desde el DataTable
                 Dim ds As New DataSet
                 Dim DTA As New DataTable
                 Dim dtc As New DataTable
-                Dim dti As New DataTable
 
                 DTA = DTConceptos.Copy
                 ' The table names must match the tables the report was designed against. The
@@ -880,9 +856,9 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("titnombreexpide", comprobantesDAT.FacturacionDir.Descripcion)
                 localReportPie.SetParameterValue("titdireccionexpide", comprobantesDAT.FacturacionDir.Descripcion)
 
-                localReportPie.SetParameterValue("titciudadexpide", CType(comprobantesDAT.FacturacionDir, Direccion).Ciudad.Nombre)
-                localReportPie.SetParameterValue("titestadoexpide", CType(comprobantesDAT.FacturacionDir, Direccion).Estado.Nombre)
-                localReportPie.SetParameterValue("titcpexpide", CType(comprobantesDAT.FacturacionDir, Direccion).CodigoPostal)
+                localReportPie.SetParameterValue("titciudadexpide", comprobantesDAT.FacturacionDir.Ciudad.Nombre)
+                localReportPie.SetParameterValue("titestadoexpide", comprobantesDAT.FacturacionDir.Estado.Nombre)
+                localReportPie.SetParameterValue("titcpexpide", comprobantesDAT.FacturacionDir.CodigoPostal)
                 localReportPie.SetParameterValue("titcodigoexpedicion", Lugarexp)
 
                 localReportPie.SetParameterValue("tittipodocumento", "Pago")
@@ -891,15 +867,15 @@ Partial Public Class generacionfactura
 
                 localReportPie.SetParameterValue("titfecha", Cfecha)
 
-                localReportPie.SetParameterValue("titcodcomprobante", CFDIVersion)
+                localReportPie.SetParameterValue("titcodcomprobante", CFDITipoComprobante)
                 'Cliente
                 localReportPie.SetParameterValue("secnombrecliente", Receptor)
                 localReportPie.SetParameterValue("secrfc", CFDIReceptorRFC)
 
                 localReportPie.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
-                localReportPie.SetParameterValue("secciudad", CType(comprobantesDAT.Direccion, Direccion).Ciudad.Nombre)
-                localReportPie.SetParameterValue("secestado", CType(comprobantesDAT.Direccion, Direccion).Estado.Nombre)
-                localReportPie.SetParameterValue("seccp", CType(comprobantesDAT.Direccion, Direccion).CodigoPostal)
+                localReportPie.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
+                localReportPie.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
+                localReportPie.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
 
 
                 localReportPie.SetParameterValue("seccodusocfdi", UsoCfdi)
@@ -927,7 +903,7 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("reliddocumento", idDocumento)
                 localReportPie.SetParameterValue("relserie", Serie)
                 localReportPie.SetParameterValue("relfolio", Folio)
-                localReportPie.SetParameterValue("relmoneda", beforev) 'Debe ser el codigo de la moneda y no el nombre
+                localReportPie.SetParameterValue("relmoneda", MonedaDR) 'Debe ser el codigo de la moneda y no el nombre
                 localReportPie.SetParameterValue("reltipodecambio", "1")
                 localReportPie.SetParameterValue("relmetododepago", MetodoDePagoDR)
                 localReportPie.SetParameterValue("relparcialidad", NumParcialidad)
@@ -949,7 +925,7 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("piecodmetododepago", metodoDePago)
                 localReportPie.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 localReportPie.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
-                localReportPie.SetParameterValue("pieregimen", CType("601 General Ley de Personas Morales", String))
+                localReportPie.SetParameterValue("pieregimen", "601 General Ley de Personas Morales")
 
                 localReportPie.SetParameterValue("piecadenaorigina", cadenaOriginal)
 
@@ -1004,13 +980,10 @@ Partial Public Class generacionfactura
                 ' named like the XML, so a later run for the same RFC, serie and folio overwrites
                 ' it.
                 pathpdf = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim filenameC As Object = "Fact"
-                Dim ajjg As Guid = Guid.NewGuid
 
-                Dim myGuidString As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim filenameNERWE As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim Namepdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                localReportPie.ExportToDisk(ExportFormatType.PortableDocFormat, myGuidString)
+                Dim rutapdf As String = pathpdf & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
+                Dim nombrepdf As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
+                localReportPie.ExportToDisk(ExportFormatType.PortableDocFormat, rutapdf)
 
                 localReportPie.Close()
                 localReportPie.Dispose()
@@ -1032,10 +1005,10 @@ Partial Public Class generacionfactura
                 DTRE.Columns.Add("METODODEPAGO", Type.GetType("System.String"))
                 Dim strxml As String = "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml"
 
-                DTRE.Rows.Add(CFDIFolio, CFDISerie, CFDISerie + CFDIFolio.ToString(), fechatim, uid, 0, 0, 0, 0, strxml, filenameNERWE, _cfdimoneda, "1.0", CFDIMetodoPago)
+                DTRE.Rows.Add(CFDIFolio, CFDISerie, CFDISerie + CFDIFolio.ToString(), fechatim, uid, 0, 0, 0, 0, strxml, nombrepdf, _cfdimoneda, "1.0", CFDIMetodoPago)
                 'Guardar el timbre del documento
                 comprobantesDAT.Timbre = New Timbre() With {.UUID = uid, .Fecha = fechatim, .IdComprobante = comprobantesDAT.Id}
-                comprobantesDAT.NombrePDF = filenameNERWE
+                comprobantesDAT.NombrePDF = nombrepdf
                 comprobantesDAT.NombreXML = strxml
                 Return comprobantesDAT
             Catch ex As Exception
