@@ -492,7 +492,7 @@ Partial Public Class generacionfactura
                 Dim CFDITotal As Object = ""
                 Dim _cfdimoneda As Object = ""
                 Dim condiciones As Object = ""
-                Dim metodoDePago As Object = ""
+                Dim CFDIFormaPago As Object = ""
                 Dim CFDIMetodoPago As Object = ""
                 Dim UsoCfdi As Object = ""
                 Dim Lugarexp As Object = ""
@@ -515,7 +515,7 @@ Partial Public Class generacionfactura
 
                         _cfdimoneda = VarXml(node, "Moneda")
                         condiciones = VarXml(node, "condicionesDePago")
-                        metodoDePago = VarXml(node, "FormaPago")
+                        CFDIFormaPago = VarXml(node, "FormaPago")
                         CFDIMetodoPago = VarXml(node, "MetodoPago")
                         UsoCfdi = VarXml(node, "UsoCFDI")
                         Lugarexp = VarXml(node, "LugarExpedicion")
@@ -880,7 +880,7 @@ Partial Public Class generacionfactura
 
                 localReportPie.SetParameterValue("seccodusocfdi", UsoCfdi)
                 localReportPie.SetParameterValue("secnombreusocfdi", "Pagos")
-                localReportPie.SetParameterValue("seccodformapago", metodoDePago)
+                localReportPie.SetParameterValue("seccodformapago", CFDIFormaPago)
                 localReportPie.SetParameterValue("secmoneda", _cfdimoneda)
 
 
@@ -922,7 +922,7 @@ Partial Public Class generacionfactura
                 localReportPie.SetParameterValue("piefechadecertificado", fechatim)
                 localReportPie.SetParameterValue("pienocertificadosat", nocertsat)
 
-                localReportPie.SetParameterValue("piecodmetododepago", metodoDePago)
+                localReportPie.SetParameterValue("piecodmetododepago", CFDIFormaPago)
                 localReportPie.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 localReportPie.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 localReportPie.SetParameterValue("pieregimen", "601 General Ley de Personas Morales")
