@@ -26,11 +26,10 @@ Partial Public Class generacionfactura
                 With XmlDocu
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     Dim dtfecha As DateTime = comprobantesDAT.Fecha
-                    Dim dtfecha2 As DateTime = Convert.ToDateTime(dtfecha)
 
 
                     ' This is local time with no offset; "T" is a literal in the custom format.
-                    .Fecha = dtfecha2.ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = dtfecha.ToString("yyyy-MM-ddTHH:mm:ss")
 
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
@@ -87,11 +86,7 @@ Partial Public Class generacionfactura
 
 
                     Dim Contconcepto As Int32 = 0
-                    Dim ClaveProdServ As Object = 16
-                    Dim Descuento2 As Decimal = 0.0
                     Dim impuestostrasladados As Decimal = 0.0
-                    Dim iva As Decimal = 0.0 '''total impuestos
-                    Dim importe As Decimal = 0.0
                     Dim interesimp As Decimal = 0.0 ''importe a restar a interes
                     Dim iImportePrincipal As Decimal = 0.0
 
@@ -255,11 +250,8 @@ Partial Public Class generacionfactura
                     ' FormatCurrency yields a string in the current culture's currency format,
                     ' with negatives in parentheses from the fourth argument. Assigning it to a
                     ' Decimal relies on the same culture to parse it back.
-                    Dim gTotal As Decimal = FormatCurrency(impuestostrasladados, 2, TriState.True, TriState.True)
-                    Dim gTotaldescuento As String = FormatCurrency(Descuento2, 6, TriState.True, TriState.True)
                     XmlDocu.DescuentoSpecified = False
                     .SubTotal = FormatCurrency(iImportePrincipal, 2, TriState.True, TriState.True)
-                    Dim dbSubTotal As Decimal = FormatCurrency(iImportePrincipal, 2, TriState.True, TriState.True)
                     'math round para sumay no perder penitiesss
                     Dim mSubtotal As Decimal = Math.Round(iImportePrincipal, 2, MidpointRounding.AwayFromZero)
                     ' Subtotal and tax are each rounded half away from zero before adding, so
@@ -269,7 +261,6 @@ Partial Public Class generacionfactura
                     Dim mImpuesto As Decimal = Math.Round(impuestostrasladados, 2, MidpointRounding.AwayFromZero)
                     'math round
                     .Total = FormatCurrency(mSubtotal + mImpuesto, 2, TriState.True, TriState.True)
-                    Dim dbTotal As Decimal = FormatCurrency(mSubtotal + mImpuesto, 2, TriState.True, TriState.True)
 
 
                 End With ' xml
@@ -283,13 +274,11 @@ Partial Public Class generacionfactura
                 CreaXML(XmlDocu, rutaxmltmp, True)
                 Dim cert As New X509Certificate2()
                 Dim arRutaCer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
-                Dim cf As Byte() = ReadFile(arRutaCer)
-                cert = New X509Certificate2(cf)
+                cert = New X509Certificate2(ReadFile(arRutaCer))
 
                 ' 1) Certificado 
-                Dim cert2 = Convert.ToBase64String(cert.GetRawCertData())
                 ' Certificado is the base64 of the DER certificate bytes.
-                XmlDocu.Certificado = cert2
+                XmlDocu.Certificado = Convert.ToBase64String(cert.GetRawCertData())
                 Dim varnumCert As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
                 ' NoCertificado comes from configuration, not from the certificate file read
                 ' above, so APL.CertNumber and APL.CertFile have to be changed together.
@@ -324,7 +313,6 @@ Partial Public Class generacionfactura
                 Dim arDocumento As Byte() = RSAAlg.SignData(System.Text.Encoding.UTF8.GetBytes(Cadenaoriginal), "SHA256")
 
                 Dim docFirmado As String = Convert.ToBase64String(arDocumento)
-                Dim rvi As String = "1"
 
                 ' The seal is set only after the chain is computed, because it is the signature of
                 ' that chain. The next write is the final signed serialization.
@@ -344,9 +332,6 @@ Partial Public Class generacionfactura
                 xmlDoctmp.Save(rutaxmlcfdi)
 
                 ' Cargamos el contenido del xml con el que se mandará certificar a FacturAloplus
-                Dim bytesxml As Byte() = System.Text.Encoding.UTF8.GetBytes(xmlDoctmp.InnerXml)
-                ' The stamping payload is the final saved document as UTF-8, base64-encoded.
-                Dim xmlenbase64 As String = System.Convert.ToBase64String(bytesxml)
 
                 Dim varApikey As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                 Dim clientfacfa As New facturaloplus.ServicioTimbradoWSPortTypeClient
@@ -416,7 +401,6 @@ Partial Public Class generacionfactura
                 Dim varcondiciones = ""
                 Dim varmetodo = ""
                 Dim varcertificadosat = ""
-                Dim varselloCFDI = ""
                 Dim varUsoCFDI = ""
                 Dim varLugarExpedicion = ""
                 Dim varTipoDeComprobante = ""
@@ -743,7 +727,6 @@ Partial Public Class generacionfactura
                 ' "Docto 123".
                 reportfacturaE.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
 
-                Dim StrUrl As String = "https://vault.example/Vault/"
                 Dim CFDPdfFormByKey As String = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString() 'CFD.PDFFormByKey
                 Dim sRfc As String = varRfcR + ":" + varserie
                 Dim StrBytesRfc As Byte() = System.Text.Encoding.UTF8.GetBytes(sRfc)
@@ -784,12 +767,10 @@ Partial Public Class generacionfactura
                 '  rutapdf
                 Dim varRutapdf = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim filesaved = "Fact" & Guid.NewGuid().ToString()
                 ' The PDF name depends only on RFC, Serie and Folio, so re-running a folio
                 ' overwrites its PDF. NombrePDF keeps just the file name.
                 Dim nombrepdf As String = varRutapdf & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim nombrepdf2 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim nombrepdf3 As String = varRutapdf & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 reportfacturaE.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, nombrepdf)
                 reportfacturaE.Close()
