@@ -389,7 +389,7 @@ Partial Public Class generacionfactura
                 ' using the cfdi prefix. Each of these loops keeps the last match.
                 Dim myNode As XmlNodeList = xmlDoc.GetElementsByTagName("cfdi:Comprobante")
 
-                Dim varechoxyes As XmlElement
+                Dim nodoElemento As XmlElement
                 Dim varserie = ""
                 Dim varfolio = ""
                 Dim varfecha = ""
@@ -407,25 +407,25 @@ Partial Public Class generacionfactura
                 Dim varDescuentoComp = ""
 
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varTipoDeComprobante = VarXml(varechoxyes, "TipoDeComprobante")
-                        varserie = VarXml(varechoxyes, "Serie")
-                        varfolio = VarXml(varechoxyes, "Folio")
-                        varfecha = VarXml(varechoxyes, "Fecha")
-                        varsello = VarXml(varechoxyes, "Sello")
-                        varcertificado = VarXml(varechoxyes, "NoCertificado")
-                        varsubtotal = VarXml(varechoxyes, "SubTotal")
-                        varDescuentoComp = VarXml(varechoxyes, "Descuento")
-                        vartotal = VarXml(varechoxyes, "Total")
-                        varmoneda = VarXml(varechoxyes, "Moneda")
-                        varcondiciones = VarXml(varechoxyes, "condicionesDePago")
+                    For Each nodoElemento In myNode
+                        varTipoDeComprobante = VarXml(nodoElemento, "TipoDeComprobante")
+                        varserie = VarXml(nodoElemento, "Serie")
+                        varfolio = VarXml(nodoElemento, "Folio")
+                        varfecha = VarXml(nodoElemento, "Fecha")
+                        varsello = VarXml(nodoElemento, "Sello")
+                        varcertificado = VarXml(nodoElemento, "NoCertificado")
+                        varsubtotal = VarXml(nodoElemento, "SubTotal")
+                        varDescuentoComp = VarXml(nodoElemento, "Descuento")
+                        vartotal = VarXml(nodoElemento, "Total")
+                        varmoneda = VarXml(nodoElemento, "Moneda")
+                        varcondiciones = VarXml(nodoElemento, "condicionesDePago")
                         ' varmetodo receives FormaPago and varcertificadosat receives MetodoPago.
                         ' The report parameters seccodformapago and piecodmetododepago rely on
                         ' this mapping.
-                        varmetodo = VarXml(varechoxyes, "FormaPago")
-                        varcertificadosat = VarXml(varechoxyes, "MetodoPago")
-                        varUsoCFDI = VarXml(varechoxyes, "UsoCFDI")
-                        varLugarExpedicion = VarXml(varechoxyes, "LugarExpedicion")
+                        varmetodo = VarXml(nodoElemento, "FormaPago")
+                        varcertificadosat = VarXml(nodoElemento, "MetodoPago")
+                        varUsoCFDI = VarXml(nodoElemento, "UsoCFDI")
+                        varLugarExpedicion = VarXml(nodoElemento, "LugarExpedicion")
 
                     Next
 
@@ -438,10 +438,10 @@ Partial Public Class generacionfactura
 
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Emisor")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varRfc = VarXml(varechoxyes, "Rfc")
-                        varNombre = VarXml(varechoxyes, "Nombre")
-                        varRegimen = VarXml(varechoxyes, "RegimenFiscal")
+                    For Each nodoElemento In myNode
+                        varRfc = VarXml(nodoElemento, "Rfc")
+                        varNombre = VarXml(nodoElemento, "Nombre")
+                        varRegimen = VarXml(nodoElemento, "RegimenFiscal")
 
                     Next
                 End If
@@ -450,12 +450,12 @@ Partial Public Class generacionfactura
                 Dim VarNombreR = ""
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Receptor")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varRfcR = VarXml(varechoxyes, "Rfc")
-                        VarNombreR = VarXml(varechoxyes, "Nombre")
+                    For Each nodoElemento In myNode
+                        varRfcR = VarXml(nodoElemento, "Rfc")
+                        VarNombreR = VarXml(nodoElemento, "Nombre")
                         ' In 3.3, UsoCFDI sits on Receptor, so this overwrites the value read at
                         ' Comprobante level.
-                        varUsoCFDI = VarXml(varechoxyes, "UsoCFDI")
+                        varUsoCFDI = VarXml(nodoElemento, "UsoCFDI")
 
                     Next
                 End If
@@ -467,8 +467,8 @@ Partial Public Class generacionfactura
                 ' Impuestos, the one holding TotalImpuestosTrasladados.
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Impuestos")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        vartotalimp = VarXml(varechoxyes, "TotalImpuestosTrasladados")
+                    For Each nodoElemento In myNode
+                        vartotalimp = VarXml(nodoElemento, "TotalImpuestosTrasladados")
 
                     Next
                 End If
