@@ -399,8 +399,8 @@ Partial Public Class generacionfactura
                 Dim vartotal = ""
                 Dim varmoneda = ""
                 Dim varcondiciones = ""
-                Dim varmetodo = ""
-                Dim varcertificadosat = ""
+                Dim varformapago = ""
+                Dim varmetodopago = ""
                 Dim varUsoCFDI = ""
                 Dim varLugarExpedicion = ""
                 Dim varTipoDeComprobante = ""
@@ -419,11 +419,11 @@ Partial Public Class generacionfactura
                         vartotal = VarXml(nodoElemento, "Total")
                         varmoneda = VarXml(nodoElemento, "Moneda")
                         varcondiciones = VarXml(nodoElemento, "condicionesDePago")
-                        ' varmetodo receives FormaPago and varcertificadosat receives MetodoPago.
+                        ' varformapago receives FormaPago and varmetodopago receives MetodoPago.
                         ' The report parameters seccodformapago and piecodmetododepago rely on
                         ' this mapping.
-                        varmetodo = VarXml(nodoElemento, "FormaPago")
-                        varcertificadosat = VarXml(nodoElemento, "MetodoPago")
+                        varformapago = VarXml(nodoElemento, "FormaPago")
+                        varmetodopago = VarXml(nodoElemento, "MetodoPago")
                         varUsoCFDI = VarXml(nodoElemento, "UsoCFDI")
                         varLugarExpedicion = VarXml(nodoElemento, "LugarExpedicion")
 
@@ -691,7 +691,7 @@ Partial Public Class generacionfactura
                     reportfacturaE.SetParameterValue("secnombreusocfdi", comprobantesDAT.NombreUsoCFDI)
                 End If
 
-                reportfacturaE.SetParameterValue("seccodformapago", varmetodo)
+                reportfacturaE.SetParameterValue("seccodformapago", varformapago)
 
                 reportfacturaE.SetParameterValue("secmoneda", varmoneda)
                 reportfacturaE.SetParameterValue("cformapago", comprobantesDAT.FormaPago)
@@ -703,7 +703,7 @@ Partial Public Class generacionfactura
                 reportfacturaE.SetParameterValue("piefechadecertificado", varfechtimbre)
                 reportfacturaE.SetParameterValue("pienocertificadosat", varnocertsat)
 
-                reportfacturaE.SetParameterValue("piecodmetododepago", varcertificadosat)
+                reportfacturaE.SetParameterValue("piecodmetododepago", varmetodopago)
                 reportfacturaE.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 reportfacturaE.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 reportfacturaE.SetParameterValue("pieregimen", "General Ley de Personas Morales")
@@ -800,7 +800,7 @@ Partial Public Class generacionfactura
 
                     Dim NombreXml As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString() & ".xml"
 
-                    dtcorreo.Rows.Add(varfolio, varserie, varserie + varfolio.ToString, varfechtimbre, varfoliof, varsubtotal, Val(varDescuento), vartotalimp, vartotal, NombreXml, nombrepdf2, varmoneda, "1.0", varcertificadosat, "MXN", "")
+                    dtcorreo.Rows.Add(varfolio, varserie, varserie + varfolio.ToString, varfechtimbre, varfoliof, varsubtotal, Val(varDescuento), vartotalimp, vartotal, NombreXml, nombrepdf2, varmoneda, "1.0", varmetodopago, "MXN", "")
 
                     ' Timbre and NombreXML are set only for an emitted invoice; NombrePDF is set
                     ' in both modes.
