@@ -14,7 +14,7 @@ Partial Public Class generacionfactura
                 Dim Comprobante As New Comprobante
                 With Comprobante
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     ' The serializer emits optional attributes only when the matching Specified
@@ -47,9 +47,7 @@ Partial Public Class generacionfactura
                         ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     End If
                     Dim Indiceconcepto As Integer = 0
-                    Dim Desglose As Integer = 16
                     Dim sumaiva As Decimal = 0.0
-                    Dim sumaDescuento As Decimal = 0.0
                     Dim sumaSinDescuon As Decimal = 0.0
                     Dim Ivatotal As Decimal = 0.0
                     Dim subtotalcalc As Decimal = 0.0
@@ -143,13 +141,11 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
                     Ivatotal = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
-                    Dim ivaformat As String = FormatCurrency(sumaDescuento, 6, TriState.True, TriState.True)
 
                     ' With DescuentoSpecified False, the "0.00" set at 30 is not written to the
                     ' XML, and neither are the concept-level discounts.
                     .DescuentoSpecified = False
                     .SubTotal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
-                    Dim restsubtotal As Decimal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
                     ' The total is built from the two rounded figures, so it always equals
                     ' SubTotal plus TotalImpuestosTrasladados as written. Example: 86.2068965…
                     ' plus 13.7931034… rounds to 86.21 + 13.79 = 100.00. Totals come from the
@@ -158,7 +154,6 @@ Partial Public Class generacionfactura
                     Dim subt1 As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
                     Dim subt2 As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
                     .Total = FormatCurrency(subt1 + subt2, 2, TriState.True, TriState.True)
-                    Dim realtotal As Decimal = FormatCurrency(subt1 + subt2, 2, TriState.True, TriState.True)
                 End With
                 Dim direct As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 ' The name cfdi + RFC + Serie + Folio is reused for the .xml, .bit, .png and .pdf
@@ -169,11 +164,9 @@ Partial Public Class generacionfactura
                 ' Cargar el certificado
                 Dim cert As New X509Certificate2()
                 Dim Localcer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
-                Dim k As Byte() = ReadFile(Localcer)
-                cert = New X509Certificate2(k)
+                cert = New X509Certificate2(ReadFile(Localcer))
 
-                Dim CertBase64 = Convert.ToBase64String(cert.GetRawCertData)
-                Comprobante.Certificado = CertBase64
+                Comprobante.Certificado = Convert.ToBase64String(cert.GetRawCertData)
                 Dim NoCertificado As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
                 Comprobante.NoCertificado = NoCertificado
                 Dim rutaxml As String = Path.Combine(direct, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
@@ -204,7 +197,6 @@ Partial Public Class generacionfactura
                 ' Convertir la firma a Base64
                 Dim SelloBase64 As String = Convert.ToBase64String(SelloFirmado)
 
-                Dim Factor As String = "1"
                 Comprobante.Sello = SelloBase64
 
                 CreaXML(Comprobante, rutaxml, True)
@@ -216,8 +208,6 @@ Partial Public Class generacionfactura
                 atributo.Value = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
                 document.DocumentElement.SetAttributeNode(atributo)
                 document.Save(rutaxml)
-                Dim buffer() As Byte = System.Text.Encoding.UTF8.GetBytes(document.InnerXml)
-                Dim strXMLBase64 As String = Convert.ToBase64String(buffer)
 
 
                 Dim apifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
@@ -226,7 +216,6 @@ Partial Public Class generacionfactura
                 Dim XMLpath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
                 If Vemitir Then
                     response = ws.timbrar(apifacturalo, document.InnerXml)
-                    Dim sal = response
                     ' An empty data payload is the failure signal. The service message is logged
                     ' and thrown, so nothing is saved under APL.XMLPath.
                     If response.data.Length = 0 Then
@@ -619,7 +608,6 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("Leyenda1", comprobantesDAT.FormaCredito.Nombre)
                 ' Str adds a leading space, so sale 123 prints as "Docto 123".
                 rpt.SetParameterValue("leyenda2", "Docto" + Str(comprobantesDAT.IdVenta)) ' folio de la venta 
-                Dim nyxSucursal As String = "https://nyx.comercio.example/Vault/"
                 Dim formpdf As String = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString()
                 ' The download link carries receptor RFC and serie as "RFC:Serie", UTF-8 encoded
                 ' in Base64.
@@ -645,12 +633,9 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("picturepath", rutaimagen)
                 Dim Filepath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim atrr As Object = "Fact"
-                Dim fn = System.Guid.NewGuid()
                 ' Concatenation again, so APL.PDFPath must end with a separator.
                 Dim rutaarchivo As String = Filepath + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
                 Dim nombrearchivo As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim directorio As String = Filepath + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
 
                 rpt.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, rutaarchivo)
                 rpt.Close()
@@ -688,8 +673,7 @@ Partial Public Class generacionfactura
             Catch ex As Exception
                 Dim direc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 Dim file As New System.IO.StreamWriter(direc & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
-                Dim direcc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                file.Write(direcc)
+                file.Write(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
                 file.Write(ex.Message)
                 file.Close()
 
