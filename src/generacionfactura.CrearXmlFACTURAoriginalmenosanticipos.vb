@@ -32,7 +32,7 @@ Partial Public Class generacionfactura
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     ' The date is local time in the fixed pattern yyyy-MM-ddTHH:mm:ss, with no
                     ' offset.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -74,8 +74,6 @@ Partial Public Class generacionfactura
                     ' less get no element.
                     ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     Dim c As Integer = 0
-                    Dim IVA16 As Object = 16
-                    Dim importeTotalSin16 As Decimal = 0
                     Dim ImpuestoSin16 As Decimal = 0
                     Dim importeTotalCon16 As Decimal = 0
                     Dim ImpuestoCon16 As Decimal = 0
@@ -230,9 +228,8 @@ Partial Public Class generacionfactura
                 'Cargamos el Certificado  
                 Dim key As New X509Certificates.X509Certificate2()
                 Dim sCerFile As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString
-                Dim aBinCert As Byte() = ReadFile(sCerFile)
                 Dim b64cert As Object
-                key = New X509Certificate2(aBinCert)
+                key = New X509Certificate2(ReadFile(sCerFile))
                 ' Certificado holds the base64 of the raw DER certificate from the .cer file.
                 b64cert = Convert.ToBase64String(key.GetRawCertData)
                 'Indicamos el Certificado  
@@ -264,7 +261,6 @@ Partial Public Class generacionfactura
                 signedBytes = sigRSA.SignData(Encoding.UTF8.GetBytes(sCadOri), "SHA256")
                 Dim SelloGenerado As String
                 SelloGenerado = Convert.ToBase64String(signedBytes)
-                Dim signString As String = "1"
                 cfd.Sello = SelloGenerado
                 ' Order matters across the three writes to this one path. Certificado and
                 ' NoCertificado must be in the file before the cadena original is built from it.
@@ -286,9 +282,6 @@ Partial Public Class generacionfactura
 
                 xmlDoc.Save(aNombreArchivoTmp1)
 
-                '4. si esta bien convertimos la factura en bytes
-                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(xmlDoc.InnerXml)
-                Dim base64xml As String = System.Convert.ToBase64String(bytes)
 
                 Dim xmlDocimbrado As New XmlDocument()
                 Dim Apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
@@ -300,7 +293,6 @@ Partial Public Class generacionfactura
                 If Vemitir Then
 
 
-                    Dim RTestado As Object = RespuestaTimbre
                     ' An empty data string means the service did not stamp the document. The Catch
                     ' below then rewrites this same .bit file with the message alone.
                     If RespuestaTimbre.data.Length = 0 Then
@@ -658,12 +650,9 @@ Partial Public Class generacionfactura
                 '******************  EXPORTAMOS ACRCHIVO PDF *****************
                 'creamos la ruta
                 Dim RutaPDF As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim carpetaPDF As Object = "Fact"
-                Dim nombreunicode As Guid = Guid.NewGuid
                 Dim pathPDF As String = RutaPDF & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 'asignamos el nombre pdf que va en comprobante electronico 
                 Dim PDFname = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim pathPDFNew As String = RutaPDF & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
 
                 ' The report is closed and disposed after export to release the engine's
                 ' resources.
