@@ -75,8 +75,8 @@ Partial Public Class generacionfactura
                     ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     Dim c As Integer = 0
                     Dim ImpuestoSin16 As Decimal = 0
-                    Dim importeTotalCon16 As Decimal = 0
-                    Dim ImpuestoCon16 As Decimal = 0
+                    Dim sumaImpuesto As Decimal = 0
+                    Dim sumaBase As Decimal = 0
                     Dim porcIntereses As Decimal = 0
                     Dim PorIntConcepto As Decimal = 0
                     If comprobantesDAT.EsUltracredito Then
@@ -127,13 +127,12 @@ Partial Public Class generacionfactura
                                 cfd.Conceptos(c).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = New ComprobanteConceptoImpuestosTraslado() {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency(ValorU / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), _
                                                  .ImporteSpecified = True, .Importe = FormatCurrency(ValorU - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
 
-                                ' The variable names do not match their contents.
-                                ' importeTotalCon16 collects the tax part and ImpuestoCon16
+                                ' sumaImpuesto collects the tax part and sumaBase
                                 ' collects the base. Example: ValorU 116.00 at 0.16 adds 16 here
                                 ' and 100 below. Below, the global Traslado and SubTotal rely on
                                 ' exactly this split.
-                                importeTotalCon16 += (ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                ImpuestoCon16 += ValorU - ((ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaImpuesto += (ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1))
+                                sumaBase += ValorU - ((ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)))
 
                             Else
                                 Dim importeIVA16cubierto As Decimal = 0
@@ -150,8 +149,8 @@ Partial Public Class generacionfactura
                                 cfd.Conceptos(c).Importe = FormatCurrency((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True)
                                 cfd.Conceptos(c).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = New ComprobanteConceptoImpuestosTraslado() {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), _
                                                  .ImporteSpecified = True, .Importe = FormatCurrency(cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
-                                importeTotalCon16 += cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                ImpuestoCon16 += cpt.ImporteTotal - ((cpt.ImporteTotal) - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaImpuesto += cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))
+                                sumaBase += cpt.ImporteTotal - ((cpt.ImporteTotal) - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
                                 ImpuestoSin16 += importeDescCubierto
                             End If
 
@@ -168,17 +167,17 @@ Partial Public Class generacionfactura
                     ' Both figures are rounded once, from unrounded running sums. Base is the sum
                     ' of bases and Importe the sum of taxes. Example: concepts of 116 and 58 give
                     ' Base 150.00, Importe 24.00 and Total 174.00.
-                    .Impuestos = New ComprobanteImpuestos With {.Traslados = New ComprobanteImpuestosTraslado() {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(ImpuestoCon16, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, _
-                                                              .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(importeTotalCon16, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
+                    .Impuestos = New ComprobanteImpuestos With {.Traslados = New ComprobanteImpuestosTraslado() {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(sumaBase, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, _
+                                                              .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(sumaImpuesto, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
-                    .Impuestos.TotalImpuestosTrasladados = FormatCurrency(importeTotalCon16, 2, TriState.True, TriState.True)
+                    .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaImpuesto, 2, TriState.True, TriState.True)
                     Dim ImpuestoSin2 As String
                     ImpuestoSin2 = FormatCurrency(ImpuestoSin16, 6, TriState.True, TriState.True)
                     ' With the Specified flag False, the "0.00" Descuento set earlier is not
                     ' written to the XML.
                     .DescuentoSpecified = False
-                    .SubTotal = FormatCurrency(ImpuestoCon16, 2, TriState.True, TriState.True)
-                    .Total = FormatCurrency(ImpuestoCon16 + importeTotalCon16, 2, TriState.True, TriState.True)
+                    .SubTotal = FormatCurrency(sumaBase, 2, TriState.True, TriState.True)
+                    .Total = FormatCurrency(sumaBase + sumaImpuesto, 2, TriState.True, TriState.True)
 
 
                     dtcartaporte.Columns.Add("tiporela", Type.GetType("System.String"))
