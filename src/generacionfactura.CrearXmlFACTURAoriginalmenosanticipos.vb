@@ -135,14 +135,14 @@ Partial Public Class generacionfactura
                                 sumaBase += ValorU - ((ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)))
 
                             Else
-                                Dim importeIVA16cubierto As Decimal = 0
+                                Dim porcentajeConcepto As Decimal = 0
                                 Dim importeDescCubierto As Decimal = 0
                                 ' This is the concept's share of the whole sale as a percentage,
                                 ' used to apportion the advance amount. Example: 58 of 116 gives
                                 ' 50. An advance of 23.20 becomes 20 net of tax, times 0.5, which
                                 ' adds 10. An Importe of zero throws DivideByZeroException.
-                                importeIVA16cubierto = (cpt.ImporteTotal * 100) / importeTotal
-                                importeDescCubierto = ((ImporteDescuento) / (comprobantesDAT.PorcentajeImpuesto + 1)) * (importeIVA16cubierto / 100)
+                                porcentajeConcepto = (cpt.ImporteTotal * 100) / importeTotal
+                                importeDescCubierto = ((ImporteDescuento) / (comprobantesDAT.PorcentajeImpuesto + 1)) * (porcentajeConcepto / 100)
 
 
                                 cfd.Conceptos(c).ValorUnitario = FormatCurrency((((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)) / cpt.Cantidad), 6, TriState.True, TriState.True)
