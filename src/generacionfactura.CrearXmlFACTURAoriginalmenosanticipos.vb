@@ -77,15 +77,15 @@ Partial Public Class generacionfactura
                     Dim ImpuestoSin16 As Decimal = 0
                     Dim sumaImpuesto As Decimal = 0
                     Dim sumaBase As Decimal = 0
-                    Dim porcIntereses As Decimal = 0
+                    Dim interesesConImpuesto As Decimal = 0
                     Dim PorIntConcepto As Decimal = 0
                     If comprobantesDAT.EsUltracredito Then
 
                         ' Interest is grossed up by the tax rate and spread evenly over all
                         ' concepts. PorcentajeImpuesto is a fraction. Example: 100 of interest at
                         ' 0.16 gives 116, and over 3 concepts each gets 38.666…
-                        porcIntereses = comprobantesDAT.Intereses + (comprobantesDAT.Intereses * comprobantesDAT.PorcentajeImpuesto)
-                        PorIntConcepto = porcIntereses / comprobantesDAT.Conceptos.Count
+                        interesesConImpuesto = comprobantesDAT.Intereses + (comprobantesDAT.Intereses * comprobantesDAT.PorcentajeImpuesto)
+                        PorIntConcepto = interesesConImpuesto / comprobantesDAT.Conceptos.Count
                     End If
                     Dim importeTotal As Decimal = comprobantesDAT.Importe
                     Dim ImporteDescuento As Decimal = 0
