@@ -479,12 +479,12 @@ Partial Public Class generacionfactura
                                 ' Traslado. It only holds while Impuestos is each concept's first
                                 ' child, as built above. The last Traslado wins, so fTasaCuota
                                 ' ends with the last concept's rate.
-                                For Each nodoComplemento In nodeList.Item(0).ChildNodes.Item(cont).ChildNodes.Item(0).ChildNodes.Item(0)
-                                    fBase = VarXml(nodoComplemento, "Base")
-                                    fImpuesto = VarXml(nodoComplemento, "Impuesto")
-                                    fTipoFactor = VarXml(nodoComplemento, "TipoFactor")
-                                    fTasaCuota = VarXml(nodoComplemento, "TasaOCuota")
-                                    fimporte = VarXml(nodoComplemento, "Importe")
+                                For Each nodoTraslado In nodeList.Item(0).ChildNodes.Item(cont).ChildNodes.Item(0).ChildNodes.Item(0)
+                                    fBase = VarXml(nodoTraslado, "Base")
+                                    fImpuesto = VarXml(nodoTraslado, "Impuesto")
+                                    fTipoFactor = VarXml(nodoTraslado, "TipoFactor")
+                                    fTasaCuota = VarXml(nodoTraslado, "TasaOCuota")
+                                    fimporte = VarXml(nodoTraslado, "Importe")
 
                                 Next
                                 cont += 1
