@@ -151,9 +151,9 @@ Partial Public Class generacionfactura
                     ' plus 13.7931034… rounds to 86.21 + 13.79 = 100.00. Totals come from the
                     ' unrounded sums, so they can differ slightly from adding the six-decimal
                     ' concept amounts.
-                    Dim subt1 As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
-                    Dim subt2 As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
-                    .Total = FormatCurrency(subt1 + subt2, 2, TriState.True, TriState.True)
+                    Dim subtotalredondeado As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
+                    Dim ivaredondeado As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
+                    .Total = FormatCurrency(subtotalredondeado + ivaredondeado, 2, TriState.True, TriState.True)
                 End With
                 Dim direct As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 ' The name cfdi + RFC + Serie + Folio is reused for the .xml, .bit, .png and .pdf
