@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
 
                     If comprobantesDAT.EsUltracredito Then
                         ' ReDim takes an upper bound. The credit case reserves Count + 1 slots so
-                        ' the administrative-expense concept at 100 can take the last one.
+                        ' the administrative-expense concept added below can take the last one.
                         ' Otherwise there is exactly one slot per input concept.
                         ReDim .Conceptos(comprobantesDAT.Conceptos.Count)
                     Else
@@ -115,7 +115,7 @@ Partial Public Class generacionfactura
                     Next
                     ' The expense concept is added only for credit sales that are neither Orden
                     ' nor Cobranza and only when interest is positive. Its slot is the extra one
-                    ' reserved at 41.
+                    ' reserved above.
                     If comprobantesDAT.EsUltracredito And comprobantesDAT.Origen <> Nyx.Entities.OrigenComprobante.Orden _
                        And comprobantesDAT.Origen <> Nyx.Entities.OrigenComprobante.Cobranza And interesesMora > 0 Then
                         ' generacion de concepto de gasto administrativo de credito
@@ -142,7 +142,7 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
                     Ivatotal = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
 
-                    ' With DescuentoSpecified False, the "0.00" set at 30 is not written to the
+                    ' With DescuentoSpecified False, the "0.00" set above is not written to the
                     ' XML, and neither are the concept-level discounts.
                     .DescuentoSpecified = False
                     .SubTotal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
@@ -172,7 +172,7 @@ Partial Public Class generacionfactura
                 Dim rutaxml As String = Path.Combine(direct, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 CreaXML(Comprobante, rutaxml, True)
                 Dim XSLTFile As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
-                ' The cadena original is derived from the file written at 147, which already holds
+                ' The cadena original is derived from the file written just above, which already holds
                 ' Certificado and NoCertificado. After this point Sello is the only attribute that
                 ' changes. Changing any other value would make the signature cover a different
                 ' string from the one the service receives.
@@ -180,14 +180,14 @@ Partial Public Class generacionfactura
                 Dim PFXFile As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
                 Dim PFXPassword As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
 
-                ' The private key comes from the PFX, while Certificado at 142 comes from the
+                ' The private key comes from the PFX, while Certificado above comes from the
                 ' separate .cer file at APL.CertFile. NoCertificado comes from configuration.
                 Dim cer As New System.Security.Cryptography.X509Certificates.X509Certificate2(PFXFile, PFXPassword, X509KeyStorageFlags.Exportable)
                 Dim csp As RSACryptoServiceProvider = cer.PrivateKey
 
                 ' Crear un nuevo proveedor de servicios criptográficos RSA con la clave privada
                 Dim rsa As New RSACryptoServiceProvider()
-                ' ExportParameters(True) requires the Exportable flag used at 153. The signature
+                ' ExportParameters(True) requires the Exportable flag used above. The signature
                 ' is RSA PKCS#1 v1.5 over the UTF-8 bytes of the cadena, hashed with SHA-256. It
                 ' is made with a fresh provider holding the imported key rather than the one the
                 ' PFX key was loaded into.
@@ -221,8 +221,8 @@ Partial Public Class generacionfactura
                     If response.data.Length = 0 Then
                         Dim direc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                         ' The path is built by plain concatenation, so APL.BITPath must end with a
-                        ' directory separator. Otherwise this name, and the ones at 201 and 208,
-                        ' would not match the file written through Path.Combine at 133.
+                        ' directory separator. Otherwise this name, and the ones below,
+                        ' would not match the file written through Path.Combine above.
                         Dim file As New System.IO.StreamWriter(direc & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
                         file.Write(response.message)
                         file.Write("Error")
@@ -312,7 +312,7 @@ Partial Public Class generacionfactura
                         Rec_Rfc = VarXml(elmtAttribute, "Rfc")
                         Rec_Nombre = VarXml(elmtAttribute, "Nombre")
                         ' In version 4.0, UsoCFDI is an attribute of Receptor, so this read
-                        ' replaces the one at 243.
+                        ' replaces the one read from Comprobante.
                         Usocfdi = VarXml(elmtAttribute, "UsoCFDI")
                     Next
                 End If
@@ -625,7 +625,7 @@ Partial Public Class generacionfactura
                 Dim Imagedirectori As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.QRPath").ToString()
                 Dim rutaimagen As String = Imagedirectori & "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString() & ".png"
                 ' Modules are 5 pixels with a two-module quiet zone. Error correction is level H,
-                ' set at 551.
+                ' set above.
                 Dim renderer = New Gma.QrCodeNet.Encoding.Windows.Render.GraphicsRenderer(New Gma.QrCodeNet.Encoding.Windows.Render.FixedModuleSize(5, Gma.QrCodeNet.Encoding.Windows.Render.QuietZoneModules.Two), System.Drawing.Brushes.Black, System.Drawing.Brushes.White)
                 Using stream = New System.IO.FileStream(rutaimagen, FileMode.Create)
                     renderer.WriteToStream(qrCode.Matrix, System.Drawing.Imaging.ImageFormat.Png, stream)
