@@ -611,8 +611,8 @@ Partial Public Class generacionfactura
                 Dim formpdf As String = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString()
                 ' The download link carries receptor RFC and serie as "RFC:Serie", UTF-8 encoded
                 ' in Base64.
-                Dim crear As String = Rec_Rfc + ":" + Serie
-                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(crear)
+                Dim rfcserie As String = Rec_Rfc + ":" + Serie
+                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(rfcserie)
                 Dim encoded As String = Convert.ToBase64String(bytes)
                 Dim Finaldestino = formpdf + encoded
                 rpt.SetParameterValue("leyenda3", Finaldestino) ' folio de la venta formato url para descargar pdf ya codeificado 
