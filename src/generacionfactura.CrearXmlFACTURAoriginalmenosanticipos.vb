@@ -286,7 +286,7 @@ Partial Public Class generacionfactura
                 Dim Apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim timbresFac As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim RespuestaTimbre As New facturaloplus.RespuestaTimbrado
-                ' The signed XML is sent as text, not the base64 form, and only to emit.
+                ' The signed XML is sent as text, and only to emit.
                 If Vemitir Then RespuestaTimbre = timbresFac.timbrar(Apifacturalo, xmlDoc.InnerXml)
                 Dim xmlFilePath = ResourceHelper.GetAppSetting("APL.XMLPath").ToString
                 If Vemitir Then
