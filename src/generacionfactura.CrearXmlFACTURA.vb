@@ -14,7 +14,7 @@ Partial Public Class generacionfactura
                 Dim Comprobante As New Comprobante
                 With Comprobante
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     ' The serializer emits optional attributes only when the matching Specified
@@ -40,16 +40,14 @@ Partial Public Class generacionfactura
 
                     If comprobantesDAT.EsUltracredito Then
                         ' ReDim takes an upper bound. The credit case reserves Count + 1 slots so
-                        ' the administrative-expense concept at 100 can take the last one.
+                        ' the administrative-expense concept added below can take the last one.
                         ' Otherwise there is exactly one slot per input concept.
                         ReDim .Conceptos(comprobantesDAT.Conceptos.Count)
                     Else
                         ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     End If
                     Dim Indiceconcepto As Integer = 0
-                    Dim Desglose As Integer = 16
                     Dim sumaiva As Decimal = 0.0
-                    Dim sumaDescuento As Decimal = 0.0
                     Dim sumaSinDescuon As Decimal = 0.0
                     Dim Ivatotal As Decimal = 0.0
                     Dim subtotalcalc As Decimal = 0.0
@@ -117,7 +115,7 @@ Partial Public Class generacionfactura
                     Next
                     ' The expense concept is added only for credit sales that are neither Orden
                     ' nor Cobranza and only when interest is positive. Its slot is the extra one
-                    ' reserved at 41.
+                    ' reserved above.
                     If comprobantesDAT.EsUltracredito And comprobantesDAT.Origen <> Nyx.Entities.OrigenComprobante.Orden _
                        And comprobantesDAT.Origen <> Nyx.Entities.OrigenComprobante.Cobranza And interesesMora > 0 Then
                         ' generacion de concepto de gasto administrativo de credito
@@ -143,22 +141,19 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
                     Ivatotal = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
-                    Dim ivaformat As String = FormatCurrency(sumaDescuento, 6, TriState.True, TriState.True)
 
-                    ' With DescuentoSpecified False, the "0.00" set at 30 is not written to the
+                    ' With DescuentoSpecified False, the "0.00" set above is not written to the
                     ' XML, and neither are the concept-level discounts.
                     .DescuentoSpecified = False
                     .SubTotal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
-                    Dim restsubtotal As Decimal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
                     ' The total is built from the two rounded figures, so it always equals
                     ' SubTotal plus TotalImpuestosTrasladados as written. Example: 86.2068965…
                     ' plus 13.7931034… rounds to 86.21 + 13.79 = 100.00. Totals come from the
                     ' unrounded sums, so they can differ slightly from adding the six-decimal
                     ' concept amounts.
-                    Dim subt1 As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
-                    Dim subt2 As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
-                    .Total = FormatCurrency(subt1 + subt2, 2, TriState.True, TriState.True)
-                    Dim realtotal As Decimal = FormatCurrency(subt1 + subt2, 2, TriState.True, TriState.True)
+                    Dim subtotalredondeado As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
+                    Dim ivaredondeado As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
+                    .Total = FormatCurrency(subtotalredondeado + ivaredondeado, 2, TriState.True, TriState.True)
                 End With
                 Dim direct As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 ' The name cfdi + RFC + Serie + Folio is reused for the .xml, .bit, .png and .pdf
@@ -169,17 +164,15 @@ Partial Public Class generacionfactura
                 ' Cargar el certificado
                 Dim cert As New X509Certificate2()
                 Dim Localcer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
-                Dim k As Byte() = ReadFile(Localcer)
-                cert = New X509Certificate2(k)
+                cert = New X509Certificate2(ReadFile(Localcer))
 
-                Dim CertBase64 = Convert.ToBase64String(cert.GetRawCertData)
-                Comprobante.Certificado = CertBase64
+                Comprobante.Certificado = Convert.ToBase64String(cert.GetRawCertData)
                 Dim NoCertificado As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
                 Comprobante.NoCertificado = NoCertificado
                 Dim rutaxml As String = Path.Combine(direct, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 CreaXML(Comprobante, rutaxml, True)
                 Dim XSLTFile As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
-                ' The cadena original is derived from the file written at 147, which already holds
+                ' The cadena original is derived from the file written just above, which already holds
                 ' Certificado and NoCertificado. After this point Sello is the only attribute that
                 ' changes. Changing any other value would make the signature cover a different
                 ' string from the one the service receives.
@@ -187,14 +180,14 @@ Partial Public Class generacionfactura
                 Dim PFXFile As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
                 Dim PFXPassword As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
 
-                ' The private key comes from the PFX, while Certificado at 142 comes from the
+                ' The private key comes from the PFX, while Certificado above comes from the
                 ' separate .cer file at APL.CertFile. NoCertificado comes from configuration.
                 Dim cer As New System.Security.Cryptography.X509Certificates.X509Certificate2(PFXFile, PFXPassword, X509KeyStorageFlags.Exportable)
                 Dim csp As RSACryptoServiceProvider = cer.PrivateKey
 
                 ' Crear un nuevo proveedor de servicios criptográficos RSA con la clave privada
                 Dim rsa As New RSACryptoServiceProvider()
-                ' ExportParameters(True) requires the Exportable flag used at 153. The signature
+                ' ExportParameters(True) requires the Exportable flag used above. The signature
                 ' is RSA PKCS#1 v1.5 over the UTF-8 bytes of the cadena, hashed with SHA-256. It
                 ' is made with a fresh provider holding the imported key rather than the one the
                 ' PFX key was loaded into.
@@ -204,7 +197,6 @@ Partial Public Class generacionfactura
                 ' Convertir la firma a Base64
                 Dim SelloBase64 As String = Convert.ToBase64String(SelloFirmado)
 
-                Dim Factor As String = "1"
                 Comprobante.Sello = SelloBase64
 
                 CreaXML(Comprobante, rutaxml, True)
@@ -216,8 +208,6 @@ Partial Public Class generacionfactura
                 atributo.Value = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
                 document.DocumentElement.SetAttributeNode(atributo)
                 document.Save(rutaxml)
-                Dim buffer() As Byte = System.Text.Encoding.UTF8.GetBytes(document.InnerXml)
-                Dim strXMLBase64 As String = Convert.ToBase64String(buffer)
 
 
                 Dim apifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
@@ -226,14 +216,13 @@ Partial Public Class generacionfactura
                 Dim XMLpath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
                 If Vemitir Then
                     response = ws.timbrar(apifacturalo, document.InnerXml)
-                    Dim sal = response
                     ' An empty data payload is the failure signal. The service message is logged
                     ' and thrown, so nothing is saved under APL.XMLPath.
                     If response.data.Length = 0 Then
                         Dim direc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                         ' The path is built by plain concatenation, so APL.BITPath must end with a
-                        ' directory separator. Otherwise this name, and the ones at 201 and 208,
-                        ' would not match the file written through Path.Combine at 133.
+                        ' directory separator. Otherwise this name, and the ones below,
+                        ' would not match the file written through Path.Combine above.
                         Dim file As New System.IO.StreamWriter(direc & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
                         file.Write(response.message)
                         file.Write("Error")
@@ -323,7 +312,7 @@ Partial Public Class generacionfactura
                         Rec_Rfc = VarXml(elmtAttribute, "Rfc")
                         Rec_Nombre = VarXml(elmtAttribute, "Nombre")
                         ' In version 4.0, UsoCFDI is an attribute of Receptor, so this read
-                        ' replaces the one at 243.
+                        ' replaces the one read from Comprobante.
                         Usocfdi = VarXml(elmtAttribute, "UsoCFDI")
                     Next
                 End If
@@ -619,12 +608,11 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("Leyenda1", comprobantesDAT.FormaCredito.Nombre)
                 ' Str adds a leading space, so sale 123 prints as "Docto 123".
                 rpt.SetParameterValue("leyenda2", "Docto" + Str(comprobantesDAT.IdVenta)) ' folio de la venta 
-                Dim nyxSucursal As String = "https://nyx.comercio.example/Vault/"
                 Dim formpdf As String = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString()
                 ' The download link carries receptor RFC and serie as "RFC:Serie", UTF-8 encoded
                 ' in Base64.
-                Dim crear As String = Rec_Rfc + ":" + Serie
-                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(crear)
+                Dim rfcserie As String = Rec_Rfc + ":" + Serie
+                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(rfcserie)
                 Dim encoded As String = Convert.ToBase64String(bytes)
                 Dim Finaldestino = formpdf + encoded
                 rpt.SetParameterValue("leyenda3", Finaldestino) ' folio de la venta formato url para descargar pdf ya codeificado 
@@ -637,7 +625,7 @@ Partial Public Class generacionfactura
                 Dim Imagedirectori As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.QRPath").ToString()
                 Dim rutaimagen As String = Imagedirectori & "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString() & ".png"
                 ' Modules are 5 pixels with a two-module quiet zone. Error correction is level H,
-                ' set at 551.
+                ' set above.
                 Dim renderer = New Gma.QrCodeNet.Encoding.Windows.Render.GraphicsRenderer(New Gma.QrCodeNet.Encoding.Windows.Render.FixedModuleSize(5, Gma.QrCodeNet.Encoding.Windows.Render.QuietZoneModules.Two), System.Drawing.Brushes.Black, System.Drawing.Brushes.White)
                 Using stream = New System.IO.FileStream(rutaimagen, FileMode.Create)
                     renderer.WriteToStream(qrCode.Matrix, System.Drawing.Imaging.ImageFormat.Png, stream)
@@ -645,12 +633,9 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("picturepath", rutaimagen)
                 Dim Filepath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim atrr As Object = "Fact"
-                Dim fn = System.Guid.NewGuid()
                 ' Concatenation again, so APL.PDFPath must end with a separator.
                 Dim rutaarchivo As String = Filepath + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
                 Dim nombrearchivo As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim directorio As String = Filepath + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
 
                 rpt.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, rutaarchivo)
                 rpt.Close()
@@ -688,8 +673,7 @@ Partial Public Class generacionfactura
             Catch ex As Exception
                 Dim direc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 Dim file As New System.IO.StreamWriter(direc & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
-                Dim direcc As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                file.Write(direcc)
+                file.Write(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
                 file.Write(ex.Message)
                 file.Close()
 

@@ -26,11 +26,10 @@ Partial Public Class generacionfactura
                 With XmlDocu
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     Dim dtfecha As DateTime = comprobantesDAT.Fecha
-                    Dim dtfecha2 As DateTime = Convert.ToDateTime(dtfecha)
 
 
                     ' This is local time with no offset; "T" is a literal in the custom format.
-                    .Fecha = dtfecha2.ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = dtfecha.ToString("yyyy-MM-ddTHH:mm:ss")
 
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
@@ -87,11 +86,7 @@ Partial Public Class generacionfactura
 
 
                     Dim Contconcepto As Int32 = 0
-                    Dim ClaveProdServ As Object = 16
-                    Dim Descuento2 As Decimal = 0.0
                     Dim impuestostrasladados As Decimal = 0.0
-                    Dim iva As Decimal = 0.0 '''total impuestos
-                    Dim importe As Decimal = 0.0
                     Dim interesimp As Decimal = 0.0 ''importe a restar a interes
                     Dim iImportePrincipal As Decimal = 0.0
 
@@ -255,11 +250,8 @@ Partial Public Class generacionfactura
                     ' FormatCurrency yields a string in the current culture's currency format,
                     ' with negatives in parentheses from the fourth argument. Assigning it to a
                     ' Decimal relies on the same culture to parse it back.
-                    Dim gTotal As Decimal = FormatCurrency(impuestostrasladados, 2, TriState.True, TriState.True)
-                    Dim gTotaldescuento As String = FormatCurrency(Descuento2, 6, TriState.True, TriState.True)
                     XmlDocu.DescuentoSpecified = False
                     .SubTotal = FormatCurrency(iImportePrincipal, 2, TriState.True, TriState.True)
-                    Dim dbSubTotal As Decimal = FormatCurrency(iImportePrincipal, 2, TriState.True, TriState.True)
                     'math round para sumay no perder penitiesss
                     Dim mSubtotal As Decimal = Math.Round(iImportePrincipal, 2, MidpointRounding.AwayFromZero)
                     ' Subtotal and tax are each rounded half away from zero before adding, so
@@ -269,7 +261,6 @@ Partial Public Class generacionfactura
                     Dim mImpuesto As Decimal = Math.Round(impuestostrasladados, 2, MidpointRounding.AwayFromZero)
                     'math round
                     .Total = FormatCurrency(mSubtotal + mImpuesto, 2, TriState.True, TriState.True)
-                    Dim dbTotal As Decimal = FormatCurrency(mSubtotal + mImpuesto, 2, TriState.True, TriState.True)
 
 
                 End With ' xml
@@ -283,13 +274,11 @@ Partial Public Class generacionfactura
                 CreaXML(XmlDocu, rutaxmltmp, True)
                 Dim cert As New X509Certificate2()
                 Dim arRutaCer As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString()
-                Dim cf As Byte() = ReadFile(arRutaCer)
-                cert = New X509Certificate2(cf)
+                cert = New X509Certificate2(ReadFile(arRutaCer))
 
                 ' 1) Certificado 
-                Dim cert2 = Convert.ToBase64String(cert.GetRawCertData())
                 ' Certificado is the base64 of the DER certificate bytes.
-                XmlDocu.Certificado = cert2
+                XmlDocu.Certificado = Convert.ToBase64String(cert.GetRawCertData())
                 Dim varnumCert As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
                 ' NoCertificado comes from configuration, not from the certificate file read
                 ' above, so APL.CertNumber and APL.CertFile have to be changed together.
@@ -324,7 +313,6 @@ Partial Public Class generacionfactura
                 Dim arDocumento As Byte() = RSAAlg.SignData(System.Text.Encoding.UTF8.GetBytes(Cadenaoriginal), "SHA256")
 
                 Dim docFirmado As String = Convert.ToBase64String(arDocumento)
-                Dim rvi As String = "1"
 
                 ' The seal is set only after the chain is computed, because it is the signature of
                 ' that chain. The next write is the final signed serialization.
@@ -344,9 +332,6 @@ Partial Public Class generacionfactura
                 xmlDoctmp.Save(rutaxmlcfdi)
 
                 ' Cargamos el contenido del xml con el que se mandará certificar a FacturAloplus
-                Dim bytesxml As Byte() = System.Text.Encoding.UTF8.GetBytes(xmlDoctmp.InnerXml)
-                ' The stamping payload is the final saved document as UTF-8, base64-encoded.
-                Dim xmlenbase64 As String = System.Convert.ToBase64String(bytesxml)
 
                 Dim varApikey As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                 Dim clientfacfa As New facturaloplus.ServicioTimbradoWSPortTypeClient
@@ -404,7 +389,7 @@ Partial Public Class generacionfactura
                 ' using the cfdi prefix. Each of these loops keeps the last match.
                 Dim myNode As XmlNodeList = xmlDoc.GetElementsByTagName("cfdi:Comprobante")
 
-                Dim varechoxyes As XmlElement
+                Dim nodoElemento As XmlElement
                 Dim varserie = ""
                 Dim varfolio = ""
                 Dim varfecha = ""
@@ -414,34 +399,33 @@ Partial Public Class generacionfactura
                 Dim vartotal = ""
                 Dim varmoneda = ""
                 Dim varcondiciones = ""
-                Dim varmetodo = ""
-                Dim varcertificadosat = ""
-                Dim varselloCFDI = ""
+                Dim varformapago = ""
+                Dim varmetodopago = ""
                 Dim varUsoCFDI = ""
                 Dim varLugarExpedicion = ""
                 Dim varTipoDeComprobante = ""
                 Dim varDescuentoComp = ""
 
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varTipoDeComprobante = VarXml(varechoxyes, "TipoDeComprobante")
-                        varserie = VarXml(varechoxyes, "Serie")
-                        varfolio = VarXml(varechoxyes, "Folio")
-                        varfecha = VarXml(varechoxyes, "Fecha")
-                        varsello = VarXml(varechoxyes, "Sello")
-                        varcertificado = VarXml(varechoxyes, "NoCertificado")
-                        varsubtotal = VarXml(varechoxyes, "SubTotal")
-                        varDescuentoComp = VarXml(varechoxyes, "Descuento")
-                        vartotal = VarXml(varechoxyes, "Total")
-                        varmoneda = VarXml(varechoxyes, "Moneda")
-                        varcondiciones = VarXml(varechoxyes, "condicionesDePago")
-                        ' varmetodo receives FormaPago and varcertificadosat receives MetodoPago.
+                    For Each nodoElemento In myNode
+                        varTipoDeComprobante = VarXml(nodoElemento, "TipoDeComprobante")
+                        varserie = VarXml(nodoElemento, "Serie")
+                        varfolio = VarXml(nodoElemento, "Folio")
+                        varfecha = VarXml(nodoElemento, "Fecha")
+                        varsello = VarXml(nodoElemento, "Sello")
+                        varcertificado = VarXml(nodoElemento, "NoCertificado")
+                        varsubtotal = VarXml(nodoElemento, "SubTotal")
+                        varDescuentoComp = VarXml(nodoElemento, "Descuento")
+                        vartotal = VarXml(nodoElemento, "Total")
+                        varmoneda = VarXml(nodoElemento, "Moneda")
+                        varcondiciones = VarXml(nodoElemento, "condicionesDePago")
+                        ' varformapago receives FormaPago and varmetodopago receives MetodoPago.
                         ' The report parameters seccodformapago and piecodmetododepago rely on
                         ' this mapping.
-                        varmetodo = VarXml(varechoxyes, "FormaPago")
-                        varcertificadosat = VarXml(varechoxyes, "MetodoPago")
-                        varUsoCFDI = VarXml(varechoxyes, "UsoCFDI")
-                        varLugarExpedicion = VarXml(varechoxyes, "LugarExpedicion")
+                        varformapago = VarXml(nodoElemento, "FormaPago")
+                        varmetodopago = VarXml(nodoElemento, "MetodoPago")
+                        varUsoCFDI = VarXml(nodoElemento, "UsoCFDI")
+                        varLugarExpedicion = VarXml(nodoElemento, "LugarExpedicion")
 
                     Next
 
@@ -454,10 +438,10 @@ Partial Public Class generacionfactura
 
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Emisor")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varRfc = VarXml(varechoxyes, "Rfc")
-                        varNombre = VarXml(varechoxyes, "Nombre")
-                        varRegimen = VarXml(varechoxyes, "RegimenFiscal")
+                    For Each nodoElemento In myNode
+                        varRfc = VarXml(nodoElemento, "Rfc")
+                        varNombre = VarXml(nodoElemento, "Nombre")
+                        varRegimen = VarXml(nodoElemento, "RegimenFiscal")
 
                     Next
                 End If
@@ -466,12 +450,12 @@ Partial Public Class generacionfactura
                 Dim VarNombreR = ""
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Receptor")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        varRfcR = VarXml(varechoxyes, "Rfc")
-                        VarNombreR = VarXml(varechoxyes, "Nombre")
+                    For Each nodoElemento In myNode
+                        varRfcR = VarXml(nodoElemento, "Rfc")
+                        VarNombreR = VarXml(nodoElemento, "Nombre")
                         ' In 3.3, UsoCFDI sits on Receptor, so this overwrites the value read at
                         ' Comprobante level.
-                        varUsoCFDI = VarXml(varechoxyes, "UsoCFDI")
+                        varUsoCFDI = VarXml(nodoElemento, "UsoCFDI")
 
                     Next
                 End If
@@ -483,8 +467,8 @@ Partial Public Class generacionfactura
                 ' Impuestos, the one holding TotalImpuestosTrasladados.
                 myNode = xmlDoc.GetElementsByTagName("cfdi:Impuestos")
                 If myNode.Count > 0 Then
-                    For Each varechoxyes In myNode
-                        vartotalimp = VarXml(varechoxyes, "TotalImpuestosTrasladados")
+                    For Each nodoElemento In myNode
+                        vartotalimp = VarXml(nodoElemento, "TotalImpuestosTrasladados")
 
                     Next
                 End If
@@ -707,7 +691,7 @@ Partial Public Class generacionfactura
                     reportfacturaE.SetParameterValue("secnombreusocfdi", comprobantesDAT.NombreUsoCFDI)
                 End If
 
-                reportfacturaE.SetParameterValue("seccodformapago", varmetodo)
+                reportfacturaE.SetParameterValue("seccodformapago", varformapago)
 
                 reportfacturaE.SetParameterValue("secmoneda", varmoneda)
                 reportfacturaE.SetParameterValue("cformapago", comprobantesDAT.FormaPago)
@@ -719,7 +703,7 @@ Partial Public Class generacionfactura
                 reportfacturaE.SetParameterValue("piefechadecertificado", varfechtimbre)
                 reportfacturaE.SetParameterValue("pienocertificadosat", varnocertsat)
 
-                reportfacturaE.SetParameterValue("piecodmetododepago", varcertificadosat)
+                reportfacturaE.SetParameterValue("piecodmetododepago", varmetodopago)
                 reportfacturaE.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 reportfacturaE.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 reportfacturaE.SetParameterValue("pieregimen", "General Ley de Personas Morales")
@@ -743,7 +727,6 @@ Partial Public Class generacionfactura
                 ' "Docto 123".
                 reportfacturaE.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
 
-                Dim StrUrl As String = "https://vault.example/Vault/"
                 Dim CFDPdfFormByKey As String = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString() 'CFD.PDFFormByKey
                 Dim sRfc As String = varRfcR + ":" + varserie
                 Dim StrBytesRfc As Byte() = System.Text.Encoding.UTF8.GetBytes(sRfc)
@@ -784,12 +767,10 @@ Partial Public Class generacionfactura
                 '  rutapdf
                 Dim varRutapdf = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim filesaved = "Fact" & Guid.NewGuid().ToString()
                 ' The PDF name depends only on RFC, Serie and Folio, so re-running a folio
                 ' overwrites its PDF. NombrePDF keeps just the file name.
                 Dim nombrepdf As String = varRutapdf & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim nombrepdf2 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim nombrepdf3 As String = varRutapdf & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 reportfacturaE.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, nombrepdf)
                 reportfacturaE.Close()
@@ -819,7 +800,7 @@ Partial Public Class generacionfactura
 
                     Dim NombreXml As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString() & ".xml"
 
-                    dtcorreo.Rows.Add(varfolio, varserie, varserie + varfolio.ToString, varfechtimbre, varfoliof, varsubtotal, Val(varDescuento), vartotalimp, vartotal, NombreXml, nombrepdf2, varmoneda, "1.0", varcertificadosat, "MXN", "")
+                    dtcorreo.Rows.Add(varfolio, varserie, varserie + varfolio.ToString, varfechtimbre, varfoliof, varsubtotal, Val(varDescuento), vartotalimp, vartotal, NombreXml, nombrepdf2, varmoneda, "1.0", varmetodopago, "MXN", "")
 
                     ' Timbre and NombreXML are set only for an emitted invoice; NombrePDF is set
                     ' in both modes.

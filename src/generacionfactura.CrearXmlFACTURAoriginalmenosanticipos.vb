@@ -32,7 +32,7 @@ Partial Public Class generacionfactura
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     ' The date is local time in the fixed pattern yyyy-MM-ddTHH:mm:ss, with no
                     ' offset.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -74,20 +74,18 @@ Partial Public Class generacionfactura
                     ' less get no element.
                     ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     Dim c As Integer = 0
-                    Dim IVA16 As Object = 16
-                    Dim importeTotalSin16 As Decimal = 0
                     Dim ImpuestoSin16 As Decimal = 0
-                    Dim importeTotalCon16 As Decimal = 0
-                    Dim ImpuestoCon16 As Decimal = 0
-                    Dim porcIntereses As Decimal = 0
+                    Dim sumaImpuesto As Decimal = 0
+                    Dim sumaBase As Decimal = 0
+                    Dim interesesConImpuesto As Decimal = 0
                     Dim PorIntConcepto As Decimal = 0
                     If comprobantesDAT.EsUltracredito Then
 
                         ' Interest is grossed up by the tax rate and spread evenly over all
                         ' concepts. PorcentajeImpuesto is a fraction. Example: 100 of interest at
                         ' 0.16 gives 116, and over 3 concepts each gets 38.666…
-                        porcIntereses = comprobantesDAT.Intereses + (comprobantesDAT.Intereses * comprobantesDAT.PorcentajeImpuesto)
-                        PorIntConcepto = porcIntereses / comprobantesDAT.Conceptos.Count
+                        interesesConImpuesto = comprobantesDAT.Intereses + (comprobantesDAT.Intereses * comprobantesDAT.PorcentajeImpuesto)
+                        PorIntConcepto = interesesConImpuesto / comprobantesDAT.Conceptos.Count
                     End If
                     Dim importeTotal As Decimal = comprobantesDAT.Importe
                     Dim ImporteDescuento As Decimal = 0
@@ -129,31 +127,30 @@ Partial Public Class generacionfactura
                                 cfd.Conceptos(c).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = New ComprobanteConceptoImpuestosTraslado() {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency(ValorU / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), _
                                                  .ImporteSpecified = True, .Importe = FormatCurrency(ValorU - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
 
-                                ' The variable names do not match their contents.
-                                ' importeTotalCon16 collects the tax part and ImpuestoCon16
+                                ' sumaImpuesto collects the tax part and sumaBase
                                 ' collects the base. Example: ValorU 116.00 at 0.16 adds 16 here
                                 ' and 100 below. Below, the global Traslado and SubTotal rely on
                                 ' exactly this split.
-                                importeTotalCon16 += (ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                ImpuestoCon16 += ValorU - ((ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaImpuesto += (ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1))
+                                sumaBase += ValorU - ((ValorU) - (ValorU / (comprobantesDAT.PorcentajeImpuesto + 1)))
 
                             Else
-                                Dim importeIVA16cubierto As Decimal = 0
+                                Dim porcentajeConcepto As Decimal = 0
                                 Dim importeDescCubierto As Decimal = 0
                                 ' This is the concept's share of the whole sale as a percentage,
                                 ' used to apportion the advance amount. Example: 58 of 116 gives
                                 ' 50. An advance of 23.20 becomes 20 net of tax, times 0.5, which
                                 ' adds 10. An Importe of zero throws DivideByZeroException.
-                                importeIVA16cubierto = (cpt.ImporteTotal * 100) / importeTotal
-                                importeDescCubierto = ((ImporteDescuento) / (comprobantesDAT.PorcentajeImpuesto + 1)) * (importeIVA16cubierto / 100)
+                                porcentajeConcepto = (cpt.ImporteTotal * 100) / importeTotal
+                                importeDescCubierto = ((ImporteDescuento) / (comprobantesDAT.PorcentajeImpuesto + 1)) * (porcentajeConcepto / 100)
 
 
                                 cfd.Conceptos(c).ValorUnitario = FormatCurrency((((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)) / cpt.Cantidad), 6, TriState.True, TriState.True)
                                 cfd.Conceptos(c).Importe = FormatCurrency((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True)
                                 cfd.Conceptos(c).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = New ComprobanteConceptoImpuestosTraslado() {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), _
                                                  .ImporteSpecified = True, .Importe = FormatCurrency(cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
-                                importeTotalCon16 += cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                ImpuestoCon16 += cpt.ImporteTotal - ((cpt.ImporteTotal) - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaImpuesto += cpt.ImporteTotal - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))
+                                sumaBase += cpt.ImporteTotal - ((cpt.ImporteTotal) - ((cpt.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
                                 ImpuestoSin16 += importeDescCubierto
                             End If
 
@@ -170,17 +167,17 @@ Partial Public Class generacionfactura
                     ' Both figures are rounded once, from unrounded running sums. Base is the sum
                     ' of bases and Importe the sum of taxes. Example: concepts of 116 and 58 give
                     ' Base 150.00, Importe 24.00 and Total 174.00.
-                    .Impuestos = New ComprobanteImpuestos With {.Traslados = New ComprobanteImpuestosTraslado() {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(ImpuestoCon16, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, _
-                                                              .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(importeTotalCon16, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
+                    .Impuestos = New ComprobanteImpuestos With {.Traslados = New ComprobanteImpuestosTraslado() {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(sumaBase, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, _
+                                                              .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(sumaImpuesto, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
-                    .Impuestos.TotalImpuestosTrasladados = FormatCurrency(importeTotalCon16, 2, TriState.True, TriState.True)
+                    .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaImpuesto, 2, TriState.True, TriState.True)
                     Dim ImpuestoSin2 As String
                     ImpuestoSin2 = FormatCurrency(ImpuestoSin16, 6, TriState.True, TriState.True)
                     ' With the Specified flag False, the "0.00" Descuento set earlier is not
                     ' written to the XML.
                     .DescuentoSpecified = False
-                    .SubTotal = FormatCurrency(ImpuestoCon16, 2, TriState.True, TriState.True)
-                    .Total = FormatCurrency(ImpuestoCon16 + importeTotalCon16, 2, TriState.True, TriState.True)
+                    .SubTotal = FormatCurrency(sumaBase, 2, TriState.True, TriState.True)
+                    .Total = FormatCurrency(sumaBase + sumaImpuesto, 2, TriState.True, TriState.True)
 
 
                     dtcartaporte.Columns.Add("tiporela", Type.GetType("System.String"))
@@ -230,9 +227,8 @@ Partial Public Class generacionfactura
                 'Cargamos el Certificado  
                 Dim key As New X509Certificates.X509Certificate2()
                 Dim sCerFile As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString
-                Dim aBinCert As Byte() = ReadFile(sCerFile)
                 Dim b64cert As Object
-                key = New X509Certificate2(aBinCert)
+                key = New X509Certificate2(ReadFile(sCerFile))
                 ' Certificado holds the base64 of the raw DER certificate from the .cer file.
                 b64cert = Convert.ToBase64String(key.GetRawCertData)
                 'Indicamos el Certificado  
@@ -264,7 +260,6 @@ Partial Public Class generacionfactura
                 signedBytes = sigRSA.SignData(Encoding.UTF8.GetBytes(sCadOri), "SHA256")
                 Dim SelloGenerado As String
                 SelloGenerado = Convert.ToBase64String(signedBytes)
-                Dim signString As String = "1"
                 cfd.Sello = SelloGenerado
                 ' Order matters across the three writes to this one path. Certificado and
                 ' NoCertificado must be in the file before the cadena original is built from it.
@@ -286,21 +281,17 @@ Partial Public Class generacionfactura
 
                 xmlDoc.Save(aNombreArchivoTmp1)
 
-                '4. si esta bien convertimos la factura en bytes
-                Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(xmlDoc.InnerXml)
-                Dim base64xml As String = System.Convert.ToBase64String(bytes)
 
                 Dim xmlDocimbrado As New XmlDocument()
                 Dim Apifacturalo As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim timbresFac As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim RespuestaTimbre As New facturaloplus.RespuestaTimbrado
-                ' The signed XML is sent as text, not the base64 form, and only to emit.
+                ' The signed XML is sent as text, and only to emit.
                 If Vemitir Then RespuestaTimbre = timbresFac.timbrar(Apifacturalo, xmlDoc.InnerXml)
                 Dim xmlFilePath = ResourceHelper.GetAppSetting("APL.XMLPath").ToString
                 If Vemitir Then
 
 
-                    Dim RTestado As Object = RespuestaTimbre
                     ' An empty data string means the service did not stamp the document. The Catch
                     ' below then rewrites this same .bit file with the message alone.
                     If RespuestaTimbre.data.Length = 0 Then
@@ -488,12 +479,12 @@ Partial Public Class generacionfactura
                                 ' Traslado. It only holds while Impuestos is each concept's first
                                 ' child, as built above. The last Traslado wins, so fTasaCuota
                                 ' ends with the last concept's rate.
-                                For Each nodoComplemento In nodeList.Item(0).ChildNodes.Item(cont).ChildNodes.Item(0).ChildNodes.Item(0)
-                                    fBase = VarXml(nodoComplemento, "Base")
-                                    fImpuesto = VarXml(nodoComplemento, "Impuesto")
-                                    fTipoFactor = VarXml(nodoComplemento, "TipoFactor")
-                                    fTasaCuota = VarXml(nodoComplemento, "TasaOCuota")
-                                    fimporte = VarXml(nodoComplemento, "Importe")
+                                For Each nodoTraslado In nodeList.Item(0).ChildNodes.Item(cont).ChildNodes.Item(0).ChildNodes.Item(0)
+                                    fBase = VarXml(nodoTraslado, "Base")
+                                    fImpuesto = VarXml(nodoTraslado, "Impuesto")
+                                    fTipoFactor = VarXml(nodoTraslado, "TipoFactor")
+                                    fTasaCuota = VarXml(nodoTraslado, "TasaOCuota")
+                                    fimporte = VarXml(nodoTraslado, "Importe")
 
                                 Next
                                 cont += 1
@@ -658,12 +649,9 @@ Partial Public Class generacionfactura
                 '******************  EXPORTAMOS ACRCHIVO PDF *****************
                 'creamos la ruta
                 Dim RutaPDF As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim carpetaPDF As Object = "Fact"
-                Dim nombreunicode As Guid = Guid.NewGuid
                 Dim pathPDF As String = RutaPDF & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 'asignamos el nombre pdf que va en comprobante electronico 
                 Dim PDFname = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim pathPDFNew As String = RutaPDF & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
 
                 ' The report is closed and disposed after export to release the engine's
                 ' resources.
