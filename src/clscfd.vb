@@ -38,8 +38,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("varfecha", fecha)
             crdoperacion.SetParameterValue("varnamesucursal", cuenta)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
-            Dim c As Guid = Guid.NewGuid()
             ' The name is "poliza" plus cuenta plus the date as yyyy-MM-dd, with no GUID. A
             ' second export for the same account and day overwrites the first.
             Dim vara As String = strPath & "poliza" & Convert.ToString(cuenta) & fecha.ToString("yyyy-MM-dd") & ".pdf"
@@ -63,8 +61,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("varfecha", fecha)
             crdoperacion.SetParameterValue("varnamesucursal", nombre)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
-            Dim c As Guid = Guid.NewGuid()
             ' Uses the same "poliza" prefix as ImprimePolizaprov. An idsucursal whose text
             ' equals a cuenta on the same day writes to the same file.
             Dim vara As String = strPath & "poliza" & Convert.ToString(idsucursal) & fecha.ToString("yyyy-MM-dd") & ".pdf"
@@ -88,7 +84,6 @@ Partial Public Class generacionfactura
 
 
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             ' A new GUID per call gives each export its own file name, so concurrent calls do
             ' not overwrite each other.
@@ -124,7 +119,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("mespie", nombremeshoy)
             crdoperacion.SetParameterValue("anopie", xanohoy)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             Dim vara As String = strPath & "pagare" & c.ToString & ".pdf"
             Dim varnomfiles As String = "pagare" & c.ToString & ".pdf"
@@ -147,7 +141,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("monto", ximportepago)
             crdoperacion.SetParameterValue("montointeres", ximportepagointeres)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             Dim vara As String = strPath & "plan" & c.ToString & ".pdf"
             Dim varnomfiles As String = "plan" & c.ToString & ".pdf"
@@ -215,7 +208,6 @@ Partial Public Class generacionfactura
         ''' status query, not the cancel reply, so it shows the state at that moment.
         ''' </summary>
         Public Shared Function CANCELARTIMBRENuevo(C, xrfc, xtotal, xmotivo, xuuidsustituido) As timbrecancelado
-            Dim bcancelado As Boolean = False
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
             Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
@@ -309,7 +301,6 @@ Partial Public Class generacionfactura
         ''' becomes "No se Puede comprobar".
         ''' </summary>
         Public Shared Function CONSULTATIMBRESAT(C, xrfc, xtotal) As timbrecancelado
-            Dim bcancelado As Boolean = False
 
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
@@ -336,9 +327,7 @@ Partial Public Class generacionfactura
                 End If
             End If
 
-            Dim numeroEmpresa As String = "YOUR_CSD_PASSWORD"
             Dim Cliente As New facturaloplus.ServicioTimbradoWSPortTypeClient
-            Dim request As New facturaloplus.RespuestaCancelar
             Dim verificarstatus As New facturaloplus.RespuestaEstatusSAT
             Dim varApifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
             verificarstatus = Cliente.consultarEstadoSAT(varApifacturalo, C.ToString(), "XYZ010101AB1", xrfc, xtotal)
@@ -360,7 +349,6 @@ Partial Public Class generacionfactura
         ''' </summary>
         Public Shared Function CANCELARTIMBREconsulta(C, xrfc, xtotal) As timbrecancelado
 
-            Dim bcancelado As Boolean = False
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
             Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
@@ -384,19 +372,14 @@ Partial Public Class generacionfactura
                 End If
             End If
 
-            Dim numeroEmpresa As String = "YOUR_CSD_PASSWORD"
             Dim Cliente As New facturaloplus.ServicioTimbradoWSPortTypeClient
-            Dim request As New facturaloplus.RespuestaCancelar
             Dim verificarstatus As New facturaloplus.RespuestaEstatusSAT
             Dim varApifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
             verificarstatus = Cliente.consultarEstadoSAT(varApifacturalo, C.ToString(), "XYZ010101AB1", xrfc, xtotal)
-            Dim doc As New XmlDocument()
-            Dim varmotivo As String = ""
             ' Estado is appended with no separator, so Estado "X" gives the message "Cheq
             ' autoX".
             Dim varstatus As String = "Cheq auto" + verificarstatus.Estado
             Dim status As String = verificarstatus.Estado
-            Dim varmensaje As String = ""
             Dim resultadocancelado As New Nyx.Entities.timbrecancelado
             resultadocancelado.uuid = C.ToString()
             resultadocancelado.mensaje = varstatus
