@@ -40,8 +40,8 @@ Partial Public Class generacionfactura
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
             ' The name is "poliza" plus cuenta plus the date as yyyy-MM-dd, with no GUID. A
             ' second export for the same account and day overwrites the first.
-            Dim vara As String = strPath & "poliza" & Convert.ToString(cuenta) & fecha.ToString("yyyy-MM-dd") & ".pdf"
-            Dim varnomfiles As String = "poliza" & Convert.ToString(cuenta) & fecha.ToString("yyyy-MM-dd") & ".pdf"
+            Dim vara As String = strPath & "poliza" & cuenta & fecha.ToString("yyyy-MM-dd") & ".pdf"
+            Dim varnomfiles As String = "poliza" & cuenta & fecha.ToString("yyyy-MM-dd") & ".pdf"
             crdoperacion.ExportToDisk(ExportFormatType.PortableDocFormat, vara)
             ' Each call loads its own ReportDocument, and Close followed by Dispose releases
             ' it once the PDF is written.
@@ -156,7 +156,7 @@ Partial Public Class generacionfactura
             ' the appended string supplies the folders and file name.
             Dim varruta As String = IO.Directory.GetDirectoryRoot("C:\cfdidimmsa\opensl\")
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(varruta & Convert.ToString("\cfdidimmsa\opensl\welronor.pfx"))
+            Dim bytes2 As Byte() = File.ReadAllBytes(varruta & "\cfdidimmsa\opensl\welronor.pfx")
             Dim base64 As String = Convert.ToBase64String(bytes2)
             ' The service takes an array of UUIDs, but each call cancels only the one passed
             ' in C.
@@ -210,16 +210,16 @@ Partial Public Class generacionfactura
         Public Shared Function CANCELARTIMBRENuevo(C, xrfc, xtotal, xmotivo, xuuidsustituido) As timbrecancelado
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
 
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             ' APL.CertPEM and APL.CertKEY hold full file paths. The raw file bytes are sent as
             ' base64.
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
 
             Dim varentero As String
@@ -269,8 +269,7 @@ Partial Public Class generacionfactura
                     ' If several Acuse elements are present, the Fecha of the last one is
                     ' kept.
                     For Each objElement In objNodes
-                        Dim fechacancelacion As String = VarXml(objElement, "Fecha")
-                        fechacancelacionsat = fechacancelacion
+                        fechacancelacionsat = VarXml(objElement, "Fecha")
                     Next
                     ' XmlDocument.Save overwrites an earlier acknowledgement saved for the
                     ' same UUID.
@@ -304,14 +303,14 @@ Partial Public Class generacionfactura
 
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
 
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
 
             If xtotal > 0 Then
@@ -351,13 +350,13 @@ Partial Public Class generacionfactura
 
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
             If xtotal > 0 Then
                 Dim varentero As String = xtotal.ToString
