@@ -171,13 +171,13 @@ Partial Public Class generacionfactura
             If req.acuse_cancelacion = Nothing Then Return False
             Dim doc As New XmlDocument()
             doc.LoadXml(req.acuse_cancelacion)
-            Dim des As XmlNodeList = doc.GetElementsByTagName("Folios")
+            Dim nodosfolios As XmlNodeList = doc.GetElementsByTagName("Folios")
             Dim elmento As XmlElement
             Dim varstatus = ""
-            If des.Count > 0 Then
+            If nodosfolios.Count > 0 Then
                 ' Only the first Folios element is read. When it has several child elements,
                 ' varstatus keeps the text of the last one.
-                For Each elmento In des(0)
+                For Each elmento In nodosfolios(0)
                     varstatus = elmento.InnerText
                 Next
             End If
