@@ -22,7 +22,7 @@ Partial Public Class generacionfactura
             Dim qrCode As Gma.QrCodeNet.Encoding.QrCode
             ' A fresh GUID goes into every file name, so simultaneous requests never write to the
             ' same image file.
-            Dim xx As System.Guid = Guid.NewGuid()
+            Dim guidarchivo As System.Guid = Guid.NewGuid()
             Dim varcodigo As String
             varcodigo = cadena
 
@@ -32,7 +32,7 @@ Partial Public Class generacionfactura
             ' The setting is joined to the file name with no separator added, so it must end with
             ' a path separator.
             Dim varrutaarchivos As String = ResourceHelper.GetAppSetting("APL.QRPath").ToString()
-            varfilename = varrutaarchivos + "cfdiimg.png" + xx.ToString()
+            varfilename = varrutaarchivos + "cfdiimg.png" + guidarchivo.ToString()
 
             ' Each module is drawn 5 pixels wide with a two-module white border on every side. For
             ' example, a 21x21 matrix gives (21 + 2 + 2) * 5 = 125 pixels per side.
