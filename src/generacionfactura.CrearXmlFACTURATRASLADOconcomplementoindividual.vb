@@ -109,13 +109,9 @@ Partial Public Class generacionfactura
                         ' deliveries gives an empty Conceptos array.
                         .Conceptos = New ComprobanteConcepto(Forden.Entregas.Count - 1) {}
                         Dim i As Integer = 0
-                        Dim total As Object = 16
-                        Dim suma_Total As Decimal = Decimal.Zero
                         Dim acumulado_Descuento As Decimal = Decimal.Zero
                         Dim acumulado_Subtotal As Decimal = Decimal.Zero
                         Dim acumulado_Descuento_Prod As Decimal = Decimal.Zero
-                        Dim acumulado_Subtotal_Prod As Decimal = Decimal.Zero
-                        Dim acumulado_Impuesto_Trasladados_Prod As Decimal = Decimal.Zero
 
                         For Each det In Forden.Entregas
                             .Conceptos(i) = New ComprobanteConcepto()
@@ -579,8 +575,6 @@ Partial Public Class generacionfactura
                     doc.DocumentElement.SetAttributeNode(attr)
                     doc.Save(strFileNameQR)
 
-                    Dim strArchivo As Byte() = System.Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                    Dim comprobanteB64 As String = System.Convert.ToBase64String(strArchivo)
 
 
                     'Timbrado 
@@ -646,7 +640,6 @@ Partial Public Class generacionfactura
                 Dim UsoCFDI As Object = ""
                 Dim lugarex As Object = ""
                 Dim Descuentofac As Object = ""
-                Dim TipoCambiofac As Object = ""
 
                 ' Only one cfdi:Comprobante is expected; with several, the values of the last
                 ' one win.
@@ -842,7 +835,6 @@ Partial Public Class generacionfactura
                                                          Convert.ToDecimal(importeC) - CDec(Val(DescuentoC)), 0, ConceptoPd)
 
                             Next
-                            Dim cString As Decimal = 0
                         End If
 
 
@@ -899,7 +891,6 @@ Partial Public Class generacionfactura
 
                             Dim indUB As Integer = 0
                             DistanciaTras = VarXml(elem, "TotalDistRec")
-                            Dim cont As Integer = 0
                             Dim Conts As Integer = 0
                             ' Walks the children of the first child of the first child of the
                             ' first cfdi:Complemento. This reaches each Ubicacion only while
@@ -952,8 +943,6 @@ Partial Public Class generacionfactura
                     For Each elemI As Object In elemXML.Item(0)
 
                         If elemI.LocalName Like "CartaPorte" Then
-                            Dim contRow As Integer = 0
-                            Dim contI As Integer = 1
 
                             For Each elem As Object In elemI
                                 ' Each Mercancia becomes a row of tabla_mercancias;
@@ -1031,7 +1020,6 @@ Partial Public Class generacionfactura
                                 End If
                             Next
 
-                            Dim cont_Dat As Decimal = 0
                         End If
                     Next
                 End If
@@ -1165,7 +1153,6 @@ Partial Public Class generacionfactura
                 rprfac.SetParameterValue("NombreFigura", NombreF_Tras)
 
 
-                Dim urlpath As String = "https://nyx.example/Vault/"
                 Dim urldir As String = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The access token is the Base64 of receiver RFC, colon and serie, e.g. "AB:C"
                 ' encodes to QUI6Qw==.
@@ -1200,13 +1187,10 @@ Partial Public Class generacionfactura
                 rprfac.SetParameterValue("picturepath", fullqr)
 
                 Dim path As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim pdf As Object = "Fact"
-                Dim Datatime = Guid.NewGuid
                 ' APL.PDFPath is concatenated too and must end with a separator; strFile1 is
                 ' the bare file name returned to the caller.
                 Dim namePDFLF As String = path & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim strFile1 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim strFile3 As String = path & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 rprfac.ExportToDisk(ExportFormatType.PortableDocFormat, namePDFLF)
                 rprfac.Close()
