@@ -65,7 +65,7 @@ Partial Public Class generacionfactura
                         .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                         ' Written without time zone offset or fractional seconds, on a 24-hour
                         ' clock.
-                        .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                        .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                         .Serie = comprobantesDAT.Serie
                         .Folio = comprobantesDAT.Folio
                         ' FormaPago, MetodoPago and, at 118, Descuento are left out of the XML
@@ -115,7 +115,7 @@ Partial Public Class generacionfactura
 
                         For Each det In Forden.Entregas
                             .Conceptos(i) = New ComprobanteConcepto()
-                            .Conceptos(i).Cantidad = CDec(det.Cantidad)
+                            .Conceptos(i).Cantidad = det.Cantidad
                             .Conceptos(i).ClaveProdServ = det.CveProdServ
 
 
@@ -146,7 +146,7 @@ Partial Public Class generacionfactura
                         .Total = Decimal.Zero
 
                         Dim cTotal As Decimal =
-                                CDec(FormatCurrency(CDec(SuT) + CDec(Des), 2, TriState.True, TriState.True,
+                                CDec(FormatCurrency(SuT + Des, 2, TriState.True, TriState.True,
                                                     TriState.UseDefault))
 
                     End With
@@ -193,8 +193,8 @@ Partial Public Class generacionfactura
 
                             ' Both timestamps come from FechaSalida, so departure and arrival
                             ' are written with the same date and time.
-                            Dim ddateSalida As Date = Convert.ToDateTime((Forden.FechaSalida))
-                            Dim ddateLlegada As Date = Convert.ToDateTime((Forden.FechaSalida))
+                            Dim ddateSalida As Date = Forden.FechaSalida
+                            Dim ddateLlegada As Date = Forden.FechaSalida
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
@@ -203,7 +203,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).SucursalDestino.Nombre
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateSalida).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateSalida.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).Domicilio = New CartaPorteUbicacionDomicilio()
                             Cpta.Ubicaciones(indUb).Domicilio.Calle = kvp(indOR).SucursalDestino.Domicilio
                             Cpta.Ubicaciones(indUb).Domicilio.CodigoPostal = kvp(indOR).SucursalDestino.Direccion.CodigoPostal
@@ -234,7 +234,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb + 1).NombreRemitenteDestinatario =
                                 "Empresa Emisora S.A. de C.V."
                             Cpta.Ubicaciones(indUb + 1).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateLlegada).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateLlegada.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).DistanciaRecorridaSpecified = True
                             Cpta.Ubicaciones(indUb).DistanciaRecorrida = kvp(indOR).KmCalculado
                             ' TotalDistRec is the sum of each group's first-delivery
@@ -332,8 +332,8 @@ Partial Public Class generacionfactura
                         Cpta.TotalDistRec = CDec(DistanciaTotalTraslado)
                     Else
 
-                        Dim ddateSalida As Date = Convert.ToDateTime(Forden.FechaSalida)
-                        Dim ddateLlegada As Date = Convert.ToDateTime(Forden.FechaSalida)
+                        Dim ddateSalida As Date = Forden.FechaSalida
+                        Dim ddateLlegada As Date = Forden.FechaSalida
 
                         Dim ContOrg As Object = 0
                         ' Home deliveries are grouped by origin branch and delivery address
@@ -362,7 +362,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "AAA010101AAA"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = "EMPRESAEMISORA"
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateSalida).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateSalida.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).Domicilio = New CartaPorteUbicacionDomicilio()
                             Cpta.Ubicaciones(indUb).Domicilio.Calle = kvp(indOR).SucursalOrigen.Domicilio
                             Cpta.Ubicaciones(indUb).Domicilio.CodigoPostal = kvp(indOR).SucursalOrigen.Direccion.CodigoPostal
@@ -394,7 +394,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).Cliente.RazonSocial
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateLlegada).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateLlegada.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).DistanciaRecorridaSpecified = True
                             Cpta.Ubicaciones(indUb).DistanciaRecorrida = kvp(indOR).KmCalculado
                             DistanciaTotalTraslado = DistanciaTotalTraslado + CDbl(kvp(indOR).KmCalculado)
