@@ -198,8 +198,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
-                            Dim ubicacionSatPreDestB = kvp(indDE).SucursalDestino.Direccion.UbicacionSat
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestB.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & kvp(indDE).SucursalDestino.Direccion.UbicacionSat.PadLeft(6, "0")
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).SucursalDestino.Nombre
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
@@ -383,10 +382,9 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
-                            Dim ubicacionSatPreDestA = kvp(indOR).Direccion.UbicacionSat
                             ' Example: UbicacionSat "4521" becomes DE004521; PadLeft leaves
                             ' values of six or more characters unchanged.
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestA.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & kvp(indOR).Direccion.UbicacionSat.PadLeft(6, "0")
 
 
                             ' The destination RFC is fixed; only the name comes from the
@@ -519,14 +517,12 @@ Partial Public Class generacionfactura
 
                     certificate = New X509Certificate2(binCert)
 
-                    Dim certstring As Object = System.Convert.ToBase64String(certificate.GetRawCertData())
                     ' Certificado is the Base64 of the DER certificate read from APL.CertFile;
                     ' NoCertificado comes from configuration and is not read from that
                     ' certificate.
-                    xml.Certificado = certstring
+                    xml.Certificado = System.Convert.ToBase64String(certificate.GetRawCertData())
 
-                    Dim NoCertificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
-                    xml.NoCertificado = NoCertificado
+                    xml.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
 
                     'Generación de  cadena original y sello 
                     Dim strFileNameQR As String = System.IO.Path.Combine(Archivo_Bit,
@@ -557,8 +553,7 @@ Partial Public Class generacionfactura
                     ' PKCS#1 v1.5 padding. Any value of the comprobante changed after the
                     ' write at 458 makes this seal stop matching the document.
                     Dim bytesSignature = rsaPriv.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaori), "SHA256")
-                    Dim signature As String = System.Convert.ToBase64String(bytesSignature)
-                    xml.Sello = signature
+                    xml.Sello = System.Convert.ToBase64String(bytesSignature)
 
                     CreaXML(xml, strFileNameQR, True)
                     Dim doc As XmlDocument = New XmlDocument()
