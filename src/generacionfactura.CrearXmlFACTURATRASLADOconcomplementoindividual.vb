@@ -525,7 +525,7 @@ Partial Public Class generacionfactura
                     xml.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
 
                     'Generación de  cadena original y sello 
-                    Dim strFileNameQR As String = System.IO.Path.Combine(Archivo_Bit,
+                    Dim strFileNameSello As String = System.IO.Path.Combine(Archivo_Bit,
                                                            "cfdi" & comprobantesDAT.RFC.ToString() &
                                                            comprobantesDAT.Serie.ToString() &
                                                            comprobantesDAT.Folio.ToString() & ".xml")
@@ -533,9 +533,9 @@ Partial Public Class generacionfactura
                     ' NoCertificado and every other value must already be set when it is
                     ' written. Sello is still empty here; it is filled in and the file written
                     ' again at 471.
-                    CreaXML(xml, strFileNameQR, True)
+                    CreaXML(xml, strFileNameSello, True)
                     Dim archivoXslt As String = ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
-                    cadenaori = GetCadenaOriginal(strFileNameQR, archivoXslt)
+                    cadenaori = GetCadenaOriginal(strFileNameSello, archivoXslt)
                     Dim pfxFile As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
                     Dim password As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
                     ' The key is opened as exportable because its private parameters are
@@ -555,9 +555,9 @@ Partial Public Class generacionfactura
                     Dim bytesSignature = rsaPriv.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaori), "SHA256")
                     xml.Sello = System.Convert.ToBase64String(bytesSignature)
 
-                    CreaXML(xml, strFileNameQR, True)
+                    CreaXML(xml, strFileNameSello, True)
                     Dim doc As XmlDocument = New XmlDocument()
-                    doc.Load(strFileNameQR)
+                    doc.Load(strFileNameSello)
 
                     ' schemaLocation and the cartaporte30 namespace declaration are added
                     ' after signing and only to the saved file and the text sent for stamping;
@@ -568,7 +568,7 @@ Partial Public Class generacionfactura
                         "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd http://www.sat.gob.mx/CartaPorte30 http://www.sat.gob.mx/sitio_internet/cfd/CartaPorte/CartaPorte30.xsd"
                     doc.DocumentElement.SetAttribute("xmlns:cartaporte30", "http://www.sat.gob.mx/CartaPorte30")
                     doc.DocumentElement.SetAttributeNode(attr)
-                    doc.Save(strFileNameQR)
+                    doc.Save(strFileNameSello)
 
 
 
@@ -1236,14 +1236,14 @@ Partial Public Class generacionfactura
 
             Catch ex As Exception
 
-                Dim strSelectedCountry As String
+                Dim rutaPFX As String
                 Dim strFileNamebit As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 ' Append is False, so each failure for the same RFC, serie and folio replaces
                 ' the previous log.
                 Dim logFile As New StreamWriter(strFileNamebit & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() &
                                                 comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
-                strSelectedCountry = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                logFile.Write(strSelectedCountry)
+                rutaPFX = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
+                logFile.Write(rutaPFX)
                 logFile.Write(ex.Message)
                 logFile.Close()
                 ' Callers receive a plain Exception carrying only the message; the original
