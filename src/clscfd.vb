@@ -38,12 +38,10 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("varfecha", fecha)
             crdoperacion.SetParameterValue("varnamesucursal", cuenta)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
-            Dim c As Guid = Guid.NewGuid()
             ' The name is "poliza" plus cuenta plus the date as yyyy-MM-dd, with no GUID. A
             ' second export for the same account and day overwrites the first.
-            Dim vara As String = strPath & "poliza" & Convert.ToString(cuenta) & fecha.ToString("yyyy-MM-dd") & ".pdf"
-            Dim varnomfiles As String = "poliza" & Convert.ToString(cuenta) & fecha.ToString("yyyy-MM-dd") & ".pdf"
+            Dim vara As String = strPath & "poliza" & cuenta & fecha.ToString("yyyy-MM-dd") & ".pdf"
+            Dim varnomfiles As String = "poliza" & cuenta & fecha.ToString("yyyy-MM-dd") & ".pdf"
             crdoperacion.ExportToDisk(ExportFormatType.PortableDocFormat, vara)
             ' Each call loads its own ReportDocument, and Close followed by Dispose releases
             ' it once the PDF is written.
@@ -63,8 +61,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("varfecha", fecha)
             crdoperacion.SetParameterValue("varnamesucursal", nombre)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
-            Dim c As Guid = Guid.NewGuid()
             ' Uses the same "poliza" prefix as ImprimePolizaprov. An idsucursal whose text
             ' equals a cuenta on the same day writes to the same file.
             Dim vara As String = strPath & "poliza" & Convert.ToString(idsucursal) & fecha.ToString("yyyy-MM-dd") & ".pdf"
@@ -88,7 +84,6 @@ Partial Public Class generacionfactura
 
 
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             ' A new GUID per call gives each export its own file name, so concurrent calls do
             ' not overwrite each other.
@@ -124,7 +119,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("mespie", nombremeshoy)
             crdoperacion.SetParameterValue("anopie", xanohoy)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             Dim vara As String = strPath & "pagare" & c.ToString & ".pdf"
             Dim varnomfiles As String = "pagare" & c.ToString & ".pdf"
@@ -147,7 +141,6 @@ Partial Public Class generacionfactura
             crdoperacion.SetParameterValue("monto", ximportepago)
             crdoperacion.SetParameterValue("montointeres", ximportepagointeres)
             Dim strPath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-            Dim ad As Object = "Fact"
             Dim c As Guid = Guid.NewGuid()
             Dim vara As String = strPath & "plan" & c.ToString & ".pdf"
             Dim varnomfiles As String = "plan" & c.ToString & ".pdf"
@@ -163,7 +156,7 @@ Partial Public Class generacionfactura
             ' the appended string supplies the folders and file name.
             Dim varruta As String = IO.Directory.GetDirectoryRoot("C:\cfdidimmsa\opensl\")
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(varruta & Convert.ToString("\cfdidimmsa\opensl\welronor.pfx"))
+            Dim bytes2 As Byte() = File.ReadAllBytes(varruta & "\cfdidimmsa\opensl\welronor.pfx")
             Dim base64 As String = Convert.ToBase64String(bytes2)
             ' The service takes an array of UUIDs, but each call cancels only the one passed
             ' in C.
@@ -178,13 +171,13 @@ Partial Public Class generacionfactura
             If req.acuse_cancelacion = Nothing Then Return False
             Dim doc As New XmlDocument()
             doc.LoadXml(req.acuse_cancelacion)
-            Dim des As XmlNodeList = doc.GetElementsByTagName("Folios")
+            Dim nodosfolios As XmlNodeList = doc.GetElementsByTagName("Folios")
             Dim elmento As XmlElement
             Dim varstatus = ""
-            If des.Count > 0 Then
+            If nodosfolios.Count > 0 Then
                 ' Only the first Folios element is read. When it has several child elements,
                 ' varstatus keeps the text of the last one.
-                For Each elmento In des(0)
+                For Each elmento In nodosfolios(0)
                     varstatus = elmento.InnerText
                 Next
             End If
@@ -215,19 +208,18 @@ Partial Public Class generacionfactura
         ''' status query, not the cancel reply, so it shows the state at that moment.
         ''' </summary>
         Public Shared Function CANCELARTIMBRENuevo(C, xrfc, xtotal, xmotivo, xuuidsustituido) As timbrecancelado
-            Dim bcancelado As Boolean = False
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
 
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             ' APL.CertPEM and APL.CertKEY hold full file paths. The raw file bytes are sent as
             ' base64.
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
 
             Dim varentero As String
@@ -277,8 +269,7 @@ Partial Public Class generacionfactura
                     ' If several Acuse elements are present, the Fecha of the last one is
                     ' kept.
                     For Each objElement In objNodes
-                        Dim fechacancelacion As String = VarXml(objElement, "Fecha")
-                        fechacancelacionsat = fechacancelacion
+                        fechacancelacionsat = VarXml(objElement, "Fecha")
                     Next
                     ' XmlDocument.Save overwrites an earlier acknowledgement saved for the
                     ' same UUID.
@@ -309,18 +300,17 @@ Partial Public Class generacionfactura
         ''' becomes "No se Puede comprobar".
         ''' </summary>
         Public Shared Function CONSULTATIMBRESAT(C, xrfc, xtotal) As timbrecancelado
-            Dim bcancelado As Boolean = False
 
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
 
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
 
             If xtotal > 0 Then
@@ -336,9 +326,7 @@ Partial Public Class generacionfactura
                 End If
             End If
 
-            Dim numeroEmpresa As String = "YOUR_CSD_PASSWORD"
             Dim Cliente As New facturaloplus.ServicioTimbradoWSPortTypeClient
-            Dim request As New facturaloplus.RespuestaCancelar
             Dim verificarstatus As New facturaloplus.RespuestaEstatusSAT
             Dim varApifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
             verificarstatus = Cliente.consultarEstadoSAT(varApifacturalo, C.ToString(), "XYZ010101AB1", xrfc, xtotal)
@@ -360,16 +348,15 @@ Partial Public Class generacionfactura
         ''' </summary>
         Public Shared Function CANCELARTIMBREconsulta(C, xrfc, xtotal) As timbrecancelado
 
-            Dim bcancelado As Boolean = False
             Dim varruta As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
             '***********pfx a base 64
-            Dim bytes2 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()))
+            Dim bytes2 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
             Dim base64PFX As String = Convert.ToBase64String(bytes2)
             'llave publica
             Dim varrutallavepublica2 As String = IO.Directory.GetDirectoryRoot(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.DIRLLAVES").ToString())
-            Dim bytes3 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString()))
+            Dim bytes3 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertPEM").ToString())
             Dim base64PEM As String = Convert.ToBase64String(bytes3)
-            Dim bytes4 As Byte() = File.ReadAllBytes(Convert.ToString(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString()))
+            Dim bytes4 As Byte() = File.ReadAllBytes(Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertKEY").ToString())
             Dim base64KEY As String = Convert.ToBase64String(bytes4)
             If xtotal > 0 Then
                 Dim varentero As String = xtotal.ToString
@@ -384,19 +371,14 @@ Partial Public Class generacionfactura
                 End If
             End If
 
-            Dim numeroEmpresa As String = "YOUR_CSD_PASSWORD"
             Dim Cliente As New facturaloplus.ServicioTimbradoWSPortTypeClient
-            Dim request As New facturaloplus.RespuestaCancelar
             Dim verificarstatus As New facturaloplus.RespuestaEstatusSAT
             Dim varApifacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
             verificarstatus = Cliente.consultarEstadoSAT(varApifacturalo, C.ToString(), "XYZ010101AB1", xrfc, xtotal)
-            Dim doc As New XmlDocument()
-            Dim varmotivo As String = ""
             ' Estado is appended with no separator, so Estado "X" gives the message "Cheq
             ' autoX".
             Dim varstatus As String = "Cheq auto" + verificarstatus.Estado
             Dim status As String = verificarstatus.Estado
-            Dim varmensaje As String = ""
             Dim resultadocancelado As New Nyx.Entities.timbrecancelado
             resultadocancelado.uuid = C.ToString()
             resultadocancelado.mensaje = varstatus

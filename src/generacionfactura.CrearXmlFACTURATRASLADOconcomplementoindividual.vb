@@ -65,7 +65,7 @@ Partial Public Class generacionfactura
                         .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                         ' Written without time zone offset or fractional seconds, on a 24-hour
                         ' clock.
-                        .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                        .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                         .Serie = comprobantesDAT.Serie
                         .Folio = comprobantesDAT.Folio
                         ' FormaPago, MetodoPago and, at 118, Descuento are left out of the XML
@@ -109,17 +109,13 @@ Partial Public Class generacionfactura
                         ' deliveries gives an empty Conceptos array.
                         .Conceptos = New ComprobanteConcepto(Forden.Entregas.Count - 1) {}
                         Dim i As Integer = 0
-                        Dim total As Object = 16
-                        Dim suma_Total As Decimal = Decimal.Zero
                         Dim acumulado_Descuento As Decimal = Decimal.Zero
                         Dim acumulado_Subtotal As Decimal = Decimal.Zero
                         Dim acumulado_Descuento_Prod As Decimal = Decimal.Zero
-                        Dim acumulado_Subtotal_Prod As Decimal = Decimal.Zero
-                        Dim acumulado_Impuesto_Trasladados_Prod As Decimal = Decimal.Zero
 
                         For Each det In Forden.Entregas
                             .Conceptos(i) = New ComprobanteConcepto()
-                            .Conceptos(i).Cantidad = CDec(det.Cantidad)
+                            .Conceptos(i).Cantidad = det.Cantidad
                             .Conceptos(i).ClaveProdServ = det.CveProdServ
 
 
@@ -150,7 +146,7 @@ Partial Public Class generacionfactura
                         .Total = Decimal.Zero
 
                         Dim cTotal As Decimal =
-                                CDec(FormatCurrency(CDec(SuT) + CDec(Des), 2, TriState.True, TriState.True,
+                                CDec(FormatCurrency(SuT + Des, 2, TriState.True, TriState.True,
                                                     TriState.UseDefault))
 
                     End With
@@ -197,17 +193,16 @@ Partial Public Class generacionfactura
 
                             ' Both timestamps come from FechaSalida, so departure and arrival
                             ' are written with the same date and time.
-                            Dim ddateSalida As Date = Convert.ToDateTime((Forden.FechaSalida))
-                            Dim ddateLlegada As Date = Convert.ToDateTime((Forden.FechaSalida))
+                            Dim ddateSalida As Date = Forden.FechaSalida
+                            Dim ddateLlegada As Date = Forden.FechaSalida
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
-                            Dim ubicacionSatPreDestB = kvp(indDE).SucursalDestino.Direccion.UbicacionSat
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestB.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & kvp(indDE).SucursalDestino.Direccion.UbicacionSat.PadLeft(6, "0")
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).SucursalDestino.Nombre
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateSalida).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateSalida.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).Domicilio = New CartaPorteUbicacionDomicilio()
                             Cpta.Ubicaciones(indUb).Domicilio.Calle = kvp(indOR).SucursalDestino.Domicilio
                             Cpta.Ubicaciones(indUb).Domicilio.CodigoPostal = kvp(indOR).SucursalDestino.Direccion.CodigoPostal
@@ -238,7 +233,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb + 1).NombreRemitenteDestinatario =
                                 "Empresa Emisora S.A. de C.V."
                             Cpta.Ubicaciones(indUb + 1).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateLlegada).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateLlegada.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).DistanciaRecorridaSpecified = True
                             Cpta.Ubicaciones(indUb).DistanciaRecorrida = kvp(indOR).KmCalculado
                             ' TotalDistRec is the sum of each group's first-delivery
@@ -336,8 +331,8 @@ Partial Public Class generacionfactura
                         Cpta.TotalDistRec = CDec(DistanciaTotalTraslado)
                     Else
 
-                        Dim ddateSalida As Date = Convert.ToDateTime(Forden.FechaSalida)
-                        Dim ddateLlegada As Date = Convert.ToDateTime(Forden.FechaSalida)
+                        Dim ddateSalida As Date = Forden.FechaSalida
+                        Dim ddateLlegada As Date = Forden.FechaSalida
 
                         Dim ContOrg As Object = 0
                         ' Home deliveries are grouped by origin branch and delivery address
@@ -366,7 +361,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "AAA010101AAA"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = "EMPRESAEMISORA"
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateSalida).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateSalida.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).Domicilio = New CartaPorteUbicacionDomicilio()
                             Cpta.Ubicaciones(indUb).Domicilio.Calle = kvp(indOR).SucursalOrigen.Domicilio
                             Cpta.Ubicaciones(indUb).Domicilio.CodigoPostal = kvp(indOR).SucursalOrigen.Direccion.CodigoPostal
@@ -387,10 +382,9 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb) = New CartaPorteUbicacion()
                             Cpta.Ubicaciones(indUb).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Destino
 
-                            Dim ubicacionSatPreDestA = kvp(indOR).Direccion.UbicacionSat
                             ' Example: UbicacionSat "4521" becomes DE004521; PadLeft leaves
                             ' values of six or more characters unchanged.
-                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & ubicacionSatPreDestA.PadLeft(6, "0")
+                            Cpta.Ubicaciones(indUb).IDUbicacion = "DE" & kvp(indOR).Direccion.UbicacionSat.PadLeft(6, "0")
 
 
                             ' The destination RFC is fixed; only the name comes from the
@@ -398,7 +392,7 @@ Partial Public Class generacionfactura
                             Cpta.Ubicaciones(indUb).RFCRemitenteDestinatario = "XAXX010101000"
                             Cpta.Ubicaciones(indUb).NombreRemitenteDestinatario = kvp(indOR).Cliente.RazonSocial
                             Cpta.Ubicaciones(indUb).FechaHoraSalidaLlegada =
-                                Convert.ToDateTime(ddateLlegada).ToString("yyyy-MM-ddTHH:mm:ss")
+                                ddateLlegada.ToString("yyyy-MM-ddTHH:mm:ss")
                             Cpta.Ubicaciones(indUb).DistanciaRecorridaSpecified = True
                             Cpta.Ubicaciones(indUb).DistanciaRecorrida = kvp(indOR).KmCalculado
                             DistanciaTotalTraslado = DistanciaTotalTraslado + CDbl(kvp(indOR).KmCalculado)
@@ -523,17 +517,15 @@ Partial Public Class generacionfactura
 
                     certificate = New X509Certificate2(binCert)
 
-                    Dim certstring As Object = System.Convert.ToBase64String(certificate.GetRawCertData())
                     ' Certificado is the Base64 of the DER certificate read from APL.CertFile;
                     ' NoCertificado comes from configuration and is not read from that
                     ' certificate.
-                    xml.Certificado = certstring
+                    xml.Certificado = System.Convert.ToBase64String(certificate.GetRawCertData())
 
-                    Dim NoCertificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
-                    xml.NoCertificado = NoCertificado
+                    xml.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
 
                     'Generación de  cadena original y sello 
-                    Dim strFileNameQR As String = System.IO.Path.Combine(Archivo_Bit,
+                    Dim strFileNameSello As String = System.IO.Path.Combine(Archivo_Bit,
                                                            "cfdi" & comprobantesDAT.RFC.ToString() &
                                                            comprobantesDAT.Serie.ToString() &
                                                            comprobantesDAT.Folio.ToString() & ".xml")
@@ -541,9 +533,9 @@ Partial Public Class generacionfactura
                     ' NoCertificado and every other value must already be set when it is
                     ' written. Sello is still empty here; it is filled in and the file written
                     ' again at 471.
-                    CreaXML(xml, strFileNameQR, True)
+                    CreaXML(xml, strFileNameSello, True)
                     Dim archivoXslt As String = ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
-                    cadenaori = GetCadenaOriginal(strFileNameQR, archivoXslt)
+                    cadenaori = GetCadenaOriginal(strFileNameSello, archivoXslt)
                     Dim pfxFile As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
                     Dim password As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
                     ' The key is opened as exportable because its private parameters are
@@ -561,12 +553,11 @@ Partial Public Class generacionfactura
                     ' PKCS#1 v1.5 padding. Any value of the comprobante changed after the
                     ' write at 458 makes this seal stop matching the document.
                     Dim bytesSignature = rsaPriv.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaori), "SHA256")
-                    Dim signature As String = System.Convert.ToBase64String(bytesSignature)
-                    xml.Sello = signature
+                    xml.Sello = System.Convert.ToBase64String(bytesSignature)
 
-                    CreaXML(xml, strFileNameQR, True)
+                    CreaXML(xml, strFileNameSello, True)
                     Dim doc As XmlDocument = New XmlDocument()
-                    doc.Load(strFileNameQR)
+                    doc.Load(strFileNameSello)
 
                     ' schemaLocation and the cartaporte30 namespace declaration are added
                     ' after signing and only to the saved file and the text sent for stamping;
@@ -577,10 +568,8 @@ Partial Public Class generacionfactura
                         "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd http://www.sat.gob.mx/CartaPorte30 http://www.sat.gob.mx/sitio_internet/cfd/CartaPorte/CartaPorte30.xsd"
                     doc.DocumentElement.SetAttribute("xmlns:cartaporte30", "http://www.sat.gob.mx/CartaPorte30")
                     doc.DocumentElement.SetAttributeNode(attr)
-                    doc.Save(strFileNameQR)
+                    doc.Save(strFileNameSello)
 
-                    Dim strArchivo As Byte() = System.Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                    Dim comprobanteB64 As String = System.Convert.ToBase64String(strArchivo)
 
 
                     'Timbrado 
@@ -646,7 +635,6 @@ Partial Public Class generacionfactura
                 Dim UsoCFDI As Object = ""
                 Dim lugarex As Object = ""
                 Dim Descuentofac As Object = ""
-                Dim TipoCambiofac As Object = ""
 
                 ' Only one cfdi:Comprobante is expected; with several, the values of the last
                 ' one win.
@@ -842,7 +830,6 @@ Partial Public Class generacionfactura
                                                          Convert.ToDecimal(importeC) - CDec(Val(DescuentoC)), 0, ConceptoPd)
 
                             Next
-                            Dim cString As Decimal = 0
                         End If
 
 
@@ -899,7 +886,6 @@ Partial Public Class generacionfactura
 
                             Dim indUB As Integer = 0
                             DistanciaTras = VarXml(elem, "TotalDistRec")
-                            Dim cont As Integer = 0
                             Dim Conts As Integer = 0
                             ' Walks the children of the first child of the first child of the
                             ' first cfdi:Complemento. This reaches each Ubicacion only while
@@ -952,8 +938,6 @@ Partial Public Class generacionfactura
                     For Each elemI As Object In elemXML.Item(0)
 
                         If elemI.LocalName Like "CartaPorte" Then
-                            Dim contRow As Integer = 0
-                            Dim contI As Integer = 1
 
                             For Each elem As Object In elemI
                                 ' Each Mercancia becomes a row of tabla_mercancias;
@@ -1031,7 +1015,6 @@ Partial Public Class generacionfactura
                                 End If
                             Next
 
-                            Dim cont_Dat As Decimal = 0
                         End If
                     Next
                 End If
@@ -1165,7 +1148,6 @@ Partial Public Class generacionfactura
                 rprfac.SetParameterValue("NombreFigura", NombreF_Tras)
 
 
-                Dim urlpath As String = "https://nyx.example/Vault/"
                 Dim urldir As String = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The access token is the Base64 of receiver RFC, colon and serie, e.g. "AB:C"
                 ' encodes to QUI6Qw==.
@@ -1200,13 +1182,10 @@ Partial Public Class generacionfactura
                 rprfac.SetParameterValue("picturepath", fullqr)
 
                 Dim path As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim pdf As Object = "Fact"
-                Dim Datatime = Guid.NewGuid
                 ' APL.PDFPath is concatenated too and must end with a separator; strFile1 is
                 ' the bare file name returned to the caller.
                 Dim namePDFLF As String = path & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim strFile1 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim strFile3 As String = path & "cfdi" & (comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 rprfac.ExportToDisk(ExportFormatType.PortableDocFormat, namePDFLF)
                 rprfac.Close()
@@ -1257,14 +1236,14 @@ Partial Public Class generacionfactura
 
             Catch ex As Exception
 
-                Dim strSelectedCountry As String
+                Dim rutaPFX As String
                 Dim strFileNamebit As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                 ' Append is False, so each failure for the same RFC, serie and folio replaces
                 ' the previous log.
                 Dim logFile As New StreamWriter(strFileNamebit & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() &
                                                 comprobantesDAT.Folio.ToString() & ".bit", False, System.Text.Encoding.UTF8)
-                strSelectedCountry = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                logFile.Write(strSelectedCountry)
+                rutaPFX = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
+                logFile.Write(rutaPFX)
                 logFile.Write(ex.Message)
                 logFile.Close()
                 ' Callers receive a plain Exception carrying only the message; the original
