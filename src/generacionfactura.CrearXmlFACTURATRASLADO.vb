@@ -76,13 +76,8 @@ Partial Public Class generacionfactura
                     ' to -1, which yields an empty array.
                     ReDim oComprobante.Conceptos(Forden.Entregas.Count - 1)
                     Dim i = 0
-                    Dim ValIVA As Object = 16
-                    Dim vDescto As Decimal = 0
-                    Dim vIva As Decimal = 0
                     Dim Vvalue As Decimal = 0
                     Dim Subtotal As Decimal = 0
-                    Dim Total As Decimal = 0
-                    Dim vdcto As Decimal = 0
                     For Each c As Nyx.Entities.EntregaOrigen In Forden.Entregas
                         oComprobante.Conceptos(i) = New ComprobanteConcepto()
                         With oComprobante.Conceptos(i)
@@ -104,7 +99,6 @@ Partial Public Class generacionfactura
 
                     ' Nothing in the loop adds to these accumulators, so every figure derived here
                     ' is zero. Only SubTotal = 0 and Total = 0 reach the XML.
-                    Dim ImpuestosMovs As String = FormatCurrency(vIva, 6)
                     .DescuentoSpecified = False
                     .SubTotal = 0
                     Dim vensubtotal As Decimal = FormatCurrency(Subtotal, 2)
@@ -171,7 +165,6 @@ Partial Public Class generacionfactura
                 ' the cadena original, then base64-encoded.
                 Dim msg As Byte() = rsa.SignData(System.Text.Encoding.UTF8.GetBytes(CadenaOriginal), "SHA256")
                 Dim txtSellado = Convert.ToBase64String(msg)
-                Dim CertificadoPFXNumeroCertificado As String = "1"
 
 
                 oComprobante.Sello = txtSellado  ' debe estar el sello previamente
@@ -205,7 +198,6 @@ Partial Public Class generacionfactura
 
                 respuestawstimbre = TimbradoSWClient.timbrar(tokke, xmldoc.InnerXml)
                 Dim rutaXMLCfdiTimbrado As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString
-                Dim respuestawstime As Object = respuestawstimbre
                 Dim xmlDoc1 As XmlDocument
                 'validamos respuesta del ws facturalo+
                 If String.IsNullOrEmpty(respuestawstimbre.data) Then
@@ -454,7 +446,6 @@ Partial Public Class generacionfactura
                                 tablaconceptos.Rows.Add(vvcClaveprodser, vvcCantidad, vvcClaveunidad, vvcDescripcion, Convert.ToDecimal(vvcValorunitario), Convert.ToDecimal(vvcImporte), CDec(Val(vvcDescuento)), CDec(Val(vvcImp_base)), Val(vvcImp_impuesto), vvcImp_tipofactor, CDec(Val(vvcImp_tasaocuota)), CDec(Val(vvcImp_importe)), Convert.ToDecimal(vvcImporte) - CDec(Val(vvcDescuento)), 0, vcconcepto)
                             Next
 
-                            Dim valdescto As Decimal = 0
                         End If
                     Next
                 End If
@@ -537,7 +528,6 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("Leyenda1", "Traslado")
                 reporteFactura.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
 
-                Dim UrlVault = "https://vault.example/Vault/"
                 Dim PDFKey = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The link carries the text "RFC:Serie" of the receptor, base64-encoded, as its
                 ' last path segment.
@@ -568,11 +558,8 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("picturepath", Fileqr)
 
                 Dim rutapdf As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim Doctoserie As Object = "Fact"
-                Dim guidPdf As Guid = System.Guid.NewGuid()
                 Dim pdffile As String = rutapdf & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 Dim namepdffile = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim namepdffile1 As String = rutapdf & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 ' The full path is used for export, while only the bare file name is stored on
                 ' comprobantesDAT.
                 reporteFactura.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.[PortableDocFormat], pdffile)
