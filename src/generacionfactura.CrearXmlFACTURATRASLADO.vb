@@ -28,7 +28,7 @@ Partial Public Class generacionfactura
                     ' Must hold the CFDI 4.0 version value, matching the cfd/4 schemaLocation
                     ' added below and the facturacfdi40 report layout.
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
-                    Dim fechaOriginal = Convert.ToDateTime(comprobantesDAT.Fecha)
+                    Dim fechaOriginal = comprobantesDAT.Fecha
                     ' Formatting and reparsing drops fractional seconds, because the CFDI Fecha
                     ' has no fractions: 10:15:30.750 becomes 10:15:30.
                     .Fecha = CDate(fechaOriginal.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -482,9 +482,9 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("secnombrecliente", vNombreReceptor)
                 reporteFactura.SetParameterValue("secrfc", vRfcReceptor)
                 reporteFactura.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
-                reporteFactura.SetParameterValue("secciudad", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Ciudad.Nombre)
-                reporteFactura.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
-                reporteFactura.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
+                reporteFactura.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
+                reporteFactura.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
+                reporteFactura.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 reporteFactura.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
                 reporteFactura.SetParameterValue("seccodusocfdi", vcUsoCFDI)
 
