@@ -120,10 +120,10 @@ Partial Public Class generacionfactura
                 'SELLO
                 Dim certFile = New X509Certificate2
                 Dim vcertificados As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString
-                Dim vcontraseña As Byte() = ReadFile(vcertificados)
+                Dim bytescertificado As Byte() = ReadFile(vcertificados)
                 ' Only the public certificate is read here. GetRawCertData returns its DER bytes,
                 ' which go base64-encoded into Certificado.
-                certFile = New X509Certificate2(vcontraseña) 'Clave en tu certificado
+                certFile = New X509Certificate2(bytescertificado) 'Clave en tu certificado
                 Dim certText As Object
                 certText = Convert.ToBase64String(certFile.GetRawCertData()) 'extrae certificado
                 oComprobante.Certificado = certText  'debe estar el certificado previamente!!
@@ -190,13 +190,13 @@ Partial Public Class generacionfactura
                 'convertimos el arreglo en base64string para enviarlo al sat
                 Dim datobase64 As String
                 datobase64 = Convert.ToBase64String(filecontent)
-                Dim tokke = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString 'token de facturalo +
+                Dim tokenfacturalo = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString 'token de facturalo +
 
                 Dim TimbradoSWClient As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim respuestawstimbre As New facturaloplus.RespuestaTimbrado
                 'enviasmos la informasion al ws facturalo+
 
-                respuestawstimbre = TimbradoSWClient.timbrar(tokke, xmldoc.InnerXml)
+                respuestawstimbre = TimbradoSWClient.timbrar(tokenfacturalo, xmldoc.InnerXml)
                 Dim rutaXMLCfdiTimbrado As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString
                 Dim xmlDoc1 As XmlDocument
                 'validamos respuesta del ws facturalo+
@@ -588,9 +588,9 @@ Partial Public Class generacionfactura
 
                 tablaDocFact.Columns.Add("cMETODODEPAGO", Type.GetType("System.String"))
 
-                Dim filezml = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".xml"
+                Dim namexmlfile = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".xml"
 
-                tablaDocFact.Rows.Add(vcfolio, vcSerie, vcSerie + vcfolio.ToString, vFechaTimbrado, vUUID, Val(vcSubTotal), Val(vvcDescuento), Val(vTotalImpuestosTrasladados), Val(vcTotal), filezml, namepdffile, vcMoneda, "1.0", vcMetodoPago, "MXN", "")
+                tablaDocFact.Rows.Add(vcfolio, vcSerie, vcSerie + vcfolio.ToString, vFechaTimbrado, vUUID, Val(vcSubTotal), Val(vvcDescuento), Val(vTotalImpuestosTrasladados), Val(vcTotal), namexmlfile, namepdffile, vcMoneda, "1.0", vcMetodoPago, "MXN", "")
                 ' UUID and Fecha are the text read from the TimbreFiscalDigital. They stay "" if
                 ' that node was not found.
                 comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
@@ -598,7 +598,7 @@ Partial Public Class generacionfactura
                     .Fecha = vFechaTimbrado,
                     .IdComprobante = comprobantesDAT.Id
                 }
-                comprobantesDAT.NombreXML = filezml
+                comprobantesDAT.NombreXML = namexmlfile
                 comprobantesDAT.NombrePDF = namepdffile
 
                 Return comprobantesDAT
