@@ -65,12 +65,8 @@ Partial Public Class generacionfactura
                     '''''''''''''''''''''''''''''''''''''''''''''' CONCEPTOS ''''''''''''''''''''''''''''''''''''
                     ReDim .Conceptos(Forden.Entregas.Count - 1)
                     Dim in1 As Integer = 0
-                    Dim numero As Integer = 16
-                    Dim TotalGeneral As Decimal = 0
                     Dim Total_Impuesto As Decimal = 0
                     Dim Total_SubImporte As Decimal = 0
-                    Dim TotalImporte As Decimal = 0
-                    Dim TotalDescuento As Decimal = 0
                     For Each row As Nyx.Entities.EntregaOrigen In Forden.Entregas
 
                         .Conceptos(in1) = New ComprobanteConcepto()
@@ -180,7 +176,6 @@ Partial Public Class generacionfactura
                 Firma.ImportParameters(FirmaDigital.ExportParameters(True))
                 Dim DataSello() As Byte = Firma.SignData(System.Text.Encoding.UTF8.GetBytes(CadenaOriginal), "SHA256")
                 SelloDigital = Convert.ToBase64String(DataSello)
-                Dim anoAprobacion As String = "1"
 
                 ' Anexar sello al comprobante
                 IMPRI.Sello = SelloDigital
@@ -198,14 +193,9 @@ Partial Public Class generacionfactura
                 ' lands in the final file. The saved file is what the PDF step below reads back.
                 doc.Save(destinoo)
 
-                'Leer xml y convertirlo a Base64String
-                Dim reader As Byte() = Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                Dim xmlC As String = Convert.ToBase64String(reader)
-
                 Dim DestinoXML As String
                 DestinoXML = ResourceHelper.GetAppSetting("APL.XMLPath").ToString
 
-                Dim resultadoTimbrado As New ServiceTimbox.timbrar_cfdi_result
                 Dim usuario As String = ResourceHelper.GetAppSetting("Facturacion.Usuario").ToString
                 Dim clave As String = ResourceHelper.GetAppSetting("Facturacion.Password").ToString
 
@@ -574,11 +564,8 @@ Partial Public Class generacionfactura
 
                 'Guarda la ruta donde se va a guardar el PDF
                 Dim ruta = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim repraiz As Object = "Fact"
-                Dim indentificador As Guid = Guid.NewGuid
                 Dim destino As String = ruta & "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".pdf"
                 Dim archPDF As String = "repcfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim origenPDF As String = ruta & "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".pdf"
 
                 ' The report is closed and disposed only after the export succeeds. An exception
                 ' during export leaves it to the catch block.
