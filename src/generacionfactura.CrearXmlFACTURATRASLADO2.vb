@@ -29,7 +29,7 @@ Partial Public Class generacionfactura
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     ' The date is written with a 24-hour clock, no fractional seconds and no time
                     ' zone.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = False
@@ -144,11 +144,9 @@ Partial Public Class generacionfactura
                 ' Certificado holds the Base64 of the DER bytes from APL.CertFile. NoCertificado
                 ' comes from configuration, not from this certificate, so APL.CertNumber must be
                 ' kept in step with APL.CertFile.
-                Dim Cadena = Convert.ToBase64String(Certificado.GetRawCertData)
-                IMPRI.Certificado = Cadena
+                IMPRI.Certificado = Convert.ToBase64String(Certificado.GetRawCertData)
 
-                Dim NumCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
-                IMPRI.NoCertificado = NumCertificado
+                IMPRI.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
 
                 Dim destinoo As String
 
@@ -594,7 +592,7 @@ Partial Public Class generacionfactura
 
                 Dim nombrexmlgen As String = "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".xml"
 
-                dtResultrr.Rows.Add(folio, serie, serie + folio.ToString, Convert.ToDateTime(Today.Date), UUID, Val(subtotall), Val(DescuentoC), Val(TotalImpuestosTrasladados), Val(TOTAL), nombrexmlgen, archPDF, moneda, "1.0", metododepago, "MXN", "")
+                dtResultrr.Rows.Add(folio, serie, serie + folio.ToString, Today.Date, UUID, Val(subtotall), Val(DescuentoC), Val(TotalImpuestosTrasladados), Val(TOTAL), nombrexmlgen, archPDF, moneda, "1.0", metododepago, "MXN", "")
 
                 comprobantesDAT.NombreXML = nombrexmlgen
                 comprobantesDAT.NombrePDF = archPDF
