@@ -116,13 +116,13 @@ Partial Public Class generacionfactura
                     .DescuentoSpecified = False
                     .SubTotal = Total_SubImporte
                     Dim total_final2 As Decimal = FormatCurrency(Total_SubImporte, 2)
-                    Dim toa As Decimal = Math.Round(Total_SubImporte, 2, MidpointRounding.AwayFromZero)
-                    Dim totb As Decimal = Math.Round(Total_Impuesto, 2, MidpointRounding.AwayFromZero)
+                    Dim redsubtotal As Decimal = Math.Round(Total_SubImporte, 2, MidpointRounding.AwayFromZero)
+                    Dim redimpuesto As Decimal = Math.Round(Total_Impuesto, 2, MidpointRounding.AwayFromZero)
                     ' Total is the sum of the two separately rounded parts, half away from zero. A
                     ' subtotal of 100.125 becomes 100.13, tax of 16.02 stays 16.02, and the total
                     ' is 116.15.
-                    .Total = toa + totb
-                    Dim toti As Decimal = FormatCurrency(toa + totb, 2)
+                    .Total = redsubtotal + redimpuesto
+                    Dim redtotal As Decimal = FormatCurrency(redsubtotal + redimpuesto, 2)
 
                 End With
 
@@ -292,9 +292,9 @@ Partial Public Class generacionfactura
 
                 Dim fechatimbre As String = ""
                 Dim UUID As String = ""
-                Dim semcf As String = ""
-                Dim selloSat As String = ""
-                Dim Versi As String = ""
+                Dim nocertsat As String = ""
+                Dim selloemisor As String = ""
+                Dim sellosat As String = ""
 
 
                 'Para el Timbre
@@ -307,9 +307,9 @@ Partial Public Class generacionfactura
                         If (nodoXML.LocalName Like "TimbreFiscalDigital") Then
                             UUID = VarXml(nodoXML, "UUID")
                             fechatimbre = VarXml(nodoXML, "FechaTimbrado")
-                            semcf = VarXml(nodoXML, "NoCertificadoSAT")
-                            selloSat = VarXml(nodoXML, "SelloCFD")
-                            Versi = VarXml(nodoXML, "SelloSAT")
+                            nocertsat = VarXml(nodoXML, "NoCertificadoSAT")
+                            selloemisor = VarXml(nodoXML, "SelloCFD")
+                            sellosat = VarXml(nodoXML, "SelloSAT")
                         End If
                     Next
                 End If
@@ -505,14 +505,14 @@ Partial Public Class generacionfactura
                 doctoReporte.SetParameterValue("pienocertificado", sercertificado)
                 doctoReporte.SetParameterValue("piefoliofiscal", UUID)
                 doctoReporte.SetParameterValue("piefechadecertificado", fechatimbre)
-                doctoReporte.SetParameterValue("pienocertificadosat", semcf)
+                doctoReporte.SetParameterValue("pienocertificadosat", nocertsat)
                 doctoReporte.SetParameterValue("piecodmetododepago", metododepago)
                 doctoReporte.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 doctoReporte.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 doctoReporte.SetParameterValue("pieregimen", "General Ley de Personas Morales")
                 doctoReporte.SetParameterValue("piecadenaorigina", CadenaOriginal)
-                doctoReporte.SetParameterValue("pieselloemisor", selloSat)
-                doctoReporte.SetParameterValue("piesellosat", Versi)
+                doctoReporte.SetParameterValue("pieselloemisor", selloemisor)
+                doctoReporte.SetParameterValue("piesellosat", sellosat)
                 doctoReporte.SetParameterValue("pieSubtotal", subtotall)
                 doctoReporte.SetParameterValue("Piedescuento", Val(Descuento))
                 doctoReporte.SetParameterValue("pieiva", Val(TotalImpuestosTrasladados))
@@ -527,17 +527,17 @@ Partial Public Class generacionfactura
                 ' space after "Docto".
                 doctoReporte.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
                 Dim dir As String
-                Dim ttipo As String
+                Dim urlbase As String
                 Dim cadenaacod As String
                 dir = "https://nyx.example/Vault/"
 
-                ttipo = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
+                urlbase = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 cadenaacod = rfc2 & ":" & serie
 
                 Dim cadenabytes As Byte() = Encoding.UTF8.GetBytes(cadenaacod)
                 Dim codificada As String = Convert.ToBase64String(cadenabytes)
                 Dim url As String
-                url = ttipo & codificada
+                url = urlbase & codificada
 
                 doctoReporte.SetParameterValue("leyenda3", url)
 
