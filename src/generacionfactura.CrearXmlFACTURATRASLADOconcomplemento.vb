@@ -85,13 +85,8 @@ Partial Public Class generacionfactura
                         ' Nothing, this line raises the exception the catch block reports.
                         .Conceptos = New ComprobanteConcepto(Forden.Entregas.Count - 1) {}
                         Dim i = 0
-                        Dim sTasaIva = 16
-                        Dim diezseis As Decimal = 0
-                        Dim diezocho As Decimal = 0
                         Dim iva16 As Decimal = 0
                         Dim ivagralo As Decimal = 0
-                        Dim deschue As Decimal = 0
-                        Dim subtotaldec As Decimal = 0
 
                         For Each orden As Nyx.Entities.EntregaOrigen In Forden.Entregas
                             .Conceptos(i) = New ComprobanteConcepto()
@@ -105,7 +100,6 @@ Partial Public Class generacionfactura
 
                             i = i + 1
                         Next
-                        Dim iva As String = FormatCurrency(diezocho, 6, TriState.True, TriState.True, TriState.UseDefault)
                         .DescuentoSpecified = False
                         .SubTotal = 0.0
                         Dim im = CDec(FormatCurrency(ivagralo, 2, TriState.True, TriState.True, TriState.UseDefault))
@@ -548,10 +542,6 @@ Partial Public Class generacionfactura
                     xmlDoc.DocumentElement.SetAttributeNode(pfdiAttribute)
                     xmlDoc.Save(rutaparacadena)
 
-                    Dim arrxml = System.Text.Encoding.UTF8.GetBytes(xmlDoc.InnerXml)
-                    Dim cfditextobase64 = Convert.ToBase64String(arrxml)
-
-
                     Dim rutaTimbrado = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                     Dim WFacLoPLus As New ServicioTimbradoWSPortTypeClient
                     Dim resultadoadafac As New RespuestaTimbrado
@@ -562,7 +552,6 @@ Partial Public Class generacionfactura
                     ' the seal no longer matches the original string.
                     resultadoadafac = WFacLoPLus.timbrar(rutaTimbrado, xmlDoc.InnerXml)
 
-                    Dim origrutaxml1 As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                     ' This log is written after every stamping call, whether it succeeded or not,
                     ' and it is overwritten each time because append is False. Its content is the
                     ' configured PFX path immediately followed by the service message, with no
@@ -636,7 +625,6 @@ Partial Public Class generacionfactura
                 Dim strfmapago As String = ""
                 Dim lugarexpedicion As String = ""
                 Dim descuento As String = ""
-                Dim tipocambio As String = ""
                 Dim childnode1 As XmlElement
 
                 If comprobantecollc3.Count > 0 Then
@@ -829,7 +817,6 @@ Partial Public Class generacionfactura
 
 
                             Next
-                            Dim totpeso As Decimal = 0
 
                         End If
                     Next
@@ -859,7 +846,6 @@ Partial Public Class generacionfactura
                 Dim primaSeguro As String = ""
                 Dim aseguraCarga As String = ""
                 Dim polizaCarga As String = ""
-                Dim figCP As String = ""
                 Dim rfcFigura As String = ""
                 Dim numLicencia As String = ""
                 Dim nombreFigura As String = ""
@@ -881,7 +867,6 @@ Partial Public Class generacionfactura
                         If childnode1.LocalName Like "CartaPorte" Then
                             Dim conttrasladocaporte = 0
                             TotalDistRec = VarXml(childnode1, "TotalDistRec")
-                            Dim countent = 0
                             Dim contentregas = 0
 
                             ' Locations are read by position. CartaPorte must be the first child
@@ -925,8 +910,6 @@ Partial Public Class generacionfactura
                 If comprobantecollc3.Count > 0 Then
                     For Each child In comprobantecollc3.Item(0)
                         If child.LocalName Like "CartaPorte" Then
-                            Dim conta = 0
-                            Dim contar = 1
                             For Each chilnode In child
 
                                 ' Each Mercancia adds one row to table3. For Autotransporte,
@@ -983,7 +966,6 @@ Partial Public Class generacionfactura
 
                                 End If
                             Next
-                            Dim totpeso As Decimal = 0
                         End If
 
 
@@ -1113,7 +1095,6 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("RFCFigura", rfcFigura)
                 rpt.SetParameterValue("NumLicencia", numLicencia)
                 rpt.SetParameterValue("NombreFigura", nombreFigura)
-                Dim origrutaxml10 As String = "https://vault.example/Vault/"
                 Dim key = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The link token is the Base64 of the UTF-8 text rfcc + ":" + serie; "X:T" gives
                 ' "WDpU". Base64 may contain "+", "/" and "=", which go into the path unescaped.
@@ -1154,16 +1135,12 @@ Partial Public Class generacionfactura
 
                 rpt.SetParameterValue("picturepath", nameimg)
                 Dim origrutaxmlpdf As String = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim identificadorpadre As String = "Fact"
 
                 ' Guid of the child document
                 Dim guidchild As System.Guid
                 guidchild = System.Guid.NewGuid()
                 Dim rutfacxml = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
                 Dim facxml = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-
-
-                Dim archivoactual = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
 
 
                 ' Export overwrites any earlier PDF with the same name.
