@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     comprobanteCfdi = New Comprobante()
                     With comprobanteCfdi
                         .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                        Dim dfecha As Date = Convert.ToDateTime(comprobantesDAT.Fecha)
+                        Dim dfecha As Date = comprobantesDAT.Fecha
                         ' HH is the 24-hour clock and T is a literal. No time-zone offset is
                         ' written.
                         .Fecha = (dfecha.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -155,10 +155,10 @@ Partial Public Class generacionfactura
                                 ' and destination carry the same timestamp. The CDate/ToString
                                 ' round trip keeps whole seconds only.
                                 fechasalida = (Forden.FechaSalida)
-                                Dim sfechasalila As Date = Convert.ToDateTime(fechasalida)
+                                Dim sfechasalila As Date = fechasalida
                                 Dim fechallega As New Date
                                 fechallega = (Forden.FechaSalida)
-                                Dim sfechallega As Date = Convert.ToDateTime(fechallega)
+                                Dim sfechallega As Date = fechallega
                                 .Ubicaciones(countfact) = New CartaPorteUbicacion()
                                 .Ubicaciones(countfact).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
                                 ' PadLeft pads to six characters with zeros but never truncates:
@@ -302,10 +302,10 @@ Partial Public Class generacionfactura
                         Else
                             Dim fechasalida As New Date
                             fechasalida = (Forden.FechaSalida)
-                            Dim sfechasalila As Date = Convert.ToDateTime(fechasalida)
+                            Dim sfechasalila As Date = fechasalida
                             Dim fechallega As New Date
                             fechallega = (Forden.FechaSalida)
-                            Dim sfechallega As Date = Convert.ToDateTime(fechallega)
+                            Dim sfechallega As Date = fechallega
 
                             Dim count = 0
                             ' Here the groups are keyed by origin branch and customer delivery
@@ -474,11 +474,9 @@ Partial Public Class generacionfactura
                     ' Certificado is the Base64 of the certificate's DER bytes. NoCertificado
                     ' comes from configuration, not from this certificate, so APL.CertFile and
                     ' APL.CertNumber must describe the same certificate.
-                    Dim certB64 As Object = Convert.ToBase64String(cert.GetRawCertData())
-                    comprobanteCfdi.Certificado = certB64
+                    comprobanteCfdi.Certificado = Convert.ToBase64String(cert.GetRawCertData())
 
-                    Dim nCertificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
-                    comprobanteCfdi.NoCertificado = nCertificado
+                    comprobanteCfdi.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
 
                     Dim rutaparacadena = Path.Combine(origrutaxmlA, "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".xml")
 
@@ -813,7 +811,7 @@ Partial Public Class generacionfactura
                                 ' fields always read "." as the decimal point and turn an empty
                                 ' string into 0. ImportecDesc is Importe minus Descuento, so
                                 ' 100.00 − 10.00 gives 90.00.
-                                table1.Rows.Add(ClaveProdser, cantidad, ClaveUnidad, Descripcion, Convert.ToDecimal(ValorUnitario), Convert.ToDecimal(Importe), Convert.ToDecimal(Val(Descuento2)), Convert.ToDecimal(Val(Base)), Val(Impuesto), TipoFactor, Convert.ToDecimal(Val(TasaOCuota)), Convert.ToDecimal(Val(iImporte)), Convert.ToDecimal(Convert.ToDecimal(Importe) - Convert.ToDecimal(Val(Descuento2))), 0, tipounidad)
+                                table1.Rows.Add(ClaveProdser, cantidad, ClaveUnidad, Descripcion, Convert.ToDecimal(ValorUnitario), Convert.ToDecimal(Importe), Convert.ToDecimal(Val(Descuento2)), Convert.ToDecimal(Val(Base)), Val(Impuesto), TipoFactor, Convert.ToDecimal(Val(TasaOCuota)), Convert.ToDecimal(Val(iImporte)), Convert.ToDecimal(Importe) - Convert.ToDecimal(Val(Descuento2)), 0, tipounidad)
 
 
                             Next
