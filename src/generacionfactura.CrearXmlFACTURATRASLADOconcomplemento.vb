@@ -155,7 +155,7 @@ Partial Public Class generacionfactura
                                 ' and destination carry the same timestamp. The CDate/ToString
                                 ' round trip keeps whole seconds only.
                                 fechasalida = (Forden.FechaSalida)
-                                Dim sfechasalila As Date = fechasalida
+                                Dim sfechasalida As Date = fechasalida
                                 Dim fechallega As New Date
                                 fechallega = (Forden.FechaSalida)
                                 Dim sfechallega As Date = fechallega
@@ -168,7 +168,7 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(countfact).IDUbicacion = "OR" + entregas(conttras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(countfact).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(countfact).NombreRemitenteDestinatario = "Comercial Ficticia SA"
-                                .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
+                                .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalida.ToString("yyyy-MM-ddTHH:mm:ss"))
                                 .Ubicaciones(countfact).Domicilio = New CartaPorteUbicacionDomicilio()
                                 ' conttras never changes, so every field of both locations comes
                                 ' from the first delivery in the group. Indexing a grouping in
@@ -302,7 +302,7 @@ Partial Public Class generacionfactura
                         Else
                             Dim fechasalida As New Date
                             fechasalida = (Forden.FechaSalida)
-                            Dim sfechasalila As Date = fechasalida
+                            Dim sfechasalida As Date = fechasalida
                             Dim fechallega As New Date
                             fechallega = (Forden.FechaSalida)
                             Dim sfechallega As Date = fechallega
@@ -327,7 +327,7 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(contfac).IDUbicacion = "OR" + entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(contfac).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(contfac).NombreRemitenteDestinatario = "COMFIC"
-                                .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
+                                .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalida.ToString("yyyy-MM-ddTHH:mm:ss"))
                                 .Ubicaciones(contfac).Domicilio = New CartaPorteUbicacionDomicilio()
                                 .Ubicaciones(contfac).Domicilio.Calle = entregas(contstras).SucursalOrigen.Domicilio
                                 .Ubicaciones(contfac).Domicilio.CodigoPostal = entregas(contstras).SucursalOrigen.Direccion.CodigoPostal
@@ -540,15 +540,15 @@ Partial Public Class generacionfactura
                     xmlDoc.DocumentElement.SetAttributeNode(pfdiAttribute)
                     xmlDoc.Save(rutaparacadena)
 
-                    Dim rutaTimbrado = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
+                    Dim tokenfacturalo = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                     Dim WFacLoPLus As New ServicioTimbradoWSPortTypeClient
-                    Dim resultadoadafac As New RespuestaTimbrado
+                    Dim respuestatimbre As New RespuestaTimbrado
 
                     Dim origrutaxml2 As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
                     ' The service receives the configured value and the complete sealed XML as a
                     ' string. Nothing in the document may change after the seal is computed, or
                     ' the seal no longer matches the original string.
-                    resultadoadafac = WFacLoPLus.timbrar(rutaTimbrado, xmlDoc.InnerXml)
+                    respuestatimbre = WFacLoPLus.timbrar(tokenfacturalo, xmlDoc.InnerXml)
 
                     ' This log is written after every stamping call, whether it succeeded or not,
                     ' and it is overwritten each time because append is False. Its content is the
@@ -557,14 +557,14 @@ Partial Public Class generacionfactura
                     Dim sw = New StreamWriter(origrutaxmlA + "cfdierror" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".bit", False, Encoding.UTF8)
 
                     sw.Write(ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
-                    sw.Write(resultadoadafac.message)
+                    sw.Write(respuestatimbre.message)
                     sw.Close()
 
                     Dim docComprobante = New XmlDocument()
                     ' If the service returns no document, data is empty or not XML and LoadXml
                     ' throws. The catch block then logs and rethrows, nothing is saved under
                     ' APL.XMLPath, and the next call builds and stamps again with a new IdCCP.
-                    docComprobante.LoadXml(resultadoadafac.data)
+                    docComprobante.LoadXml(respuestatimbre.data)
 
                     ' Here the path is built by plain concatenation, while the existence check at
                     ' the top uses Path.Combine. APL.XMLPath must therefore end with a directory
@@ -1096,11 +1096,11 @@ Partial Public Class generacionfactura
                 Dim key = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The link token is the Base64 of the UTF-8 text rfcc + ":" + serie; "X:T" gives
                 ' "WDpU". Base64 may contain "+", "/" and "=", which go into the path unescaped.
-                Dim hash = rfcc + ":" + serie
+                Dim cadenaacod = rfcc + ":" + serie
 
-                Dim hash1 As Byte()
-                hash1 = System.Text.Encoding.UTF8.GetBytes(hash)
-                Dim rfc1 As String = Convert.ToBase64String(hash1)
+                Dim cadenabytes As Byte()
+                cadenabytes = System.Text.Encoding.UTF8.GetBytes(cadenaacod)
+                Dim rfc1 As String = Convert.ToBase64String(cadenabytes)
                 Dim ruta1 = key + rfc1
                 rpt.SetParameterValue("leyenda3", ruta1)
 
@@ -1137,12 +1137,12 @@ Partial Public Class generacionfactura
                 ' Guid of the child document
                 Dim guidchild As System.Guid
                 guidchild = System.Guid.NewGuid()
-                Dim rutfacxml = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim facxml = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
+                Dim rutafacpdf = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
+                Dim facpdf = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
 
 
                 ' Export overwrites any earlier PDF with the same name.
-                rpt.ExportToDisk(ExportFormatType.PortableDocFormat, rutfacxml)
+                rpt.ExportToDisk(ExportFormatType.PortableDocFormat, rutafacpdf)
 
                 rpt.Close()
                 rpt.Dispose()
@@ -1170,7 +1170,7 @@ Partial Public Class generacionfactura
 
                 Dim nombrexmlfac = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie + comprobantesDAT.Folio.ToString() + ".xml"
 
-                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facxml, moneda, "1.0", metadopago, "MXN", "")
+                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facpdf, moneda, "1.0", metadopago, "MXN", "")
 
                 If Vemitir = True Then
                     comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
@@ -1183,7 +1183,7 @@ Partial Public Class generacionfactura
                 ' Only bare file names are stored, without a directory; callers pair them with
                 ' APL.XMLPath and APL.PDFPath.
                 comprobantesDAT.NombreXML = nombrexmlfac
-                comprobantesDAT.NombrePDF = facxml
+                comprobantesDAT.NombrePDF = facpdf
 
                 Return comprobantesDAT
 
