@@ -28,7 +28,7 @@ Partial Public Class generacionfactura
                     ' Must hold the CFDI 4.0 version value, matching the cfd/4 schemaLocation
                     ' added below and the facturacfdi40 report layout.
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
-                    Dim fechaOriginal = Convert.ToDateTime(comprobantesDAT.Fecha)
+                    Dim fechaOriginal = comprobantesDAT.Fecha
                     ' Formatting and reparsing drops fractional seconds, because the CFDI Fecha
                     ' has no fractions: 10:15:30.750 becomes 10:15:30.
                     .Fecha = CDate(fechaOriginal.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -76,13 +76,8 @@ Partial Public Class generacionfactura
                     ' to -1, which yields an empty array.
                     ReDim oComprobante.Conceptos(Forden.Entregas.Count - 1)
                     Dim i = 0
-                    Dim ValIVA As Object = 16
-                    Dim vDescto As Decimal = 0
-                    Dim vIva As Decimal = 0
                     Dim Vvalue As Decimal = 0
                     Dim Subtotal As Decimal = 0
-                    Dim Total As Decimal = 0
-                    Dim vdcto As Decimal = 0
                     For Each c As Nyx.Entities.EntregaOrigen In Forden.Entregas
                         oComprobante.Conceptos(i) = New ComprobanteConcepto()
                         With oComprobante.Conceptos(i)
@@ -104,7 +99,6 @@ Partial Public Class generacionfactura
 
                     ' Nothing in the loop adds to these accumulators, so every figure derived here
                     ' is zero. Only SubTotal = 0 and Total = 0 reach the XML.
-                    Dim ImpuestosMovs As String = FormatCurrency(vIva, 6)
                     .DescuentoSpecified = False
                     .SubTotal = 0
                     Dim vensubtotal As Decimal = FormatCurrency(Subtotal, 2)
@@ -126,10 +120,10 @@ Partial Public Class generacionfactura
                 'SELLO
                 Dim certFile = New X509Certificate2
                 Dim vcertificados As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString
-                Dim vcontraseña As Byte() = ReadFile(vcertificados)
+                Dim bytescertificado As Byte() = ReadFile(vcertificados)
                 ' Only the public certificate is read here. GetRawCertData returns its DER bytes,
                 ' which go base64-encoded into Certificado.
-                certFile = New X509Certificate2(vcontraseña) 'Clave en tu certificado
+                certFile = New X509Certificate2(bytescertificado) 'Clave en tu certificado
                 Dim certText As Object
                 certText = Convert.ToBase64String(certFile.GetRawCertData()) 'extrae certificado
                 oComprobante.Certificado = certText  'debe estar el certificado previamente!!
@@ -171,7 +165,6 @@ Partial Public Class generacionfactura
                 ' the cadena original, then base64-encoded.
                 Dim msg As Byte() = rsa.SignData(System.Text.Encoding.UTF8.GetBytes(CadenaOriginal), "SHA256")
                 Dim txtSellado = Convert.ToBase64String(msg)
-                Dim CertificadoPFXNumeroCertificado As String = "1"
 
 
                 oComprobante.Sello = txtSellado  ' debe estar el sello previamente
@@ -197,15 +190,14 @@ Partial Public Class generacionfactura
                 'convertimos el arreglo en base64string para enviarlo al sat
                 Dim datobase64 As String
                 datobase64 = Convert.ToBase64String(filecontent)
-                Dim tokke = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString 'token de facturalo +
+                Dim tokenfacturalo = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString 'token de facturalo +
 
                 Dim TimbradoSWClient As New facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim respuestawstimbre As New facturaloplus.RespuestaTimbrado
                 'enviasmos la informasion al ws facturalo+
 
-                respuestawstimbre = TimbradoSWClient.timbrar(tokke, xmldoc.InnerXml)
+                respuestawstimbre = TimbradoSWClient.timbrar(tokenfacturalo, xmldoc.InnerXml)
                 Dim rutaXMLCfdiTimbrado As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString
-                Dim respuestawstime As Object = respuestawstimbre
                 Dim xmlDoc1 As XmlDocument
                 'validamos respuesta del ws facturalo+
                 If String.IsNullOrEmpty(respuestawstimbre.data) Then
@@ -454,7 +446,6 @@ Partial Public Class generacionfactura
                                 tablaconceptos.Rows.Add(vvcClaveprodser, vvcCantidad, vvcClaveunidad, vvcDescripcion, Convert.ToDecimal(vvcValorunitario), Convert.ToDecimal(vvcImporte), CDec(Val(vvcDescuento)), CDec(Val(vvcImp_base)), Val(vvcImp_impuesto), vvcImp_tipofactor, CDec(Val(vvcImp_tasaocuota)), CDec(Val(vvcImp_importe)), Convert.ToDecimal(vvcImporte) - CDec(Val(vvcDescuento)), 0, vcconcepto)
                             Next
 
-                            Dim valdescto As Decimal = 0
                         End If
                     Next
                 End If
@@ -491,9 +482,9 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("secnombrecliente", vNombreReceptor)
                 reporteFactura.SetParameterValue("secrfc", vRfcReceptor)
                 reporteFactura.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
-                reporteFactura.SetParameterValue("secciudad", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Ciudad.Nombre)
-                reporteFactura.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
-                reporteFactura.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
+                reporteFactura.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
+                reporteFactura.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
+                reporteFactura.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 reporteFactura.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
                 reporteFactura.SetParameterValue("seccodusocfdi", vcUsoCFDI)
 
@@ -537,7 +528,6 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("Leyenda1", "Traslado")
                 reporteFactura.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
 
-                Dim UrlVault = "https://vault.example/Vault/"
                 Dim PDFKey = Zeion.Helpers.ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The link carries the text "RFC:Serie" of the receptor, base64-encoded, as its
                 ' last path segment.
@@ -568,11 +558,8 @@ Partial Public Class generacionfactura
                 reporteFactura.SetParameterValue("picturepath", Fileqr)
 
                 Dim rutapdf As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim Doctoserie As Object = "Fact"
-                Dim guidPdf As Guid = System.Guid.NewGuid()
                 Dim pdffile As String = rutapdf & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 Dim namepdffile = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim namepdffile1 As String = rutapdf & "cfdi" & comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString & ".pdf"
                 ' The full path is used for export, while only the bare file name is stored on
                 ' comprobantesDAT.
                 reporteFactura.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.[PortableDocFormat], pdffile)
@@ -601,9 +588,9 @@ Partial Public Class generacionfactura
 
                 tablaDocFact.Columns.Add("cMETODODEPAGO", Type.GetType("System.String"))
 
-                Dim filezml = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".xml"
+                Dim namexmlfile = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".xml"
 
-                tablaDocFact.Rows.Add(vcfolio, vcSerie, vcSerie + vcfolio.ToString, vFechaTimbrado, vUUID, Val(vcSubTotal), Val(vvcDescuento), Val(vTotalImpuestosTrasladados), Val(vcTotal), filezml, namepdffile, vcMoneda, "1.0", vcMetodoPago, "MXN", "")
+                tablaDocFact.Rows.Add(vcfolio, vcSerie, vcSerie + vcfolio.ToString, vFechaTimbrado, vUUID, Val(vcSubTotal), Val(vvcDescuento), Val(vTotalImpuestosTrasladados), Val(vcTotal), namexmlfile, namepdffile, vcMoneda, "1.0", vcMetodoPago, "MXN", "")
                 ' UUID and Fecha are the text read from the TimbreFiscalDigital. They stay "" if
                 ' that node was not found.
                 comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
@@ -611,7 +598,7 @@ Partial Public Class generacionfactura
                     .Fecha = vFechaTimbrado,
                     .IdComprobante = comprobantesDAT.Id
                 }
-                comprobantesDAT.NombreXML = filezml
+                comprobantesDAT.NombreXML = namexmlfile
                 comprobantesDAT.NombrePDF = namepdffile
 
                 Return comprobantesDAT

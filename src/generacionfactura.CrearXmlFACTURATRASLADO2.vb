@@ -29,7 +29,7 @@ Partial Public Class generacionfactura
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     ' The date is written with a 24-hour clock, no fractional seconds and no time
                     ' zone.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = False
@@ -65,12 +65,8 @@ Partial Public Class generacionfactura
                     '''''''''''''''''''''''''''''''''''''''''''''' CONCEPTOS ''''''''''''''''''''''''''''''''''''
                     ReDim .Conceptos(Forden.Entregas.Count - 1)
                     Dim in1 As Integer = 0
-                    Dim numero As Integer = 16
-                    Dim TotalGeneral As Decimal = 0
                     Dim Total_Impuesto As Decimal = 0
                     Dim Total_SubImporte As Decimal = 0
-                    Dim TotalImporte As Decimal = 0
-                    Dim TotalDescuento As Decimal = 0
                     For Each row As Nyx.Entities.EntregaOrigen In Forden.Entregas
 
                         .Conceptos(in1) = New ComprobanteConcepto()
@@ -120,13 +116,13 @@ Partial Public Class generacionfactura
                     .DescuentoSpecified = False
                     .SubTotal = Total_SubImporte
                     Dim total_final2 As Decimal = FormatCurrency(Total_SubImporte, 2)
-                    Dim toa As Decimal = Math.Round(Total_SubImporte, 2, MidpointRounding.AwayFromZero)
-                    Dim totb As Decimal = Math.Round(Total_Impuesto, 2, MidpointRounding.AwayFromZero)
+                    Dim redsubtotal As Decimal = Math.Round(Total_SubImporte, 2, MidpointRounding.AwayFromZero)
+                    Dim redimpuesto As Decimal = Math.Round(Total_Impuesto, 2, MidpointRounding.AwayFromZero)
                     ' Total is the sum of the two separately rounded parts, half away from zero. A
                     ' subtotal of 100.125 becomes 100.13, tax of 16.02 stays 16.02, and the total
                     ' is 116.15.
-                    .Total = toa + totb
-                    Dim toti As Decimal = FormatCurrency(toa + totb, 2)
+                    .Total = redsubtotal + redimpuesto
+                    Dim redtotal As Decimal = FormatCurrency(redsubtotal + redimpuesto, 2)
 
                 End With
 
@@ -148,11 +144,9 @@ Partial Public Class generacionfactura
                 ' Certificado holds the Base64 of the DER bytes from APL.CertFile. NoCertificado
                 ' comes from configuration, not from this certificate, so APL.CertNumber must be
                 ' kept in step with APL.CertFile.
-                Dim Cadena = Convert.ToBase64String(Certificado.GetRawCertData)
-                IMPRI.Certificado = Cadena
+                IMPRI.Certificado = Convert.ToBase64String(Certificado.GetRawCertData)
 
-                Dim NumCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
-                IMPRI.NoCertificado = NumCertificado
+                IMPRI.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
 
                 Dim destinoo As String
 
@@ -180,7 +174,6 @@ Partial Public Class generacionfactura
                 Firma.ImportParameters(FirmaDigital.ExportParameters(True))
                 Dim DataSello() As Byte = Firma.SignData(System.Text.Encoding.UTF8.GetBytes(CadenaOriginal), "SHA256")
                 SelloDigital = Convert.ToBase64String(DataSello)
-                Dim anoAprobacion As String = "1"
 
                 ' Anexar sello al comprobante
                 IMPRI.Sello = SelloDigital
@@ -198,14 +191,9 @@ Partial Public Class generacionfactura
                 ' lands in the final file. The saved file is what the PDF step below reads back.
                 doc.Save(destinoo)
 
-                'Leer xml y convertirlo a Base64String
-                Dim reader As Byte() = Text.Encoding.UTF8.GetBytes(doc.InnerXml)
-                Dim xmlC As String = Convert.ToBase64String(reader)
-
                 Dim DestinoXML As String
                 DestinoXML = ResourceHelper.GetAppSetting("APL.XMLPath").ToString
 
-                Dim resultadoTimbrado As New ServiceTimbox.timbrar_cfdi_result
                 Dim usuario As String = ResourceHelper.GetAppSetting("Facturacion.Usuario").ToString
                 Dim clave As String = ResourceHelper.GetAppSetting("Facturacion.Password").ToString
 
@@ -304,9 +292,9 @@ Partial Public Class generacionfactura
 
                 Dim fechatimbre As String = ""
                 Dim UUID As String = ""
-                Dim semcf As String = ""
-                Dim selloSat As String = ""
-                Dim Versi As String = ""
+                Dim nocertsat As String = ""
+                Dim selloemisor As String = ""
+                Dim sellosat As String = ""
 
 
                 'Para el Timbre
@@ -319,9 +307,9 @@ Partial Public Class generacionfactura
                         If (nodoXML.LocalName Like "TimbreFiscalDigital") Then
                             UUID = VarXml(nodoXML, "UUID")
                             fechatimbre = VarXml(nodoXML, "FechaTimbrado")
-                            semcf = VarXml(nodoXML, "NoCertificadoSAT")
-                            selloSat = VarXml(nodoXML, "SelloCFD")
-                            Versi = VarXml(nodoXML, "SelloSAT")
+                            nocertsat = VarXml(nodoXML, "NoCertificadoSAT")
+                            selloemisor = VarXml(nodoXML, "SelloCFD")
+                            sellosat = VarXml(nodoXML, "SelloSAT")
                         End If
                     Next
                 End If
@@ -517,14 +505,14 @@ Partial Public Class generacionfactura
                 doctoReporte.SetParameterValue("pienocertificado", sercertificado)
                 doctoReporte.SetParameterValue("piefoliofiscal", UUID)
                 doctoReporte.SetParameterValue("piefechadecertificado", fechatimbre)
-                doctoReporte.SetParameterValue("pienocertificadosat", semcf)
+                doctoReporte.SetParameterValue("pienocertificadosat", nocertsat)
                 doctoReporte.SetParameterValue("piecodmetododepago", metododepago)
                 doctoReporte.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 doctoReporte.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 doctoReporte.SetParameterValue("pieregimen", "General Ley de Personas Morales")
                 doctoReporte.SetParameterValue("piecadenaorigina", CadenaOriginal)
-                doctoReporte.SetParameterValue("pieselloemisor", selloSat)
-                doctoReporte.SetParameterValue("piesellosat", Versi)
+                doctoReporte.SetParameterValue("pieselloemisor", selloemisor)
+                doctoReporte.SetParameterValue("piesellosat", sellosat)
                 doctoReporte.SetParameterValue("pieSubtotal", subtotall)
                 doctoReporte.SetParameterValue("Piedescuento", Val(Descuento))
                 doctoReporte.SetParameterValue("pieiva", Val(TotalImpuestosTrasladados))
@@ -539,17 +527,17 @@ Partial Public Class generacionfactura
                 ' space after "Docto".
                 doctoReporte.SetParameterValue("leyenda2", "Docto" & Str(comprobantesDAT.IdVenta))
                 Dim dir As String
-                Dim ttipo As String
+                Dim urlbase As String
                 Dim cadenaacod As String
                 dir = "https://nyx.example/Vault/"
 
-                ttipo = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
+                urlbase = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 cadenaacod = rfc2 & ":" & serie
 
                 Dim cadenabytes As Byte() = Encoding.UTF8.GetBytes(cadenaacod)
                 Dim codificada As String = Convert.ToBase64String(cadenabytes)
                 Dim url As String
-                url = ttipo & codificada
+                url = urlbase & codificada
 
                 doctoReporte.SetParameterValue("leyenda3", url)
 
@@ -574,11 +562,8 @@ Partial Public Class generacionfactura
 
                 'Guarda la ruta donde se va a guardar el PDF
                 Dim ruta = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim repraiz As Object = "Fact"
-                Dim indentificador As Guid = Guid.NewGuid
                 Dim destino As String = ruta & "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".pdf"
                 Dim archPDF As String = "repcfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim origenPDF As String = ruta & "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".pdf"
 
                 ' The report is closed and disposed only after the export succeeds. An exception
                 ' during export leaves it to the catch block.
@@ -607,7 +592,7 @@ Partial Public Class generacionfactura
 
                 Dim nombrexmlgen As String = "repcfdi" & (comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString) & ".xml"
 
-                dtResultrr.Rows.Add(folio, serie, serie + folio.ToString, Convert.ToDateTime(Today.Date), UUID, Val(subtotall), Val(DescuentoC), Val(TotalImpuestosTrasladados), Val(TOTAL), nombrexmlgen, archPDF, moneda, "1.0", metododepago, "MXN", "")
+                dtResultrr.Rows.Add(folio, serie, serie + folio.ToString, Today.Date, UUID, Val(subtotall), Val(DescuentoC), Val(TotalImpuestosTrasladados), Val(TOTAL), nombrexmlgen, archPDF, moneda, "1.0", metododepago, "MXN", "")
 
                 comprobantesDAT.NombreXML = nombrexmlgen
                 comprobantesDAT.NombrePDF = archPDF

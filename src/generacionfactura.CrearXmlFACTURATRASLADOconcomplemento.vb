@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     comprobanteCfdi = New Comprobante()
                     With comprobanteCfdi
                         .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                        Dim dfecha As Date = Convert.ToDateTime(comprobantesDAT.Fecha)
+                        Dim dfecha As Date = comprobantesDAT.Fecha
                         ' HH is the 24-hour clock and T is a literal. No time-zone offset is
                         ' written.
                         .Fecha = (dfecha.ToString("yyyy-MM-ddTHH:mm:ss"))
@@ -85,13 +85,8 @@ Partial Public Class generacionfactura
                         ' Nothing, this line raises the exception the catch block reports.
                         .Conceptos = New ComprobanteConcepto(Forden.Entregas.Count - 1) {}
                         Dim i = 0
-                        Dim sTasaIva = 16
-                        Dim diezseis As Decimal = 0
-                        Dim diezocho As Decimal = 0
                         Dim iva16 As Decimal = 0
                         Dim ivagralo As Decimal = 0
-                        Dim deschue As Decimal = 0
-                        Dim subtotaldec As Decimal = 0
 
                         For Each orden As Nyx.Entities.EntregaOrigen In Forden.Entregas
                             .Conceptos(i) = New ComprobanteConcepto()
@@ -105,7 +100,6 @@ Partial Public Class generacionfactura
 
                             i = i + 1
                         Next
-                        Dim iva As String = FormatCurrency(diezocho, 6, TriState.True, TriState.True, TriState.UseDefault)
                         .DescuentoSpecified = False
                         .SubTotal = 0.0
                         Dim im = CDec(FormatCurrency(ivagralo, 2, TriState.True, TriState.True, TriState.UseDefault))
@@ -161,10 +155,10 @@ Partial Public Class generacionfactura
                                 ' and destination carry the same timestamp. The CDate/ToString
                                 ' round trip keeps whole seconds only.
                                 fechasalida = (Forden.FechaSalida)
-                                Dim sfechasalila As Date = Convert.ToDateTime(fechasalida)
+                                Dim sfechasalida As Date = fechasalida
                                 Dim fechallega As New Date
                                 fechallega = (Forden.FechaSalida)
-                                Dim sfechallega As Date = Convert.ToDateTime(fechallega)
+                                Dim sfechallega As Date = fechallega
                                 .Ubicaciones(countfact) = New CartaPorteUbicacion()
                                 .Ubicaciones(countfact).TipoUbicacion = CartaPorteUbicacionTipoUbicacion.Origen
                                 ' PadLeft pads to six characters with zeros but never truncates:
@@ -174,7 +168,7 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(countfact).IDUbicacion = "OR" + entregas(conttras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(countfact).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(countfact).NombreRemitenteDestinatario = "Comercial Ficticia SA"
-                                .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
+                                .Ubicaciones(countfact).FechaHoraSalidaLlegada = CDate(sfechasalida.ToString("yyyy-MM-ddTHH:mm:ss"))
                                 .Ubicaciones(countfact).Domicilio = New CartaPorteUbicacionDomicilio()
                                 ' conttras never changes, so every field of both locations comes
                                 ' from the first delivery in the group. Indexing a grouping in
@@ -308,10 +302,10 @@ Partial Public Class generacionfactura
                         Else
                             Dim fechasalida As New Date
                             fechasalida = (Forden.FechaSalida)
-                            Dim sfechasalila As Date = Convert.ToDateTime(fechasalida)
+                            Dim sfechasalida As Date = fechasalida
                             Dim fechallega As New Date
                             fechallega = (Forden.FechaSalida)
-                            Dim sfechallega As Date = Convert.ToDateTime(fechallega)
+                            Dim sfechallega As Date = fechallega
 
                             Dim count = 0
                             ' Here the groups are keyed by origin branch and customer delivery
@@ -333,7 +327,7 @@ Partial Public Class generacionfactura
                                 .Ubicaciones(contfac).IDUbicacion = "OR" + entregas(contstras).SucursalOrigen.Direccion.UbicacionSat.PadLeft(6, "0")
                                 .Ubicaciones(contfac).RFCRemitenteDestinatario = "AAA010101AAA"
                                 .Ubicaciones(contfac).NombreRemitenteDestinatario = "COMFIC"
-                                .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalila.ToString("yyyy-MM-ddTHH:mm:ss"))
+                                .Ubicaciones(contfac).FechaHoraSalidaLlegada = CDate(sfechasalida.ToString("yyyy-MM-ddTHH:mm:ss"))
                                 .Ubicaciones(contfac).Domicilio = New CartaPorteUbicacionDomicilio()
                                 .Ubicaciones(contfac).Domicilio.Calle = entregas(contstras).SucursalOrigen.Domicilio
                                 .Ubicaciones(contfac).Domicilio.CodigoPostal = entregas(contstras).SucursalOrigen.Direccion.CodigoPostal
@@ -480,11 +474,9 @@ Partial Public Class generacionfactura
                     ' Certificado is the Base64 of the certificate's DER bytes. NoCertificado
                     ' comes from configuration, not from this certificate, so APL.CertFile and
                     ' APL.CertNumber must describe the same certificate.
-                    Dim certB64 As Object = Convert.ToBase64String(cert.GetRawCertData())
-                    comprobanteCfdi.Certificado = certB64
+                    comprobanteCfdi.Certificado = Convert.ToBase64String(cert.GetRawCertData())
 
-                    Dim nCertificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
-                    comprobanteCfdi.NoCertificado = nCertificado
+                    comprobanteCfdi.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString()
 
                     Dim rutaparacadena = Path.Combine(origrutaxmlA, "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".xml")
 
@@ -548,21 +540,16 @@ Partial Public Class generacionfactura
                     xmlDoc.DocumentElement.SetAttributeNode(pfdiAttribute)
                     xmlDoc.Save(rutaparacadena)
 
-                    Dim arrxml = System.Text.Encoding.UTF8.GetBytes(xmlDoc.InnerXml)
-                    Dim cfditextobase64 = Convert.ToBase64String(arrxml)
-
-
-                    Dim rutaTimbrado = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
+                    Dim tokenfacturalo = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                     Dim WFacLoPLus As New ServicioTimbradoWSPortTypeClient
-                    Dim resultadoadafac As New RespuestaTimbrado
+                    Dim respuestatimbre As New RespuestaTimbrado
 
                     Dim origrutaxml2 As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
                     ' The service receives the configured value and the complete sealed XML as a
                     ' string. Nothing in the document may change after the seal is computed, or
                     ' the seal no longer matches the original string.
-                    resultadoadafac = WFacLoPLus.timbrar(rutaTimbrado, xmlDoc.InnerXml)
+                    respuestatimbre = WFacLoPLus.timbrar(tokenfacturalo, xmlDoc.InnerXml)
 
-                    Dim origrutaxml1 As String = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
                     ' This log is written after every stamping call, whether it succeeded or not,
                     ' and it is overwritten each time because append is False. Its content is the
                     ' configured PFX path immediately followed by the service message, with no
@@ -570,14 +557,14 @@ Partial Public Class generacionfactura
                     Dim sw = New StreamWriter(origrutaxmlA + "cfdierror" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".bit", False, Encoding.UTF8)
 
                     sw.Write(ResourceHelper.GetAppSetting("APL.PFXFile").ToString())
-                    sw.Write(resultadoadafac.message)
+                    sw.Write(respuestatimbre.message)
                     sw.Close()
 
                     Dim docComprobante = New XmlDocument()
                     ' If the service returns no document, data is empty or not XML and LoadXml
                     ' throws. The catch block then logs and rethrows, nothing is saved under
                     ' APL.XMLPath, and the next call builds and stamps again with a new IdCCP.
-                    docComprobante.LoadXml(resultadoadafac.data)
+                    docComprobante.LoadXml(respuestatimbre.data)
 
                     ' Here the path is built by plain concatenation, while the existence check at
                     ' the top uses Path.Combine. APL.XMLPath must therefore end with a directory
@@ -636,7 +623,6 @@ Partial Public Class generacionfactura
                 Dim strfmapago As String = ""
                 Dim lugarexpedicion As String = ""
                 Dim descuento As String = ""
-                Dim tipocambio As String = ""
                 Dim childnode1 As XmlElement
 
                 If comprobantecollc3.Count > 0 Then
@@ -825,11 +811,10 @@ Partial Public Class generacionfactura
                                 ' fields always read "." as the decimal point and turn an empty
                                 ' string into 0. ImportecDesc is Importe minus Descuento, so
                                 ' 100.00 − 10.00 gives 90.00.
-                                table1.Rows.Add(ClaveProdser, cantidad, ClaveUnidad, Descripcion, Convert.ToDecimal(ValorUnitario), Convert.ToDecimal(Importe), Convert.ToDecimal(Val(Descuento2)), Convert.ToDecimal(Val(Base)), Val(Impuesto), TipoFactor, Convert.ToDecimal(Val(TasaOCuota)), Convert.ToDecimal(Val(iImporte)), Convert.ToDecimal(Convert.ToDecimal(Importe) - Convert.ToDecimal(Val(Descuento2))), 0, tipounidad)
+                                table1.Rows.Add(ClaveProdser, cantidad, ClaveUnidad, Descripcion, Convert.ToDecimal(ValorUnitario), Convert.ToDecimal(Importe), Convert.ToDecimal(Val(Descuento2)), Convert.ToDecimal(Val(Base)), Val(Impuesto), TipoFactor, Convert.ToDecimal(Val(TasaOCuota)), Convert.ToDecimal(Val(iImporte)), Convert.ToDecimal(Importe) - Convert.ToDecimal(Val(Descuento2)), 0, tipounidad)
 
 
                             Next
-                            Dim totpeso As Decimal = 0
 
                         End If
                     Next
@@ -859,7 +844,6 @@ Partial Public Class generacionfactura
                 Dim primaSeguro As String = ""
                 Dim aseguraCarga As String = ""
                 Dim polizaCarga As String = ""
-                Dim figCP As String = ""
                 Dim rfcFigura As String = ""
                 Dim numLicencia As String = ""
                 Dim nombreFigura As String = ""
@@ -881,7 +865,6 @@ Partial Public Class generacionfactura
                         If childnode1.LocalName Like "CartaPorte" Then
                             Dim conttrasladocaporte = 0
                             TotalDistRec = VarXml(childnode1, "TotalDistRec")
-                            Dim countent = 0
                             Dim contentregas = 0
 
                             ' Locations are read by position. CartaPorte must be the first child
@@ -925,8 +908,6 @@ Partial Public Class generacionfactura
                 If comprobantecollc3.Count > 0 Then
                     For Each child In comprobantecollc3.Item(0)
                         If child.LocalName Like "CartaPorte" Then
-                            Dim conta = 0
-                            Dim contar = 1
                             For Each chilnode In child
 
                                 ' Each Mercancia adds one row to table3. For Autotransporte,
@@ -983,7 +964,6 @@ Partial Public Class generacionfactura
 
                                 End If
                             Next
-                            Dim totpeso As Decimal = 0
                         End If
 
 
@@ -1113,15 +1093,14 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("RFCFigura", rfcFigura)
                 rpt.SetParameterValue("NumLicencia", numLicencia)
                 rpt.SetParameterValue("NombreFigura", nombreFigura)
-                Dim origrutaxml10 As String = "https://vault.example/Vault/"
                 Dim key = ResourceHelper.GetAppSetting("CFD.PDFFormByKey").ToString
                 ' The link token is the Base64 of the UTF-8 text rfcc + ":" + serie; "X:T" gives
                 ' "WDpU". Base64 may contain "+", "/" and "=", which go into the path unescaped.
-                Dim hash = rfcc + ":" + serie
+                Dim cadenaacod = rfcc + ":" + serie
 
-                Dim hash1 As Byte()
-                hash1 = System.Text.Encoding.UTF8.GetBytes(hash)
-                Dim rfc1 As String = Convert.ToBase64String(hash1)
+                Dim cadenabytes As Byte()
+                cadenabytes = System.Text.Encoding.UTF8.GetBytes(cadenaacod)
+                Dim rfc1 As String = Convert.ToBase64String(cadenabytes)
                 Dim ruta1 = key + rfc1
                 rpt.SetParameterValue("leyenda3", ruta1)
 
@@ -1154,20 +1133,16 @@ Partial Public Class generacionfactura
 
                 rpt.SetParameterValue("picturepath", nameimg)
                 Dim origrutaxmlpdf As String = ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim identificadorpadre As String = "Fact"
 
                 ' Guid of the child document
                 Dim guidchild As System.Guid
                 guidchild = System.Guid.NewGuid()
-                Dim rutfacxml = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim facxml = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-
-
-                Dim archivoactual = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
+                Dim rutafacpdf = origrutaxmlpdf + "cfdi" + comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
+                Dim facpdf = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
 
 
                 ' Export overwrites any earlier PDF with the same name.
-                rpt.ExportToDisk(ExportFormatType.PortableDocFormat, rutfacxml)
+                rpt.ExportToDisk(ExportFormatType.PortableDocFormat, rutafacpdf)
 
                 rpt.Close()
                 rpt.Dispose()
@@ -1195,7 +1170,7 @@ Partial Public Class generacionfactura
 
                 Dim nombrexmlfac = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie + comprobantesDAT.Folio.ToString() + ".xml"
 
-                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facxml, moneda, "1.0", metadopago, "MXN", "")
+                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facpdf, moneda, "1.0", metadopago, "MXN", "")
 
                 If Vemitir = True Then
                     comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
@@ -1208,7 +1183,7 @@ Partial Public Class generacionfactura
                 ' Only bare file names are stored, without a directory; callers pair them with
                 ' APL.XMLPath and APL.PDFPath.
                 comprobantesDAT.NombreXML = nombrexmlfac
-                comprobantesDAT.NombrePDF = facxml
+                comprobantesDAT.NombrePDF = facpdf
 
                 Return comprobantesDAT
 
