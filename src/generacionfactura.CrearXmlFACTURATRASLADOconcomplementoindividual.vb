@@ -53,7 +53,7 @@ Partial Public Class generacionfactura
                 ' The stamped file marks this RFC, serie and folio as already stamped: when it
                 ' exists nothing is built, signed or sent again, and the report is produced
                 ' from the stored document. On that path cadenaori stays Nothing and is
-                ' rebuilt at 508.
+                ' rebuilt below.
                 If File.Exists(strFileName) Then
                     Dim oDocumento As XmlDocument = New XmlDocument()
                     oDocumento.Load(strFileName)
@@ -68,8 +68,8 @@ Partial Public Class generacionfactura
                         .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                         .Serie = comprobantesDAT.Serie
                         .Folio = comprobantesDAT.Folio
-                        ' FormaPago, MetodoPago and, at 118, Descuento are left out of the XML
-                        ' because their Specified flags are False; the "0.00" assigned at 64
+                        ' FormaPago, MetodoPago and Descuento are left out of the XML
+                        ' because their Specified flags are False; the "0.00" assigned below
                         ' is therefore not written.
                         .FormaPagoSpecified = False
                         .LugarExpedicion = 97000
@@ -301,7 +301,7 @@ Partial Public Class generacionfactura
                         Cpta.Mercancias.Autotransporte.IdentificacionVehicular.ConfigVehicular = c_ConfigAutotransporte.C2
                         Cpta.Mercancias.Autotransporte.IdentificacionVehicular.PlacaVM = Forden.Vehiculo.Cveidvehicular
                         ' Gross vehicle weight is a constant, not read from Forden.Vehiculo;
-                        ' the same value is used at 396.
+                        ' the same value is used below.
                         Cpta.Mercancias.Autotransporte.IdentificacionVehicular.PesoBrutoVehicular = 500
 
                         Cpta.Mercancias.Autotransporte.Seguros = New CartaPorteMercanciasAutotransporteSeguros()
@@ -398,7 +398,7 @@ Partial Public Class generacionfactura
                             DistanciaTotalTraslado = DistanciaTotalTraslado + CDbl(kvp(indOR).KmCalculado)
                             Cpta.Ubicaciones(indUb).Domicilio = New CartaPorteUbicacionDomicilio()
                             ' Both Calle and NumeroExterior come from Direccion.Indicaciones;
-                            ' a Nothing value throws at 348.
+                            ' a Nothing value throws.
                             Cpta.Ubicaciones(indUb).Domicilio.Calle = kvp(indOR).Direccion.Indicaciones
                             Cpta.Ubicaciones(indUb).Domicilio.CodigoPostal = kvp(indOR).Direccion.CodigoPostal
                             Cpta.Ubicaciones(indUb).Domicilio.Colonia = kvp(indOR).Direccion.UbicacionSat
@@ -508,7 +508,7 @@ Partial Public Class generacionfactura
                                                            comprobantesDAT.Serie.ToString() &
                                                            comprobantesDAT.Folio.ToString() & ".xml")
                     ' First write of the unsigned comprobante; the same path is written again
-                    ' at 458 and 471, so only the signed version remains.
+                    ' below, so only the signed version remains.
                     CreaXML(xml, strFileNameBit, True)
 
                     Dim certificate = New X509Certificate2
@@ -532,26 +532,26 @@ Partial Public Class generacionfactura
                     ' The original string is computed from this file, so Certificado,
                     ' NoCertificado and every other value must already be set when it is
                     ' written. Sello is still empty here; it is filled in and the file written
-                    ' again at 471.
+                    ' again below.
                     CreaXML(xml, strFileNameSello, True)
                     Dim archivoXslt As String = ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
                     cadenaori = GetCadenaOriginal(strFileNameSello, archivoXslt)
                     Dim pfxFile As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
                     Dim password As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
                     ' The key is opened as exportable because its private parameters are
-                    ' copied out at 466; without that flag ExportParameters(True) throws a
+                    ' copied out below; without that flag ExportParameters(True) throws a
                     ' CryptographicException and nothing gets signed.
                     Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = New System.Security.Cryptography.X509Certificates.X509Certificate2(pfxFile, password, System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.Exportable)
                     Dim rsa = CType(cert.PrivateKey, System.Security.Cryptography.RSACryptoServiceProvider)
                     ' Copying the key into a newly constructed provider lets SignData accept
                     ' "SHA256"; the provider a PFX key is loaded into may not support that
-                    ' algorithm. The cast at 464 throws InvalidCastException when the
+                    ' algorithm. The cast above throws InvalidCastException when the
                     ' certificate's private key is not an RSACryptoServiceProvider.
                     Dim rsaPriv As RSACryptoServiceProvider = New RSACryptoServiceProvider()
                     rsaPriv.ImportParameters(rsa.ExportParameters(True))
                     ' Signs the UTF-8 bytes of the original string with RSA, SHA-256 and
                     ' PKCS#1 v1.5 padding. Any value of the comprobante changed after the
-                    ' write at 458 makes this seal stop matching the document.
+                    ' write above makes this seal stop matching the document.
                     Dim bytesSignature = rsaPriv.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaori), "SHA256")
                     xml.Sello = System.Convert.ToBase64String(bytesSignature)
 
@@ -578,7 +578,7 @@ Partial Public Class generacionfactura
                     Dim RespFact As New LanleVio.facturaloplus.RespuestaTimbrado
                     Dim Archivo_Timbrado As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
 
-                    ' Sends the signed XML text, including the attributes added at 475 to 480,
+                    ' Sends the signed XML text, including the attributes added above,
                     ' with the key from APL.Apifacturalo.
                     RespFact = clientefacturalo.timbrar(apifacturalo, doc.InnerXml)
                     'Comentar esta sección para hacer pruebas sin timbrar 
@@ -587,7 +587,7 @@ Partial Public Class generacionfactura
                     ' throw, the catch logs and rethrows, and no stamped file is written, so
                     ' the next call builds, signs and sends the document again.
                     xmlTimb.LoadXml(RespFact.data)
-                    ' Built by plain concatenation, unlike the Path.Combine at 43, so
+                    ' Built by plain concatenation, unlike the Path.Combine above, so
                     ' APL.XMLPath must end with a directory separator for this file to be the
                     ' one File.Exists finds on the next call.
                     xmlTimb.Save(Archivo_Timbrado & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() &
@@ -598,7 +598,7 @@ Partial Public Class generacionfactura
 
                 Dim xmlDAT As New XmlDocument()
                 ' Data is always read back from the stamped file, whether it was written just
-                ' now at 497 or already existed.
+                ' now or already existed.
                 Dim Archivo_Timbrado_dat As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
                 xmlDAT.Load(Archivo_Timbrado_dat & "cfdi" & comprobantesDAT.RFC.ToString() &
                             comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
@@ -680,7 +680,7 @@ Partial Public Class generacionfactura
                         Rfc_cliente = VarXml(elem, "Rfc")
                         Nombre_cliente = VarXml(elem, "Nombre")
 
-                        ' The UsoCFDI read from Comprobante at 552 is replaced by the
+                        ' The UsoCFDI read from Comprobante above is replaced by the
                         ' Receptor's value, which is the element where it is written when the
                         ' document is built.
                         UsoCFDI = VarXml(elem, "UsoCFDI")
@@ -689,7 +689,7 @@ Partial Public Class generacionfactura
 
                 Dim Total_ImpTrasladados As Object = ""
                 ' The comprobante built here has no Impuestos element, so Total_ImpTrasladados
-                ' normally stays "" and Val turns it into 0 at 985.
+                ' normally stays "" and Val turns it into 0 below.
                 elemXML = xmltim.GetElementsByTagName("cfdi:Impuestos")
 
                 If elemXML.Count > 0 Then
@@ -1080,7 +1080,7 @@ Partial Public Class generacionfactura
                 rprfac.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
                 rprfac.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
 
-                ' This is the Receptor's UsoCFDI read at 579.
+                ' This is the Receptor's UsoCFDI read above.
                 rprfac.SetParameterValue("seccodusocfdi", UsoCFDI)
 
                 rprfac.SetParameterValue("titcodrelacion", "")
@@ -1161,7 +1161,7 @@ Partial Public Class generacionfactura
 
                 rprfac.SetParameterValue("leyenda3", fullurl)
 
-                ' Uses the highest error-correction level; the renderer at 1030 draws 5-pixel
+                ' Uses the highest error-correction level; the renderer below draws 5-pixel
                 ' modules with a two-module quiet zone, black on white.
                 Dim qr As New QrEncoder(ErrorCorrectionLevel.H)
                 ' tt takes Total through Val, Str and Trim, e.g. "150.50" becomes 150.5, then
