@@ -245,7 +245,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = CDec(FormatCurrency(ImporteIva, 2, TriState.True, TriState.True, TriState.UseDefault))
 
-                    Dim vummm = FormatCurrency(DescuentoImporte, 6, TriState.True, TriState.True, TriState.UseDefault)
 
                     ' With DescuentoSpecified False the serializer leaves Descuento out, so the
                     ' 0.00 set earlier never reaches the XML.
@@ -322,7 +321,6 @@ Partial Public Class generacionfactura
                 Dim signature As Byte() = rsaCsp.SignData(System.Text.Encoding.UTF8.GetBytes(
                                                             CadenaOriginal), "SHA256") 'Creamos el sello de la cadena tomando en cuenta la encriptacion SHA 256
                 Dim sello As String = Convert.ToBase64String(signature) 'Convertimos el sello a Base64
-                Dim versionCFD As String = "1"
                 '************CREAMOS EL SELLO********
                 compro.Sello = sello
                 Call CreaXML(compro, xmlname2, True)
@@ -344,8 +342,6 @@ Partial Public Class generacionfactura
                 doc4.Save(xmlname2)
 
                 '*****************CODIFICA ARCHIVO XML CFD*******************
-                Dim xmlbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(doc4.InnerXml) 'Convertimos el XML a bytes
-                Dim xmlcodificado As String = Convert.ToBase64String(xmlbytes) 'Convertimos el XML a Base64
                 Dim api As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 '******************************************************************************************************************
                 Dim svc As New LanleVio.facturaloplus.ServicioTimbradoWSPortTypeClient
@@ -353,7 +349,6 @@ Partial Public Class generacionfactura
                 ' The stamping call takes the API key from configuration and the sealed XML as
                 ' plain text.
                 resultado = svc.timbrar(api, doc4.InnerXml)
-                Dim respuesta = resultado
 
                 ' An empty data field means the service refused the document. Its message goes to
                 ' a .bit file named after the document and is then thrown.
@@ -408,7 +403,6 @@ Partial Public Class generacionfactura
                 Dim usocfdi As Object = ""
                 Dim lugarexpedicion As Object = ""
                 Dim DESCUENTO As Object = ""
-                Dim TEXTocampo As Object = ""
                 If xNodeList.Count > 0 Then
                     For Each xEL In xNodeList
 
@@ -698,13 +692,10 @@ Partial Public Class generacionfactura
 
                 'obtiene la liga del sitio para guardar el pdf 
                 Dim pdfpath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim tipodocumento = "Fact"
-                Dim namefile = System.Guid.NewGuid
                 Dim pdfname As String = pdfpath + "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 ' Only the bare file name is stored on the entity; the directory stays in
                 ' APL.PDFPath.
                 Dim pdfname2 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim pdfnameT As String = pdfpath + "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 crDoc.ExportToDisk(ExportFormatType.PortableDocFormat, pdfname)
                 crDoc.Close()
