@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     'DATOS DEL COMPROBANTE
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString ' Versión del CFD
                     ' Seconds precision with no offset, as the Fecha attribute takes.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss") ' Fecha y hora de expedición
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss") ' Fecha y hora de expedición
                     .Serie = comprobantesDAT.Serie
                     .Folio = CStr(comprobantesDAT.Folio)
                     .FormaPagoSpecified = True
@@ -76,7 +76,7 @@ Partial Public Class generacionfactura
                                         {
                                            .Rfc = comprobantesDAT.RFC,
                                            .Nombre = comprobantesDAT.RazonSocial,
-                                           .UsoCFDI = CType(c_UsoCFDI.S01, c_UsoCFDI),
+                                           .UsoCFDI = c_UsoCFDI.S01,
                                            .RegimenFiscalReceptor = "616",
                                            .DomicilioFiscalReceptor = DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal.ToString.PadLeft(5, CChar("0"))
                                        }
@@ -605,7 +605,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("titestadoexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("titcpexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("titcodigoexpedicion", lugarexpedicion)
-                crDoc.SetParameterValue("tittipodocumento", CStr("egreso")) 'consultado
+                crDoc.SetParameterValue("tittipodocumento", "egreso") 'consultado
                 crDoc.SetParameterValue("titcodrelacion", tiporelacion)
                 Dim nametipo As String
                 ' Only relation code "01" gets the first wording; every other code prints the
@@ -617,7 +617,7 @@ Partial Public Class generacionfactura
                 End If
                 crDoc.SetParameterValue("titnamerelacion", nametipo)
                 crDoc.SetParameterValue("tituuid", uuidres)
-                crDoc.SetParameterValue("titfacturarelacionada", CStr(comprobantesDAT.Relacionado(0).Serie + comprobantesDAT.Relacionado(0).Folio.ToString))
+                crDoc.SetParameterValue("titfacturarelacionada", comprobantesDAT.Relacionado(0).Serie + comprobantesDAT.Relacionado(0).Folio.ToString)
                 crDoc.SetParameterValue("titnumfacturaserie", serie)
                 crDoc.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 crDoc.SetParameterValue("titfecha", fecha)
@@ -629,7 +629,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("seccodusocfdi", usocfdi)
-                crDoc.SetParameterValue("secnombreusocfdi", CStr(If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones")))
+                crDoc.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 crDoc.SetParameterValue("seccodformapago", formapago)
                 crDoc.SetParameterValue("secmoneda", monedaT)
                 crDoc.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
@@ -657,9 +657,9 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("pietotal", totalS)
                 '*************************
                 crDoc.SetParameterValue("foliofac", folio)
-                crDoc.SetParameterValue("Observaciones", CStr(comprobantesDAT.Observaciones.ToString))
-                crDoc.SetParameterValue("folioped", CStr(""))
-                crDoc.SetParameterValue("fechaped", CStr(""))
+                crDoc.SetParameterValue("Observaciones", comprobantesDAT.Observaciones.ToString)
+                crDoc.SetParameterValue("folioped", "")
+                crDoc.SetParameterValue("fechaped", "")
                 crDoc.SetParameterValue("ivagra", iTasaOCuota)
 
                 crDoc.SetParameterValue("Leyenda1", "")
