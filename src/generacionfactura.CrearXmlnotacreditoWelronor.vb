@@ -305,10 +305,10 @@ Partial Public Class generacionfactura
                 Dim pfxpassword As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString
 
                 ''****************************************************
-                Dim cert139 As New X509Certificate2(pfxfile, pfxpassword, X509KeyStorageFlags.Exportable) 'Creamos el objeto que alojara nuestro certificado
+                Dim certpfx As New X509Certificate2(pfxfile, pfxpassword, X509KeyStorageFlags.Exportable) 'Creamos el objeto que alojara nuestro certificado
 
                 ' The cast requires the key to be held by a CryptoAPI provider.
-                Dim oRSA As RSACryptoServiceProvider = CType(cert139.PrivateKey, RSACryptoServiceProvider) 'Tomamos la llave privada de nuestro certificado
+                Dim oRSA As RSACryptoServiceProvider = CType(certpfx.PrivateKey, RSACryptoServiceProvider) 'Tomamos la llave privada de nuestro certificado
                 Dim rsaCsp As New RSACryptoServiceProvider
                 ' Copying the key into a fresh provider is what lets SignData accept "SHA256"; a
                 ' key loaded straight from the PFX can sit in an older provider type that rejects
@@ -555,12 +555,12 @@ Partial Public Class generacionfactura
                                 ' ChildNodes.Item(j) is the current Concepto. Whitespace nodes
                                 ' would shift these indexes; XmlDocument drops them because
                                 ' PreserveWhitespace defaults to False.
-                                For Each xension In xNodeList.Item(0).ChildNodes.Item(j).ChildNodes.Item(0).ChildNodes.Item(0) 'ImpuestosTraslados
-                                    ibase = VarXml(xension, "Base")
-                                    iimpuesto = VarXml(xension, "Impuesto")
-                                    iTipoFactor = VarXml(xension, "TipoFactor")
-                                    iTasaOCuota = VarXml(xension, "TasaOCuota")
-                                    cimporte = VarXml(xension, "Importe")
+                                For Each xTraslado In xNodeList.Item(0).ChildNodes.Item(j).ChildNodes.Item(0).ChildNodes.Item(0) 'ImpuestosTraslados
+                                    ibase = VarXml(xTraslado, "Base")
+                                    iimpuesto = VarXml(xTraslado, "Impuesto")
+                                    iTipoFactor = VarXml(xTraslado, "TipoFactor")
+                                    iTasaOCuota = VarXml(xTraslado, "TasaOCuota")
+                                    cimporte = VarXml(xTraslado, "Importe")
 
                                 Next
                                 j = j + 1
