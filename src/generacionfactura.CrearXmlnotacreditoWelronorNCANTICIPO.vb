@@ -89,9 +89,6 @@ Partial Public Class generacionfactura
                     '' conceptos
 
                     Dim x As Integer = 0
-                    Dim cant As Object = 16
-                    Dim subtotal As Decimal = 0.0
-                    Dim descuento As Decimal = 0.0
                     Dim baseiva As Decimal = 0.0
                     Dim iva As Decimal = 0.0
 
@@ -245,7 +242,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(baseiva, 2, TriState.True, TriState.True)
 
-                    Dim tdescuento As String = FormatCurrency(descuento, 6, TriState.True, TriState.True)
 
                     .DescuentoSpecified = False
 
@@ -336,7 +332,6 @@ Partial Public Class generacionfactura
 
                 ' convierte cadena original firmada en texto .
                 Dim sello As String = Convert.ToBase64String(signedBytes)
-                Dim nocert1 As String = "1"
 
                 'prepara xml  para timbrar.
                 xComprobante.Sello = sello
@@ -355,8 +350,6 @@ Partial Public Class generacionfactura
                 _cfd.DocumentElement.SetAttributeNode(elemento)
                 _cfd.Save(xmlfName1)
 
-                Dim _bufferDatos As Byte() = System.Text.Encoding.UTF8.GetBytes(_cfd.InnerXml)
-                Dim xmlBase64 As String = Convert.ToBase64String(_bufferDatos)
 
 
                 Dim apikey As String
@@ -728,11 +721,8 @@ Partial Public Class generacionfactura
                 Dim pdfDir As Object
                 pdfDir = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim docttype As Object = "Fact"
-                Dim guid1 As System.Guid = System.Guid.NewGuid()
                 Dim filename As String = pdfDir & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
                 Dim pdfname As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim namedoc As String = pdfDir & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
 
                 ' Overwrites any existing PDF with the same name.
                 documento.ExportToDisk(ExportFormatType.PortableDocFormat, filename)
