@@ -44,7 +44,7 @@ Partial Public Class generacionfactura
                 With xComprobante
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     ' Local time with no offset, in the yyyy-MM-ddTHH:mm:ss form the XML expects.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = CStr(comprobantesDAT.Folio)
                     .FormaPagoSpecified = True
