@@ -300,14 +300,14 @@ Partial Public Class generacionfactura
                 CreaXML(xComprobante, xmlfName1, True)
 
 
-                Dim cadenaOriginalPath As String
+                Dim xsltPath As String
                 Dim cadenaOriginal As String
 
                 ' archivo xslt
-                cadenaOriginalPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
+                xsltPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
 
                 ' generar cadena original = resp: xml.
-                cadenaOriginal = GetCadenaOriginal(xmlfName1, cadenaOriginalPath)
+                cadenaOriginal = GetCadenaOriginal(xmlfName1, xsltPath)
 
                 Dim certPFXPath As String
                 certPFXPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
@@ -359,10 +359,10 @@ Partial Public Class generacionfactura
                 Dim wscliente As New LanleVio.facturaloplus.ServicioTimbradoWSPortTypeClient()
                 Dim res As New LanleVio.facturaloplus.RespuestaTimbrado
 
-                Dim Timbrado_qrPath As String
+                Dim timbradoXmlPath As String
 
-                ' archivo qr"
-                Timbrado_qrPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
+                ' archivo xml timbrado
+                timbradoXmlPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
 
                 ' Realiza el timbrado.
                 res = wscliente.timbrar(apikey, _cfd.InnerXml)
@@ -375,13 +375,13 @@ Partial Public Class generacionfactura
 
 
                 'GUARDA ARCHIVO
-                cfd.Save(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                cfd.Save(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 'OBTENGO LA CADENA
                 Dim xmldoc As New XmlDocument()
                 Dim xmlnode As XmlNodeList
 
-                xmldoc.Load(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                xmldoc.Load(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 'creamos los nodos que vamos a leer y sus elementos
                 Dim xmlfile3 As XmlDocument
@@ -389,7 +389,7 @@ Partial Public Class generacionfactura
 
                 ' Paths from APL.XMLPath, APL.RPTPath, APL.QRPath and APL.PDFPath are joined by
                 ' plain concatenation. Each of these settings must end with a directory separator.
-                xmlfile3.Load(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                xmlfile3.Load(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 ' GetElementsByTagName matches the qualified name, so these lookups find nothing
                 ' unless the stamped XML uses the cfdi prefix. In each loop the last match wins. A
@@ -611,12 +611,12 @@ Partial Public Class generacionfactura
 
 
                 'IMPRIMIR FACTURA
-                Dim appname_1 As String
+                Dim rptPath As String
                 Dim documento As CrystalDecisions.CrystalReports.Engine.ReportDocument
                 documento = New CrystalDecisions.CrystalReports.Engine.ReportDocument()
 
-                appname_1 = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
-                documento.Load(appname_1 & "Notadecredito.rpt")
+                rptPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
+                documento.Load(rptPath & "Notadecredito.rpt")
 
                 Dim ds As New DataSet()
                 Dim dtdescripcion As New DataTable()
