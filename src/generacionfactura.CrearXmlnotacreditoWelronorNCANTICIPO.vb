@@ -565,27 +565,27 @@ Partial Public Class generacionfactura
                             Dim i As Integer = 0
 
                             ' i counts concepts so the inner walk reaches the same Concepto as
-                            ' objImagen. It must advance exactly once per iteration.
-                            For Each objImagen As Object In xmlnode.Item(0)
-                                Cveprodser = VarXml(objImagen, "ClaveProdServ")
-                                cantidad = VarXml(objImagen, "Cantidad")
-                                ClaveUnidad = VarXml(objImagen, "ClaveUnidad")
-                                Concepto = VarXml(objImagen, "Descripcion")
-                                Preciounitario = VarXml(objImagen, "ValorUnitario")
-                                Importe = VarXml(objImagen, "Importe")
-                                descuentoConcepto = VarXml(objImagen, "Descuento")
+                            ' nodoConcepto. It must advance exactly once per iteration.
+                            For Each nodoConcepto As Object In xmlnode.Item(0)
+                                Cveprodser = VarXml(nodoConcepto, "ClaveProdServ")
+                                cantidad = VarXml(nodoConcepto, "Cantidad")
+                                ClaveUnidad = VarXml(nodoConcepto, "ClaveUnidad")
+                                Concepto = VarXml(nodoConcepto, "Descripcion")
+                                Preciounitario = VarXml(nodoConcepto, "ValorUnitario")
+                                Importe = VarXml(nodoConcepto, "Importe")
+                                descuentoConcepto = VarXml(nodoConcepto, "Descuento")
 
                                 ' Walks Concepto, then its first child, then that node's first
                                 ' child. This assumes Impuestos is the concept's first child and
                                 ' Traslados is the first child of Impuestos. With several Traslado
                                 ' nodes only the last one's values reach the row.
-                                For Each objImagen1 As Object In xmlnode.Item(0).ChildNodes.Item(i).ChildNodes.Item(0).ChildNodes.Item(0)
+                                For Each nodoTraslado As Object In xmlnode.Item(0).ChildNodes.Item(i).ChildNodes.Item(0).ChildNodes.Item(0)
 
-                                    Base = VarXml(objImagen1, "Base")
-                                    Impuesto = VarXml(objImagen1, "Impuesto")
-                                    TipoFactor = VarXml(objImagen1, "TipoFactor")
-                                    TasaOCuota = VarXml(objImagen1, "TasaOCuota")
-                                    ImportTrasladado = VarXml(objImagen1, "Importe")
+                                    Base = VarXml(nodoTraslado, "Base")
+                                    Impuesto = VarXml(nodoTraslado, "Impuesto")
+                                    TipoFactor = VarXml(nodoTraslado, "TipoFactor")
+                                    TasaOCuota = VarXml(nodoTraslado, "TasaOCuota")
+                                    ImportTrasladado = VarXml(nodoTraslado, "Importe")
 
                                 Next
 
