@@ -84,9 +84,6 @@ Partial Public Class generacionfactura
                                             .DomicilioFiscalReceptor = comprobantesDAT.Direccion.CodigoPostal}
                     End If
                     Dim cont As Integer = 0
-                    Dim ta = 16
-                    Dim subTotal As Decimal = 0
-                    Dim desc As Decimal = 0
                     Dim iva As Decimal = 0
                     Dim tot As Decimal = 0
                     ' An Observaciones value starting with "AP" (case-sensitive) selects the
@@ -206,7 +203,6 @@ Partial Public Class generacionfactura
                     ' This uses the same rounded iva as the traslado Importe above, so the two
                     ' header figures always match.
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(iva, 2, TriState.True, TriState.True)
-                    Dim sDesc = FormatCurrency(desc, 6, TriState.True, TriState.True)
                     .DescuentoSpecified = False
                     .SubTotal = FormatCurrency(tot, 2, TriState.True, TriState.True)
                     ' Total is the net sum plus the tax, for example 100 + 16 = 116.00.
@@ -263,7 +259,6 @@ Partial Public Class generacionfactura
                 Dim sign As String = Convert.ToBase64String(ssignData)
 
 
-                Dim strnum As String = "1"
                 ' Sello is set only after the original string has been computed, so the seal
                 ' itself never appears in the signed content.
                 oComprobante.Sello = sign
@@ -279,8 +274,6 @@ Partial Public Class generacionfactura
                 oDocTimbre.DocumentElement.SetAttributeNode(xCreateAttr)
                 oDocTimbre.Save(openPath)
 
-                Dim xmlBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(oDocTimbre.InnerXml)
-                Dim b64xml As String = System.Convert.ToBase64String(xmlBytes)
                 Dim apiKey As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                 Dim objwFt As New facturaloplus.ServicioTimbradoWSPortTypeClient()
                 Dim res As New facturaloplus.RespuestaTimbrado()
@@ -319,7 +312,6 @@ Partial Public Class generacionfactura
                 Dim cxmlcUsoCfdi As String = ""
                 Dim dCLugEx As String = ""
                 Dim aImpuestoTraslados As String = ""
-                Dim cxmlDescuento As String = ""
                 Dim nodeElemen As XmlElement
 
                 If nodeComprobante.Count > 0 Then
@@ -643,14 +635,11 @@ Partial Public Class generacionfactura
 
 
                 Dim sDestino = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim strInvoce As String = "Fact"
-                Dim Url_CFDI As Guid = Guid.NewGuid()
                 ' The XML, PNG and PDF names all derive from RFC + Serie + Folio. Issuing the same
                 ' folio again overwrites all three files.
                 Dim _FilePDFAddress As String = sDestino & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim _shortFilePDFAddress As String = "cfdi" & (comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
 
-                Dim _FilePDFAddress2 As String = sDestino & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 rDoc.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, _FilePDFAddress)
 
