@@ -38,11 +38,9 @@ Partial Public Class generacionfactura
 
                 With oComprobante
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                    Dim oFecha As DateTime = comprobantesDAT.Fecha
-                    Dim nnFecha = Convert.ToDateTime(oFecha)
                     ' The date is written to the second with no time-zone suffix. The literal T
                     ' passes through the custom format unchanged.
-                    .Fecha = nnFecha.ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
