@@ -246,14 +246,14 @@ Partial Public Class generacionfactura
                 ' below. The cast fails if the PFX key is not backed by an
                 ' RSACryptoServiceProvider.
                 Dim oX509Cert As New X509Certificate2(strpfxFile, strpfxPass, X509KeyStorageFlags.Exportable)
-                Dim orsaa As RSACryptoServiceProvider
-                orsaa = CType(oX509Cert.PrivateKey, RSACryptoServiceProvider)
+                Dim oRSA As RSACryptoServiceProvider
+                oRSA = CType(oX509Cert.PrivateKey, RSACryptoServiceProvider)
 
-                Dim common As New RSACryptoServiceProvider
+                Dim rsaCsp As New RSACryptoServiceProvider
                 ' The key is copied into a new provider and signed there with SHA-256 over the
                 ' UTF-8 bytes of the original string.
-                common.ImportParameters(orsaa.ExportParameters(True))
-                Dim ssignData As Byte() = common.SignData(Encoding.UTF8.GetBytes(sCadena), "SHA256")
+                rsaCsp.ImportParameters(oRSA.ExportParameters(True))
+                Dim ssignData As Byte() = rsaCsp.SignData(Encoding.UTF8.GetBytes(sCadena), "SHA256")
                 Dim sign As String = Convert.ToBase64String(ssignData)
 
 
