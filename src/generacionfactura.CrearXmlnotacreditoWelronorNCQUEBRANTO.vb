@@ -309,7 +309,7 @@ Partial Public Class generacionfactura
                 Dim cxlmetodopago As String = ""
                 Dim cxmlcUsoCfdi As String = ""
                 Dim dCLugEx As String = ""
-                Dim aImpuestoTraslados As String = ""
+                Dim cxmlDescuento As String = ""
                 Dim nodeElemen As XmlElement
 
                 If nodeComprobante.Count > 0 Then
@@ -321,7 +321,7 @@ Partial Public Class generacionfactura
                         cxmlSello = VarXml(nodeElemen, "Sello")
                         cxmlNoCertificado = VarXml(nodeElemen, "NoCertificado")
                         cxmlSubTotal = VarXml(nodeElemen, "SubTotal")
-                        aImpuestoTraslados = VarXml(nodeElemen, "Descuento")
+                        cxmlDescuento = VarXml(nodeElemen, "Descuento")
                         cxmlTotal = VarXml(nodeElemen, "Total")
                         cxmlMoneda = VarXml(nodeElemen, "Moneda")
                         cxmicondpago = VarXml(nodeElemen, "condicionesDePago")
@@ -437,7 +437,7 @@ Partial Public Class generacionfactura
                 Dim cxmlImporteT As String = ""
 
                 Dim dtConceptos As New DataTable
-                Dim sTipoGrav As String = ""
+                Dim sNombreUnidad As String = ""
 
                 dtConceptos.Columns.Add("ClaveProdser", Type.GetType("System.String"))
                 dtConceptos.Columns.Add("cantidad", Type.GetType("System.String"))
@@ -489,16 +489,16 @@ Partial Public Class generacionfactura
                                 ' Every concept this method builds for an advance or a bonus uses
                                 ' ACT, so those concepts are labelled SERVICIO.
                                 If cxmlClaveUnidad = "H87" Then
-                                    sTipoGrav = "PIEZA"
+                                    sNombreUnidad = "PIEZA"
                                 Else
-                                    sTipoGrav = "SERVICIO"
+                                    sNombreUnidad = "SERVICIO"
                                 End If
 
                                 ' Descuento goes through Val because concepts here carry no
                                 ' Descuento attribute, and Val turns the empty string into 0. The
                                 ' other amounts go through Convert.ToDecimal, which needs a
                                 ' culture that reads "." as the decimal separator.
-                                dtConceptos.Rows.Add(cxmlClaveProdSer, cxmlCantidad, cxmlClaveUnidad, cxmlDescripcion, Convert.ToDecimal(cxmlValorUnitario), Convert.ToDecimal(cxmlImporte), Convert.ToDecimal(Val(cxmlDescuento1)), Convert.ToDecimal(cxmlBase), cxmlImpuesto, cxmlTipoFactor, Convert.ToDecimal(cxmlTasaOCuota), Convert.ToDecimal(cxmlImporteT), Convert.ToDecimal(cxmlImporte) - Convert.ToDecimal(Val(cxmlDescuento1)), 0, sTipoGrav)
+                                dtConceptos.Rows.Add(cxmlClaveProdSer, cxmlCantidad, cxmlClaveUnidad, cxmlDescripcion, Convert.ToDecimal(cxmlValorUnitario), Convert.ToDecimal(cxmlImporte), Convert.ToDecimal(Val(cxmlDescuento1)), Convert.ToDecimal(cxmlBase), cxmlImpuesto, cxmlTipoFactor, Convert.ToDecimal(cxmlTasaOCuota), Convert.ToDecimal(cxmlImporteT), Convert.ToDecimal(cxmlImporte) - Convert.ToDecimal(Val(cxmlDescuento1)), 0, sNombreUnidad)
 
                             Next
 
@@ -591,7 +591,7 @@ Partial Public Class generacionfactura
 
                 rDoc.SetParameterValue("piesellosat", cxmlSelloSat)
                 rDoc.SetParameterValue("pieSubtotal", cxmlSubTotal)
-                rDoc.SetParameterValue("Piedescuento", Val(aImpuestoTraslados))
+                rDoc.SetParameterValue("Piedescuento", Val(cxmlDescuento))
                 rDoc.SetParameterValue("pieiva", TotalImpuestosTrasladados)
                 rDoc.SetParameterValue("pietotal", cxmlTotal)
                 rDoc.SetParameterValue("foliofac", cxmlFolio)
