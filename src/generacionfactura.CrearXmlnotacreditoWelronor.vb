@@ -341,9 +341,7 @@ Partial Public Class generacionfactura
                 'save document
                 doc4.Save(xmlname2)
 
-                '*****************CODIFICA ARCHIVO XML CFD*******************
                 Dim api As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
-                '******************************************************************************************************************
                 Dim svc As New LanleVio.facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim resultado As New LanleVio.facturaloplus.RespuestaTimbrado
                 ' The stamping call takes the API key from configuration and the sealed XML as
