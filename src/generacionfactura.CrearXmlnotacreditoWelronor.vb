@@ -40,7 +40,7 @@ Partial Public Class generacionfactura
                     'DATOS DEL COMPROBANTE
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString ' Versión del CFD
                     ' Seconds precision with no offset, as the Fecha attribute takes.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss") ' Fecha y hora de expedición
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss") ' Fecha y hora de expedición
                     .Serie = comprobantesDAT.Serie
                     .Folio = CStr(comprobantesDAT.Folio)
                     .FormaPagoSpecified = True
@@ -76,7 +76,7 @@ Partial Public Class generacionfactura
                                         {
                                            .Rfc = comprobantesDAT.RFC,
                                            .Nombre = comprobantesDAT.RazonSocial,
-                                           .UsoCFDI = CType(c_UsoCFDI.S01, c_UsoCFDI),
+                                           .UsoCFDI = c_UsoCFDI.S01,
                                            .RegimenFiscalReceptor = "616",
                                            .DomicilioFiscalReceptor = DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal.ToString.PadLeft(5, CChar("0"))
                                        }
@@ -245,7 +245,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = CDec(FormatCurrency(ImporteIva, 2, TriState.True, TriState.True, TriState.UseDefault))
 
-                    Dim vummm = FormatCurrency(DescuentoImporte, 6, TriState.True, TriState.True, TriState.UseDefault)
 
                     ' With DescuentoSpecified False the serializer leaves Descuento out, so the
                     ' 0.00 set earlier never reaches the XML.
@@ -306,10 +305,10 @@ Partial Public Class generacionfactura
                 Dim pfxpassword As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString
 
                 ''****************************************************
-                Dim cert139 As New X509Certificate2(pfxfile, pfxpassword, X509KeyStorageFlags.Exportable) 'Creamos el objeto que alojara nuestro certificado
+                Dim certpfx As New X509Certificate2(pfxfile, pfxpassword, X509KeyStorageFlags.Exportable) 'Creamos el objeto que alojara nuestro certificado
 
                 ' The cast requires the key to be held by a CryptoAPI provider.
-                Dim oRSA As RSACryptoServiceProvider = CType(cert139.PrivateKey, RSACryptoServiceProvider) 'Tomamos la llave privada de nuestro certificado
+                Dim oRSA As RSACryptoServiceProvider = CType(certpfx.PrivateKey, RSACryptoServiceProvider) 'Tomamos la llave privada de nuestro certificado
                 Dim rsaCsp As New RSACryptoServiceProvider
                 ' Copying the key into a fresh provider is what lets SignData accept "SHA256"; a
                 ' key loaded straight from the PFX can sit in an older provider type that rejects
@@ -322,7 +321,6 @@ Partial Public Class generacionfactura
                 Dim signature As Byte() = rsaCsp.SignData(System.Text.Encoding.UTF8.GetBytes(
                                                             CadenaOriginal), "SHA256") 'Creamos el sello de la cadena tomando en cuenta la encriptacion SHA 256
                 Dim sello As String = Convert.ToBase64String(signature) 'Convertimos el sello a Base64
-                Dim versionCFD As String = "1"
                 '************CREAMOS EL SELLO********
                 compro.Sello = sello
                 Call CreaXML(compro, xmlname2, True)
@@ -343,17 +341,12 @@ Partial Public Class generacionfactura
                 'save document
                 doc4.Save(xmlname2)
 
-                '*****************CODIFICA ARCHIVO XML CFD*******************
-                Dim xmlbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(doc4.InnerXml) 'Convertimos el XML a bytes
-                Dim xmlcodificado As String = Convert.ToBase64String(xmlbytes) 'Convertimos el XML a Base64
                 Dim api As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
-                '******************************************************************************************************************
                 Dim svc As New LanleVio.facturaloplus.ServicioTimbradoWSPortTypeClient
                 Dim resultado As New LanleVio.facturaloplus.RespuestaTimbrado
                 ' The stamping call takes the API key from configuration and the sealed XML as
                 ' plain text.
                 resultado = svc.timbrar(api, doc4.InnerXml)
-                Dim respuesta = resultado
 
                 ' An empty data field means the service refused the document. Its message goes to
                 ' a .bit file named after the document and is then thrown.
@@ -408,7 +401,6 @@ Partial Public Class generacionfactura
                 Dim usocfdi As Object = ""
                 Dim lugarexpedicion As Object = ""
                 Dim DESCUENTO As Object = ""
-                Dim TEXTocampo As Object = ""
                 If xNodeList.Count > 0 Then
                     For Each xEL In xNodeList
 
@@ -561,12 +553,12 @@ Partial Public Class generacionfactura
                                 ' ChildNodes.Item(j) is the current Concepto. Whitespace nodes
                                 ' would shift these indexes; XmlDocument drops them because
                                 ' PreserveWhitespace defaults to False.
-                                For Each xension In xNodeList.Item(0).ChildNodes.Item(j).ChildNodes.Item(0).ChildNodes.Item(0) 'ImpuestosTraslados
-                                    ibase = VarXml(xension, "Base")
-                                    iimpuesto = VarXml(xension, "Impuesto")
-                                    iTipoFactor = VarXml(xension, "TipoFactor")
-                                    iTasaOCuota = VarXml(xension, "TasaOCuota")
-                                    cimporte = VarXml(xension, "Importe")
+                                For Each xTraslado In xNodeList.Item(0).ChildNodes.Item(j).ChildNodes.Item(0).ChildNodes.Item(0) 'ImpuestosTraslados
+                                    ibase = VarXml(xTraslado, "Base")
+                                    iimpuesto = VarXml(xTraslado, "Impuesto")
+                                    iTipoFactor = VarXml(xTraslado, "TipoFactor")
+                                    iTasaOCuota = VarXml(xTraslado, "TasaOCuota")
+                                    cimporte = VarXml(xTraslado, "Importe")
 
                                 Next
                                 j = j + 1
@@ -611,7 +603,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("titestadoexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("titcpexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("titcodigoexpedicion", lugarexpedicion)
-                crDoc.SetParameterValue("tittipodocumento", CStr("egreso")) 'consultado
+                crDoc.SetParameterValue("tittipodocumento", "egreso") 'consultado
                 crDoc.SetParameterValue("titcodrelacion", tiporelacion)
                 Dim nametipo As String
                 ' Only relation code "01" gets the first wording; every other code prints the
@@ -623,7 +615,7 @@ Partial Public Class generacionfactura
                 End If
                 crDoc.SetParameterValue("titnamerelacion", nametipo)
                 crDoc.SetParameterValue("tituuid", uuidres)
-                crDoc.SetParameterValue("titfacturarelacionada", CStr(comprobantesDAT.Relacionado(0).Serie + comprobantesDAT.Relacionado(0).Folio.ToString))
+                crDoc.SetParameterValue("titfacturarelacionada", comprobantesDAT.Relacionado(0).Serie + comprobantesDAT.Relacionado(0).Folio.ToString)
                 crDoc.SetParameterValue("titnumfacturaserie", serie)
                 crDoc.SetParameterValue("titversion", Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString)
                 crDoc.SetParameterValue("titfecha", fecha)
@@ -635,7 +627,7 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
                 crDoc.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
                 crDoc.SetParameterValue("seccodusocfdi", usocfdi)
-                crDoc.SetParameterValue("secnombreusocfdi", CStr(If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones")))
+                crDoc.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 crDoc.SetParameterValue("seccodformapago", formapago)
                 crDoc.SetParameterValue("secmoneda", monedaT)
                 crDoc.SetParameterValue("Titregimencliente", comprobantesDAT.Nombreregimen)
@@ -663,9 +655,9 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("pietotal", totalS)
                 '*************************
                 crDoc.SetParameterValue("foliofac", folio)
-                crDoc.SetParameterValue("Observaciones", CStr(comprobantesDAT.Observaciones.ToString))
-                crDoc.SetParameterValue("folioped", CStr(""))
-                crDoc.SetParameterValue("fechaped", CStr(""))
+                crDoc.SetParameterValue("Observaciones", comprobantesDAT.Observaciones.ToString)
+                crDoc.SetParameterValue("folioped", "")
+                crDoc.SetParameterValue("fechaped", "")
                 crDoc.SetParameterValue("ivagra", iTasaOCuota)
 
                 crDoc.SetParameterValue("Leyenda1", "")
@@ -698,13 +690,10 @@ Partial Public Class generacionfactura
 
                 'obtiene la liga del sitio para guardar el pdf 
                 Dim pdfpath As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
-                Dim tipodocumento = "Fact"
-                Dim namefile = System.Guid.NewGuid
                 Dim pdfname As String = pdfpath + "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 ' Only the bare file name is stored on the entity; the directory stays in
                 ' APL.PDFPath.
                 Dim pdfname2 As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim pdfnameT As String = pdfpath + "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 crDoc.ExportToDisk(ExportFormatType.PortableDocFormat, pdfname)
                 crDoc.Close()

@@ -44,7 +44,7 @@ Partial Public Class generacionfactura
                 With xComprobante
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     ' Local time with no offset, in the yyyy-MM-ddTHH:mm:ss form the XML expects.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = CStr(comprobantesDAT.Folio)
                     .FormaPagoSpecified = True
@@ -89,9 +89,6 @@ Partial Public Class generacionfactura
                     '' conceptos
 
                     Dim x As Integer = 0
-                    Dim cant As Object = 16
-                    Dim subtotal As Decimal = 0.0
-                    Dim descuento As Decimal = 0.0
                     Dim baseiva As Decimal = 0.0
                     Dim iva As Decimal = 0.0
 
@@ -245,7 +242,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(baseiva, 2, TriState.True, TriState.True)
 
-                    Dim tdescuento As String = FormatCurrency(descuento, 6, TriState.True, TriState.True)
 
                     .DescuentoSpecified = False
 
@@ -304,14 +300,14 @@ Partial Public Class generacionfactura
                 CreaXML(xComprobante, xmlfName1, True)
 
 
-                Dim cadenaOriginalPath As String
+                Dim xsltPath As String
                 Dim cadenaOriginal As String
 
                 ' archivo xslt
-                cadenaOriginalPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
+                xsltPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
 
                 ' generar cadena original = resp: xml.
-                cadenaOriginal = GetCadenaOriginal(xmlfName1, cadenaOriginalPath)
+                cadenaOriginal = GetCadenaOriginal(xmlfName1, xsltPath)
 
                 Dim certPFXPath As String
                 certPFXPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
@@ -336,7 +332,6 @@ Partial Public Class generacionfactura
 
                 ' convierte cadena original firmada en texto .
                 Dim sello As String = Convert.ToBase64String(signedBytes)
-                Dim nocert1 As String = "1"
 
                 'prepara xml  para timbrar.
                 xComprobante.Sello = sello
@@ -355,8 +350,6 @@ Partial Public Class generacionfactura
                 _cfd.DocumentElement.SetAttributeNode(elemento)
                 _cfd.Save(xmlfName1)
 
-                Dim _bufferDatos As Byte() = System.Text.Encoding.UTF8.GetBytes(_cfd.InnerXml)
-                Dim xmlBase64 As String = Convert.ToBase64String(_bufferDatos)
 
 
                 Dim apikey As String
@@ -366,10 +359,10 @@ Partial Public Class generacionfactura
                 Dim wscliente As New LanleVio.facturaloplus.ServicioTimbradoWSPortTypeClient()
                 Dim res As New LanleVio.facturaloplus.RespuestaTimbrado
 
-                Dim Timbrado_qrPath As String
+                Dim timbradoXmlPath As String
 
-                ' archivo qr"
-                Timbrado_qrPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
+                ' archivo xml timbrado
+                timbradoXmlPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
 
                 ' Realiza el timbrado.
                 res = wscliente.timbrar(apikey, _cfd.InnerXml)
@@ -382,13 +375,13 @@ Partial Public Class generacionfactura
 
 
                 'GUARDA ARCHIVO
-                cfd.Save(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                cfd.Save(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 'OBTENGO LA CADENA
                 Dim xmldoc As New XmlDocument()
                 Dim xmlnode As XmlNodeList
 
-                xmldoc.Load(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                xmldoc.Load(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 'creamos los nodos que vamos a leer y sus elementos
                 Dim xmlfile3 As XmlDocument
@@ -396,7 +389,7 @@ Partial Public Class generacionfactura
 
                 ' Paths from APL.XMLPath, APL.RPTPath, APL.QRPath and APL.PDFPath are joined by
                 ' plain concatenation. Each of these settings must end with a directory separator.
-                xmlfile3.Load(Timbrado_qrPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                xmlfile3.Load(timbradoXmlPath & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 ' GetElementsByTagName matches the qualified name, so these lookups find nothing
                 ' unless the stamped XML uses the cfdi prefix. In each loop the last match wins. A
@@ -572,27 +565,27 @@ Partial Public Class generacionfactura
                             Dim i As Integer = 0
 
                             ' i counts concepts so the inner walk reaches the same Concepto as
-                            ' objImagen. It must advance exactly once per iteration.
-                            For Each objImagen As Object In xmlnode.Item(0)
-                                Cveprodser = VarXml(objImagen, "ClaveProdServ")
-                                cantidad = VarXml(objImagen, "Cantidad")
-                                ClaveUnidad = VarXml(objImagen, "ClaveUnidad")
-                                Concepto = VarXml(objImagen, "Descripcion")
-                                Preciounitario = VarXml(objImagen, "ValorUnitario")
-                                Importe = VarXml(objImagen, "Importe")
-                                descuentoConcepto = VarXml(objImagen, "Descuento")
+                            ' nodoConcepto. It must advance exactly once per iteration.
+                            For Each nodoConcepto As Object In xmlnode.Item(0)
+                                Cveprodser = VarXml(nodoConcepto, "ClaveProdServ")
+                                cantidad = VarXml(nodoConcepto, "Cantidad")
+                                ClaveUnidad = VarXml(nodoConcepto, "ClaveUnidad")
+                                Concepto = VarXml(nodoConcepto, "Descripcion")
+                                Preciounitario = VarXml(nodoConcepto, "ValorUnitario")
+                                Importe = VarXml(nodoConcepto, "Importe")
+                                descuentoConcepto = VarXml(nodoConcepto, "Descuento")
 
                                 ' Walks Concepto, then its first child, then that node's first
                                 ' child. This assumes Impuestos is the concept's first child and
                                 ' Traslados is the first child of Impuestos. With several Traslado
                                 ' nodes only the last one's values reach the row.
-                                For Each objImagen1 As Object In xmlnode.Item(0).ChildNodes.Item(i).ChildNodes.Item(0).ChildNodes.Item(0)
+                                For Each nodoTraslado As Object In xmlnode.Item(0).ChildNodes.Item(i).ChildNodes.Item(0).ChildNodes.Item(0)
 
-                                    Base = VarXml(objImagen1, "Base")
-                                    Impuesto = VarXml(objImagen1, "Impuesto")
-                                    TipoFactor = VarXml(objImagen1, "TipoFactor")
-                                    TasaOCuota = VarXml(objImagen1, "TasaOCuota")
-                                    ImportTrasladado = VarXml(objImagen1, "Importe")
+                                    Base = VarXml(nodoTraslado, "Base")
+                                    Impuesto = VarXml(nodoTraslado, "Impuesto")
+                                    TipoFactor = VarXml(nodoTraslado, "TipoFactor")
+                                    TasaOCuota = VarXml(nodoTraslado, "TasaOCuota")
+                                    ImportTrasladado = VarXml(nodoTraslado, "Importe")
 
                                 Next
 
@@ -618,12 +611,12 @@ Partial Public Class generacionfactura
 
 
                 'IMPRIMIR FACTURA
-                Dim appname_1 As String
+                Dim rptPath As String
                 Dim documento As CrystalDecisions.CrystalReports.Engine.ReportDocument
                 documento = New CrystalDecisions.CrystalReports.Engine.ReportDocument()
 
-                appname_1 = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
-                documento.Load(appname_1 & "Notadecredito.rpt")
+                rptPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
+                documento.Load(rptPath & "Notadecredito.rpt")
 
                 Dim ds As New DataSet()
                 Dim dtdescripcion As New DataTable()
@@ -728,11 +721,8 @@ Partial Public Class generacionfactura
                 Dim pdfDir As Object
                 pdfDir = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim docttype As Object = "Fact"
-                Dim guid1 As System.Guid = System.Guid.NewGuid()
                 Dim filename As String = pdfDir & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
                 Dim pdfname As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
-                Dim namedoc As String = pdfDir & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".pdf"
 
                 ' Overwrites any existing PDF with the same name.
                 documento.ExportToDisk(ExportFormatType.PortableDocFormat, filename)

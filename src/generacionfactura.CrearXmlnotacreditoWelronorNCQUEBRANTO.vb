@@ -38,11 +38,9 @@ Partial Public Class generacionfactura
 
                 With oComprobante
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
-                    Dim oFecha As DateTime = comprobantesDAT.Fecha
-                    Dim nnFecha = Convert.ToDateTime(oFecha)
                     ' The date is written to the second with no time-zone suffix. The literal T
                     ' passes through the custom format unchanged.
-                    .Fecha = nnFecha.ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -84,9 +82,6 @@ Partial Public Class generacionfactura
                                             .DomicilioFiscalReceptor = comprobantesDAT.Direccion.CodigoPostal}
                     End If
                     Dim cont As Integer = 0
-                    Dim ta = 16
-                    Dim subTotal As Decimal = 0
-                    Dim desc As Decimal = 0
                     Dim iva As Decimal = 0
                     Dim tot As Decimal = 0
                     ' An Observaciones value starting with "AP" (case-sensitive) selects the
@@ -206,7 +201,6 @@ Partial Public Class generacionfactura
                     ' This uses the same rounded iva as the traslado Importe above, so the two
                     ' header figures always match.
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(iva, 2, TriState.True, TriState.True)
-                    Dim sDesc = FormatCurrency(desc, 6, TriState.True, TriState.True)
                     .DescuentoSpecified = False
                     .SubTotal = FormatCurrency(tot, 2, TriState.True, TriState.True)
                     ' Total is the net sum plus the tax, for example 100 + 16 = 116.00.
@@ -252,18 +246,17 @@ Partial Public Class generacionfactura
                 ' below. The cast fails if the PFX key is not backed by an
                 ' RSACryptoServiceProvider.
                 Dim oX509Cert As New X509Certificate2(strpfxFile, strpfxPass, X509KeyStorageFlags.Exportable)
-                Dim orsaa As RSACryptoServiceProvider
-                orsaa = CType(oX509Cert.PrivateKey, RSACryptoServiceProvider)
+                Dim oRSA As RSACryptoServiceProvider
+                oRSA = CType(oX509Cert.PrivateKey, RSACryptoServiceProvider)
 
-                Dim common As New RSACryptoServiceProvider
+                Dim rsaCsp As New RSACryptoServiceProvider
                 ' The key is copied into a new provider and signed there with SHA-256 over the
                 ' UTF-8 bytes of the original string.
-                common.ImportParameters(orsaa.ExportParameters(True))
-                Dim ssignData As Byte() = common.SignData(Encoding.UTF8.GetBytes(sCadena), "SHA256")
+                rsaCsp.ImportParameters(oRSA.ExportParameters(True))
+                Dim ssignData As Byte() = rsaCsp.SignData(Encoding.UTF8.GetBytes(sCadena), "SHA256")
                 Dim sign As String = Convert.ToBase64String(ssignData)
 
 
-                Dim strnum As String = "1"
                 ' Sello is set only after the original string has been computed, so the seal
                 ' itself never appears in the signed content.
                 oComprobante.Sello = sign
@@ -279,8 +272,6 @@ Partial Public Class generacionfactura
                 oDocTimbre.DocumentElement.SetAttributeNode(xCreateAttr)
                 oDocTimbre.Save(openPath)
 
-                Dim xmlBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(oDocTimbre.InnerXml)
-                Dim b64xml As String = System.Convert.ToBase64String(xmlBytes)
                 Dim apiKey As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
                 Dim objwFt As New facturaloplus.ServicioTimbradoWSPortTypeClient()
                 Dim res As New facturaloplus.RespuestaTimbrado()
@@ -318,7 +309,6 @@ Partial Public Class generacionfactura
                 Dim cxlmetodopago As String = ""
                 Dim cxmlcUsoCfdi As String = ""
                 Dim dCLugEx As String = ""
-                Dim aImpuestoTraslados As String = ""
                 Dim cxmlDescuento As String = ""
                 Dim nodeElemen As XmlElement
 
@@ -331,7 +321,7 @@ Partial Public Class generacionfactura
                         cxmlSello = VarXml(nodeElemen, "Sello")
                         cxmlNoCertificado = VarXml(nodeElemen, "NoCertificado")
                         cxmlSubTotal = VarXml(nodeElemen, "SubTotal")
-                        aImpuestoTraslados = VarXml(nodeElemen, "Descuento")
+                        cxmlDescuento = VarXml(nodeElemen, "Descuento")
                         cxmlTotal = VarXml(nodeElemen, "Total")
                         cxmlMoneda = VarXml(nodeElemen, "Moneda")
                         cxmicondpago = VarXml(nodeElemen, "condicionesDePago")
@@ -447,7 +437,7 @@ Partial Public Class generacionfactura
                 Dim cxmlImporteT As String = ""
 
                 Dim dtConceptos As New DataTable
-                Dim sTipoGrav As String = ""
+                Dim sNombreUnidad As String = ""
 
                 dtConceptos.Columns.Add("ClaveProdser", Type.GetType("System.String"))
                 dtConceptos.Columns.Add("cantidad", Type.GetType("System.String"))
@@ -499,16 +489,16 @@ Partial Public Class generacionfactura
                                 ' Every concept this method builds for an advance or a bonus uses
                                 ' ACT, so those concepts are labelled SERVICIO.
                                 If cxmlClaveUnidad = "H87" Then
-                                    sTipoGrav = "PIEZA"
+                                    sNombreUnidad = "PIEZA"
                                 Else
-                                    sTipoGrav = "SERVICIO"
+                                    sNombreUnidad = "SERVICIO"
                                 End If
 
                                 ' Descuento goes through Val because concepts here carry no
                                 ' Descuento attribute, and Val turns the empty string into 0. The
                                 ' other amounts go through Convert.ToDecimal, which needs a
                                 ' culture that reads "." as the decimal separator.
-                                dtConceptos.Rows.Add(cxmlClaveProdSer, cxmlCantidad, cxmlClaveUnidad, cxmlDescripcion, Convert.ToDecimal(cxmlValorUnitario), Convert.ToDecimal(cxmlImporte), Convert.ToDecimal(Val(cxmlDescuento1)), Convert.ToDecimal(cxmlBase), cxmlImpuesto, cxmlTipoFactor, Convert.ToDecimal(cxmlTasaOCuota), Convert.ToDecimal(cxmlImporteT), Convert.ToDecimal(cxmlImporte) - Convert.ToDecimal(Val(cxmlDescuento1)), 0, sTipoGrav)
+                                dtConceptos.Rows.Add(cxmlClaveProdSer, cxmlCantidad, cxmlClaveUnidad, cxmlDescripcion, Convert.ToDecimal(cxmlValorUnitario), Convert.ToDecimal(cxmlImporte), Convert.ToDecimal(Val(cxmlDescuento1)), Convert.ToDecimal(cxmlBase), cxmlImpuesto, cxmlTipoFactor, Convert.ToDecimal(cxmlTasaOCuota), Convert.ToDecimal(cxmlImporteT), Convert.ToDecimal(cxmlImporte) - Convert.ToDecimal(Val(cxmlDescuento1)), 0, sNombreUnidad)
 
                             Next
 
@@ -601,7 +591,7 @@ Partial Public Class generacionfactura
 
                 rDoc.SetParameterValue("piesellosat", cxmlSelloSat)
                 rDoc.SetParameterValue("pieSubtotal", cxmlSubTotal)
-                rDoc.SetParameterValue("Piedescuento", Val(aImpuestoTraslados))
+                rDoc.SetParameterValue("Piedescuento", Val(cxmlDescuento))
                 rDoc.SetParameterValue("pieiva", TotalImpuestosTrasladados)
                 rDoc.SetParameterValue("pietotal", cxmlTotal)
                 rDoc.SetParameterValue("foliofac", cxmlFolio)
@@ -643,14 +633,11 @@ Partial Public Class generacionfactura
 
 
                 Dim sDestino = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
-                Dim strInvoce As String = "Fact"
-                Dim Url_CFDI As Guid = Guid.NewGuid()
                 ' The XML, PNG and PDF names all derive from RFC + Serie + Folio. Issuing the same
                 ' folio again overwrites all three files.
                 Dim _FilePDFAddress As String = sDestino & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim _shortFilePDFAddress As String = "cfdi" & (comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
 
-                Dim _FilePDFAddress2 As String = sDestino & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
 
                 rDoc.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, _FilePDFAddress)
 
