@@ -304,9 +304,9 @@ Partial Public Class generacionfactura
                 Dim cxmlSubTotal As String = ""
                 Dim cxmlTotal As String = ""
                 Dim cxmlMoneda As String = ""
-                Dim cxmicondpago As String = ""
+                Dim cxmlcondpago As String = ""
                 Dim cxmlcformapago As String = ""
-                Dim cxlmetodopago As String = ""
+                Dim cxmlmetodopago As String = ""
                 Dim cxmlcUsoCfdi As String = ""
                 Dim dCLugEx As String = ""
                 Dim cxmlDescuento As String = ""
@@ -324,9 +324,9 @@ Partial Public Class generacionfactura
                         cxmlDescuento = VarXml(nodeElemen, "Descuento")
                         cxmlTotal = VarXml(nodeElemen, "Total")
                         cxmlMoneda = VarXml(nodeElemen, "Moneda")
-                        cxmicondpago = VarXml(nodeElemen, "condicionesDePago")
+                        cxmlcondpago = VarXml(nodeElemen, "condicionesDePago")
                         cxmlcformapago = VarXml(nodeElemen, "FormaPago")
-                        cxlmetodopago = VarXml(nodeElemen, "MetodoPago")
+                        cxmlmetodopago = VarXml(nodeElemen, "MetodoPago")
                         cxmlcUsoCfdi = VarXml(nodeElemen, "UsoCFDI")
                         dCLugEx = VarXml(nodeElemen, "LugarExpedicion")
 
@@ -401,25 +401,25 @@ Partial Public Class generacionfactura
                 End If
 
                 Dim cxmlTipoRelacion As String = ""
-                Dim cdfi_uiid As String = ""
+                Dim cfdi_uuid As String = ""
 
                 nodeComprobante = newXML.GetElementsByTagName("cfdi:CfdiRelacionados")
 
                 If nodeComprobante.Count > 0 Then
                     For Each nodeElemen In nodeComprobante
                         cxmlTipoRelacion = VarXml(nodeElemen, "TipoRelacion")
-                        cdfi_uiid = VarXml(nodeElemen, "UUID")
+                        cfdi_uuid = VarXml(nodeElemen, "UUID")
                     Next
                 End If
 
                 nodeComprobante = newXML.GetElementsByTagName("cfdi:CfdiRelacionados")
 
                 If nodeComprobante.Count > 0 Then
-                    ' Each CfdiRelacionado child overwrites cdfi_uiid, so the value shown on the
+                    ' Each CfdiRelacionado child overwrites cfdi_uuid, so the value shown on the
                     ' PDF comes from the last child.
                     For Each nodeElemen In nodeComprobante.Item(0)
 
-                        cdfi_uiid = VarXml(nodeElemen, "UUID")
+                        cfdi_uuid = VarXml(nodeElemen, "UUID")
                     Next
                 End If
 
@@ -552,7 +552,7 @@ Partial Public Class generacionfactura
                 End If
 
                 rDoc.SetParameterValue("titnamerelacion", cxmlNomRelacion)
-                rDoc.SetParameterValue("tituuid", cdfi_uiid)
+                rDoc.SetParameterValue("tituuid", cfdi_uuid)
                 rDoc.SetParameterValue("titfacturarelacionada", comprobantesDAT.Relacionado(0).Serie & comprobantesDAT.Relacionado(0).Folio.ToString())
 
                 rDoc.SetParameterValue("titnumfacturaserie", cxmlSerie)
@@ -579,7 +579,7 @@ Partial Public Class generacionfactura
                 rDoc.SetParameterValue("piefoliofiscal", uuid)
                 rDoc.SetParameterValue("piefechadecertificado", cxmlfechaT)
                 rDoc.SetParameterValue("pienocertificadosat", cxmlNcertificadoSat)
-                rDoc.SetParameterValue("piecodmetododepago", cxlmetodopago)
+                rDoc.SetParameterValue("piecodmetododepago", cxmlmetodopago)
                 rDoc.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
 
                 rDoc.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
@@ -665,7 +665,7 @@ Partial Public Class generacionfactura
                 Dim sxml = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie & comprobantesDAT.Folio.ToString() & ".xml"
 
 
-                dtpapeldatos.Rows.Add(cxmlFolio, cxmlSerie, cxmlSerie + cxmlFolio.ToString(), cxmlfechaT, uuid, cxmlSubTotal, Val(cxmlDescuento1), TotalImpuestosTrasladados, cxmlTotal, sxml, _shortFilePDFAddress, cxmlMoneda, "1.0", cxlmetodopago, "MXN", "")
+                dtpapeldatos.Rows.Add(cxmlFolio, cxmlSerie, cxmlSerie + cxmlFolio.ToString(), cxmlfechaT, uuid, cxmlSubTotal, Val(cxmlDescuento1), TotalImpuestosTrasladados, cxmlTotal, sxml, _shortFilePDFAddress, cxmlMoneda, "1.0", cxmlmetodopago, "MXN", "")
 
                 ' Timbre is replaced with the UUID and FechaTimbrado read from the stamped XML,
                 ' linked to the entity's Id. The caller receives this same entity instance.
