@@ -73,14 +73,8 @@ Partial Public Class generacionfactura
                     '...Conceptos
                     ReDim comprobante.Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     Dim iconc As Integer = 0
-                    Dim proveedor As Object = 16
                     Dim sIvaVenta As Decimal = 0
-                    Dim sIeps As Decimal = 0
-                    Dim sIsr As Decimal = 0
-                    Dim sImporte As Decimal = 0
                     Dim sSubtotal As Decimal = 0
-                    Dim sTotal As Decimal = 0
-                    Dim sDescuento As Decimal = 0
 
                     ' This resizes the array to exactly one element and discards the sizing
                     ' from comprobantesDAT.Conceptos. An advance invoice always carries a
@@ -134,7 +128,6 @@ Partial Public Class generacionfactura
                     comprobante.Impuestos.TotalImpuestosTrasladadosSpecified = True
                     comprobante.Impuestos.TotalImpuestosTrasladados = FormatCurrency(sIvaVenta, 2, TriState.True, TriState.True, TriState.UseDefault)
 
-                    Dim sDescuentoConceptos As String = FormatCurrency(sDescuento, 6, TriState.True, TriState.True, TriState.UseDefault)
                     comprobante.DescuentoSpecified = False
                     comprobante.SubTotal = FormatCurrency(sSubtotal, 2, TriState.True, TriState.True, TriState.UseDefault)
                     comprobante.Total = FormatCurrency(sSubtotal + sIvaVenta, 2, TriState.True, TriState.True, TriState.UseDefault)
@@ -190,7 +183,6 @@ Partial Public Class generacionfactura
                 ' Its Base64 form goes into Sello.
                 Dim bDatos As Byte() = nuevaLlavePrivada.SignData(Encoding.UTF8.GetBytes(sCadenaOriginal), "SHA256")
                 Dim firmado As String = Convert.ToBase64String(bDatos)
-                Dim numAprovacion As String = "1"
 
                 'lo graba como un atributo Sello en el xml
                 comprobante.Sello = firmado
@@ -338,7 +330,6 @@ Partial Public Class generacionfactura
 
                 End If
                 Dim TotalImpuestosTrasladados As Object = ""
-                Dim TotalImpuestosRetenidos As Object = ""
                 ' "cfdi:Impuestos" also matches each concept's Impuestos. Those come earlier
                 ' in document order, so the last match is the invoice-level node that carries
                 ' TotalImpuestosTrasladados.
@@ -590,11 +581,8 @@ Partial Public Class generacionfactura
 
                 Dim pdfpath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
 
-                Dim pfecha As Object = "Fact"
                 Dim pdffilename As String = pdfpath & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 Dim pdfnombre As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim ID As Guid = Guid.NewGuid()
-                Dim nameberfile As String = pdfpath & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 Rptfactura.ExportToDisk(ExportFormatType.PortableDocFormat, pdffilename)
                 ' Closing and disposing release the report engine's resources once the PDF is
