@@ -34,7 +34,7 @@ Partial Public Class generacionfactura
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     Dim dfechafac = comprobantesDAT.Fecha
                     Dim sfechafac As Date
-                    sfechafac = Convert.ToDateTime(dfechafac)
+                    sfechafac = dfechafac
                     ' Formatting to "yyyy-MM-ddTHH:mm:ss" and parsing it back drops the
                     ' sub-second part, so 10:15:30.742 becomes 10:15:30. CFDI Fecha carries
                     ' whole seconds only.
