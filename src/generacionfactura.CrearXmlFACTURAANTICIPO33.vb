@@ -147,9 +147,8 @@ Partial Public Class generacionfactura
                 Dim digCertPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim derBuffer As Byte() = ReadFile(digCertPath)
                 cert = New X509Certificate2(derBuffer)
-                Dim noCert As Object = Convert.ToBase64String(cert.GetRawCertData())
                 ' Certificado is the Base64 of the DER certificate read from APL.CertFile.
-                comprobante.Certificado = noCert
+                comprobante.Certificado = Convert.ToBase64String(cert.GetRawCertData())
                 'obtiene numero de certificado
                 Dim numCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString
                 ' NoCertificado comes from configuration, not from the certificate. It must
