@@ -158,7 +158,6 @@ Partial Public Class generacionfactura
                     End With
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(ivacantidad, 2)
-                    Dim DescuentoTexto As String = FormatCurrency(ndescuento, 6)
                     ' With the Specified flag False, the serializer leaves the Descuento attribute
                     ' out, even though a value is assigned above.
                     .DescuentoSpecified = False ' se cambio a false, ya que los items no llevan descuento
@@ -676,7 +675,6 @@ Partial Public Class generacionfactura
                 Dim nombretmppdf As Object, pdfnombre As String
                 Dim pdfnombre5 As String
                 nombretmppdf = "Fact"
-                Dim baseName As Guid = Guid.NewGuid()
                 pdfnombre = Pathsalidas + "cfdi" + comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
                 pdfnombre5 = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 Dim pdfnombre2 As String
