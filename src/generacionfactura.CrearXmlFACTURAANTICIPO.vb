@@ -39,7 +39,7 @@ Partial Public Class generacionfactura
                     Dim TTime As String
                     ' The date is written with no time zone offset. The "T" in the format is
                     ' copied literally.
-                    TTime = Convert.ToDateTime(TDate).ToString("yyyy-MM-ddTHH:mm:ss")
+                    TTime = TDate.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Fecha = TTime
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
