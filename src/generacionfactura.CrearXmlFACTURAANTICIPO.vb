@@ -457,27 +457,27 @@ Partial Public Class generacionfactura
                 Dim TasaOCuota As String = ""
                 Dim iImporte As String = ""
                 Dim porDes As Decimal
-                Dim ssatic As New DataTable
+                Dim dtConceptos As New DataTable
                 Dim Nombreunidad As String = ""
 
 
-                ssatic.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("cantidad", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("ClaveUnidad", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("Descripcion", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("ValorUnitario", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Importe", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Descuento", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Base", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Impuesto", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("TipoFactor", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("TasaOCuota", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("iImporte", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("cantidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ClaveUnidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("Descripcion", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ValorUnitario", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Importe", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Descuento", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Base", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Impuesto", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("TipoFactor", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("TasaOCuota", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("iImporte", System.Type.GetType("System.Decimal"))
                 ' ImportecDesc is the concept amount minus its discount, for example 100 - 0 =
                 ' 100.
-                ssatic.Columns.Add("ImportecDesc", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("porDes", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("nombreunidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ImportecDesc", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("porDes", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("nombreunidad", System.Type.GetType("System.String"))
 
 
                 listaComprobante = documenfinal2.GetElementsByTagName("cfdi:Conceptos")
@@ -521,7 +521,7 @@ Partial Public Class generacionfactura
                                 ' Convert.ToDecimal parses with the current culture, while the XML
                                 ' always uses "." as the decimal separator. Val turns a missing
                                 ' Descuento attribute into 0.
-                                ssatic.Rows.Add(clave, cantidad, unidad, descripcion, Convert.ToDecimal(valorunitario), Convert.ToDecimal(importe), Convert.ToDecimal(Val(descuento2)) _
+                                dtConceptos.Rows.Add(clave, cantidad, unidad, descripcion, Convert.ToDecimal(valorunitario), Convert.ToDecimal(importe), Convert.ToDecimal(Val(descuento2)) _
                                     , Convert.ToDecimal(base), imp, TipoFactor, Convert.ToDecimal(TasaOCuota), Convert.ToDecimal(iImporte), Convert.ToDecimal(importe) - Convert.ToDecimal(Val(descuento2)) _
                                     , 0, Nombreunidad)
                             Next
@@ -553,7 +553,7 @@ Partial Public Class generacionfactura
 
                 ' The copy is renamed to DataTable1, and its column names must match the fields
                 ' the report expects.
-                DT1 = ssatic.Copy
+                DT1 = dtConceptos.Copy
 
                 DT1.TableName = "DataTable1"
                 DS.Tables.Add(DT1)
