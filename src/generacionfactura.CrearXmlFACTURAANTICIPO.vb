@@ -214,14 +214,14 @@ Partial Public Class generacionfactura
                 'crear sello digital
                 Dim ArchivoCertificado As String
                 ArchivoCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                Dim RfcCertificado As String
-                RfcCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
+                Dim ClaveCertificado As String
+                ClaveCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
                 Dim certificado2 As X509Certificate2
                 ' The key is loaded with the Exportable flag because the next steps export its
                 ' private parameters with ExportParameters(True), and that export fails on a key
                 ' that is not exportable. This key must belong to the certificate whose base64
                 ' text was put into Certificado.
-                certificado2 = New X509Certificate2(ArchivoCertificado, RfcCertificado, X509KeyStorageFlags.Exportable)
+                certificado2 = New X509Certificate2(ArchivoCertificado, ClaveCertificado, X509KeyStorageFlags.Exportable)
                 '//me aseguro de usar el certificado correcto RSA
 
                 Dim krsa As System.Security.Cryptography.RSACryptoServiceProvider
