@@ -70,13 +70,8 @@ Partial Public Class generacionfactura
                     ReDim .Conceptos((comprobantesDAT.Conceptos.Count - 1))
 
                     Dim itemConcepto As Integer = 0
-                    Dim conceptosCol = CInt(16)
                     Dim tIVA As Decimal = Decimal.Zero
-                    Dim tRetIVA As Decimal = Decimal.Zero
-                    Dim tRetISR As Decimal = Decimal.Zero
                     Dim tSubT As Decimal = Decimal.Zero
-                    Dim tDesc As Decimal = Decimal.Zero
-                    Dim tTotal As Decimal = Decimal.Zero
 
                     ' This replaces the array sized from comprobantesDAT.Conceptos just above, so
                     ' the invoice always carries exactly one concept, whatever the source concept
@@ -125,7 +120,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(tIVA, 2, TriState.True, TriState.True)
                     'Descuentos
-                    Dim tDescuentos As String = FormatCurrency(tDesc, 6, TriState.True, TriState.True)
                     ' With the serializer's Specified pattern a False flag leaves Descuento out of
                     ' the XML, so the "0.00" set earlier is not written.
                     .DescuentoSpecified = False
@@ -202,7 +196,6 @@ Partial Public Class generacionfactura
                     Next
                 End If
 
-                Dim importetotal As Decimal = comprobantesDAT.Importe
                 'Asignacion de la RUTA DEL XML
 
                 Dim rutaxml As String
@@ -282,8 +275,6 @@ Partial Public Class generacionfactura
                 bit.DocumentElement.SetAttributeNode(xmlAttrib1)
                 bit.Save(rutaxmlfirmado1)
 
-                Dim ArrayByte As Byte() = Encoding.UTF8.GetBytes(bit.InnerXml)
-                Dim strbase64 As String = Convert.ToBase64String(ArrayByte)
 
                 Dim idcliente As String = GetAppSetting("APL.Apifacturalo").ToString
                 Dim servicio As ServicioTimbradoWSPortTypeClient = New ServicioTimbradoWSPortTypeClient()
@@ -641,11 +632,8 @@ Partial Public Class generacionfactura
 
                 'Generamos el archivo PDF y lo guardamos en su folder.
                 Dim archpdf As Object = GetAppSetting("APL.PDFPath").ToString
-                Dim tipo As Object = "Fact"
-                Dim nombreunico As Guid = Guid.NewGuid()
                 Dim archivopdf As String = archpdf & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim nompdf As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim folderPRV As String = archpdf & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 ' The export overwrites an existing PDF with the same name; the name depends only
                 ' on RFC, Serie and Folio.
                 rpt.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, archivopdf)
