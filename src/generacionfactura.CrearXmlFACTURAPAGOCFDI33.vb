@@ -34,7 +34,7 @@ Partial Public Class generacionfactura
                     .Version = GetAppSetting("Facturacion.VersionCFD").ToString
                     ' Fecha is written without a UTC offset, in the time of whatever value
                     ' comprobantesDAT.Fecha holds.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
