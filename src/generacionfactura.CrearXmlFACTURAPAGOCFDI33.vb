@@ -674,8 +674,7 @@ Partial Public Class generacionfactura
                 ' a PDF name.
                 comprobantesDAT.NombrePDF = nompdf
 
-                Dim SDS As Object = comprobantesDAT
-                Return SDS
+                Return comprobantesDAT
             Catch ex As Exception
                 ' On any failure the message is written to a .bit file in APL.BITPath, replacing
                 ' an earlier one. A new exception with only that message is thrown, so the
