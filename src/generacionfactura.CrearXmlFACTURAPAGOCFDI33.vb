@@ -212,10 +212,10 @@ Partial Public Class generacionfactura
                 'Extraer Certificado
                 Dim cert As X509Certificate2 = New X509Certificate2
 
-                Dim raiz1 As String
-                raiz1 = GetAppSetting("APL.CertFile").ToString
+                Dim rutacer As String
+                rutacer = GetAppSetting("APL.CertFile").ToString
 
-                Dim datosCerEMS As Byte() = ReadFile(raiz1)
+                Dim datosCerEMS As Byte() = ReadFile(rutacer)
                 ' The .cer file at APL.CertFile supplies the Certificado attribute as base64 of
                 ' its raw DER data.
                 cert = New X509Certificate2(datosCerEMS)
