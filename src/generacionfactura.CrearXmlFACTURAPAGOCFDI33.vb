@@ -427,7 +427,7 @@ Partial Public Class generacionfactura
 
                 'Partidas del XML
                 Dim dtconceptosxml As DataTable = New DataTable()
-                Dim tipofact As String = ""
+                Dim nombreunidad As String = ""
 
                 dtconceptosxml.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
                 dtconceptosxml.Columns.Add("cantidad", System.Type.GetType("System.String"))
@@ -477,16 +477,16 @@ Partial Public Class generacionfactura
 
                                 'Nombre de la unidad
                                 If measure = "H87" Then
-                                    tipofact = "PIEZA"
+                                    nombreunidad = "PIEZA"
                                 Else
-                                    tipofact = "ACTIVIDAD"
+                                    nombreunidad = "ACTIVIDAD"
                                 End If
 
 
                                 ' Val gives 0 for a discount that does not start with a number,
                                 ' while Convert.ToDecimal would throw. ImportecDesc is Importe
                                 ' minus that discount, and porDes is always 0.
-                                dtconceptosxml.Rows.Add(clavexx, cantidad, measure, descrp, Convert.ToDecimal(vlrUnitario), Convert.ToDecimal(importex), Convert.ToDecimal(Val(descuentox)), Convert.ToDecimal(base1), impuesto, tipofactor, Convert.ToDecimal(tasacuota), Convert.ToDecimal(importextra), Convert.ToDecimal(importex) - Convert.ToDecimal(Val(descuentox)), 0, tipofact)
+                                dtconceptosxml.Rows.Add(clavexx, cantidad, measure, descrp, Convert.ToDecimal(vlrUnitario), Convert.ToDecimal(importex), Convert.ToDecimal(Val(descuentox)), Convert.ToDecimal(base1), impuesto, tipofactor, Convert.ToDecimal(tasacuota), Convert.ToDecimal(importextra), Convert.ToDecimal(importex) - Convert.ToDecimal(Val(descuentox)), 0, nombreunidad)
                             Next
                             ' This uses the last concept's values and throws DivideByZeroException
                             ' when that Importe is 0.
