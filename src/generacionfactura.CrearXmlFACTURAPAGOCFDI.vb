@@ -91,18 +91,13 @@ Partial Public Class generacionfactura
 
                     Dim i As Integer = 0
 
-                    Dim totalImpuestos As Object = 16
 
-                    Dim descuento As Decimal = 0
 
 
                     Dim TotalImpuestosTrasladados As Decimal = 0
 
-                    Dim descuentomercancia16 As Decimal = 0
                     Dim Importe16 As Decimal = 0
 
-                    Dim Descuentomercancia8 As Decimal = 0
-                    Dim Importe8 As Decimal = 0
 
 
                     'parva facturas 4.0'
@@ -166,7 +161,6 @@ Partial Public Class generacionfactura
 
                             .Impuestos.TotalImpuestosTrasladadosSpecified = True
                         .Impuestos.TotalImpuestosTrasladados = FormatCurrency(Importe16, 2)
-                        Dim tasaiva16 As String = FormatCurrency(descuentomercancia16, 6)
 
                         .DescuentoSpecified = False
                         .SubTotal = FormatCurrency(TotalImpuestosTrasladados, 2)
@@ -289,7 +283,6 @@ Partial Public Class generacionfactura
 
                 Dim vSello As String = Convert.ToBase64String(firmar)
 
-                Dim sello As String = "1"
 
                 ' The seal is set only after the original string was computed, then written to the
                 ' file again.
@@ -306,9 +299,7 @@ Partial Public Class generacionfactura
 
                 _doc.Save(rutaCFDI)
 
-                Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(_doc.InnerXml)
 
-                Dim base64String As String = Convert.ToBase64String(byteArray)
 
                 Dim xWebServiceUser As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
 
@@ -324,7 +315,6 @@ Partial Public Class generacionfactura
                     ' it failed, and message then carries the reason.
                     objTimbreRequest = objWS.timbrar(xWebServiceUser, _doc.InnerXml)
 
-                    Dim myresponse As Object = objTimbreRequest
 
                     ' If data is Nothing, Length throws, and the outer Catch writes the .bit file
                     ' instead.
@@ -409,7 +399,6 @@ Partial Public Class generacionfactura
 
                 Dim descuentocomprobante As Object = ""
 
-                Dim variable As Object = ""
 
 
                 If xmlComprobante.Count > 0 Then
@@ -777,7 +766,6 @@ Partial Public Class generacionfactura
 
                 Dim pathPdf As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim cancelado As Object = "Fact"
                 Dim g As Guid
 
                 g = Guid.NewGuid()
@@ -785,7 +773,6 @@ Partial Public Class generacionfactura
                 Dim RutaPDF As String = pathPdf & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 Dim pdfn As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim RutaPDFFI As String = RutaPDF
 
                 reporte.ExportToDisk(ExportFormatType.PortableDocFormat, RutaPDF)
 
