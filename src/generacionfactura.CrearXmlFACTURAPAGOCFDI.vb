@@ -48,7 +48,7 @@ Partial Public Class generacionfactura
                 With comprobante
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     ' Local time is written without a time zone, with whole seconds only.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -87,7 +87,7 @@ Partial Public Class generacionfactura
                     End If
 
 
-                    ReDim .Conceptos(CType(comprobantesDAT.Conceptos, List(Of Nyx.Entities.Concepto)).Count - 1)
+                    ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
 
                     Dim i As Integer = 0
 
