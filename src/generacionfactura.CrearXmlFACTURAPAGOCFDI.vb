@@ -252,9 +252,7 @@ Partial Public Class generacionfactura
 
                 comprobante.Certificado = certificadoBase64 'Cadena certificado
 
-                Dim certificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString() 'Numero certificado
-
-                comprobante.NoCertificado = certificado 'Numero certificado
+                comprobante.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString() 'Numero certificado
 
                 Dim rutaCFDI = System.IO.Path.Combine(RutaBit, "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".xml")
 
