@@ -262,13 +262,13 @@ Partial Public Class generacionfactura
 
                 Dim xCadena As String = GetCadenaOriginal(rutaCFDI, xsltPath)
 
-                Dim pemPrivateKey As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
+                Dim rutaPfx As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
 
-                Dim pemPrivateKeyPassword As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
+                Dim clavePfx As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
 
-                Dim cerAP As New System.Security.Cryptography.X509Certificates.X509Certificate2(pemPrivateKey, pemPrivateKeyPassword, X509KeyStorageFlags.Exportable)
+                Dim certificadoPfx As New System.Security.Cryptography.X509Certificates.X509Certificate2(rutaPfx, clavePfx, X509KeyStorageFlags.Exportable)
 
-                Dim key As Security.Cryptography.RSACryptoServiceProvider = cerAP.PrivateKey
+                Dim key As Security.Cryptography.RSACryptoServiceProvider = certificadoPfx.PrivateKey
 
                 Dim vRSACryptoServiceProvider As New Security.Cryptography.RSACryptoServiceProvider
 
