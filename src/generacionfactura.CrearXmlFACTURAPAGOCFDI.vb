@@ -240,15 +240,15 @@ Partial Public Class generacionfactura
 
                 CreaXML(comprobante, RutaValidaXML, True)
 
-                Dim cerB64 As New X509Certificate2
+                Dim certificadoCer As New X509Certificate2
 
                 Dim rutapemcer As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString()
 
                 Dim cerData As Byte() = ReadFile(rutapemcer)
 
-                cerB64 = New X509Certificate2(cerData)
+                certificadoCer = New X509Certificate2(cerData)
 
-                Dim certificadoBase64 As Object = Convert.ToBase64String(cerB64.GetRawCertData)
+                Dim certificadoBase64 As Object = Convert.ToBase64String(certificadoCer.GetRawCertData)
 
                 comprobante.Certificado = certificadoBase64 'Cadena certificado
 
