@@ -303,7 +303,7 @@ Partial Public Class generacionfactura
 
                 Dim objWS As New ServicioTimbradoWSPortTypeClient
 
-                Dim objTimbreRequest As New RespuestaTimbrado
+                Dim objTimbreRespuesta As New RespuestaTimbrado
 
                 Dim rutaxml As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
 
@@ -311,12 +311,12 @@ Partial Public Class generacionfactura
 
                     ' The stamping service receives the signed XML text. An empty data field means
                     ' it failed, and message then carries the reason.
-                    objTimbreRequest = objWS.timbrar(xWebServiceUser, _doc.InnerXml)
+                    objTimbreRespuesta = objWS.timbrar(xWebServiceUser, _doc.InnerXml)
 
 
                     ' If data is Nothing, Length throws, and the outer Catch writes the .bit file
                     ' instead.
-                    If objTimbreRequest.data.Length = 0 Then
+                    If objTimbreRespuesta.data.Length = 0 Then
 
                         '-- SE CREA EL ARCHIVO BIT
                         Dim RutaBit2 = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
@@ -324,15 +324,15 @@ Partial Public Class generacionfactura
                         ' The outer Catch reopens this same file with append False and writes only
                         ' the message. The "Error" text written here does not survive.
                         Dim fsBit As StreamWriter = New StreamWriter(RutaBit2 & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".bit", False, Encoding.UTF8)
-                        fsBit.Write(objTimbreRequest.message)
+                        fsBit.Write(objTimbreRespuesta.message)
                         fsBit.Write("Error")
                         fsBit.Close()
-                        Throw New Exception(objTimbreRequest.message)
+                        Throw New Exception(objTimbreRespuesta.message)
                     End If
 
 
                     Dim _doc2 As New XmlDocument()
-                    _doc2.LoadXml(objTimbreRequest.data)
+                    _doc2.LoadXml(objTimbreRespuesta.data)
 
                     ' The stamped document returned by the service is saved under XMLPath with the
                     ' same name as the signed one. Running again for the same receiver RFC, Serie
