@@ -39,7 +39,7 @@ Partial Public Class generacionfactura
                     Dim TTime As String
                     ' The date is written with no time zone offset. The "T" in the format is
                     ' copied literally.
-                    TTime = Convert.ToDateTime(TDate).ToString("yyyy-MM-ddTHH:mm:ss")
+                    TTime = TDate.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Fecha = TTime
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
@@ -158,7 +158,6 @@ Partial Public Class generacionfactura
                     End With
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(ivacantidad, 2)
-                    Dim DescuentoTexto As String = FormatCurrency(ndescuento, 6)
                     ' With the Specified flag False, the serializer leaves the Descuento attribute
                     ' out, even though a value is assigned above.
                     .DescuentoSpecified = False ' se cambio a false, ya que los items no llevan descuento
@@ -215,14 +214,14 @@ Partial Public Class generacionfactura
                 'crear sello digital
                 Dim ArchivoCertificado As String
                 ArchivoCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
-                Dim RfcCertificado As String
-                RfcCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
+                Dim ClaveCertificado As String
+                ClaveCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
                 Dim certificado2 As X509Certificate2
                 ' The key is loaded with the Exportable flag because the next steps export its
                 ' private parameters with ExportParameters(True), and that export fails on a key
                 ' that is not exportable. This key must belong to the certificate whose base64
                 ' text was put into Certificado.
-                certificado2 = New X509Certificate2(ArchivoCertificado, RfcCertificado, X509KeyStorageFlags.Exportable)
+                certificado2 = New X509Certificate2(ArchivoCertificado, ClaveCertificado, X509KeyStorageFlags.Exportable)
                 '//me aseguro de usar el certificado correcto RSA
 
                 Dim krsa As System.Security.Cryptography.RSACryptoServiceProvider
@@ -458,27 +457,27 @@ Partial Public Class generacionfactura
                 Dim TasaOCuota As String = ""
                 Dim iImporte As String = ""
                 Dim porDes As Decimal
-                Dim ssatic As New DataTable
+                Dim dtConceptos As New DataTable
                 Dim Nombreunidad As String = ""
 
 
-                ssatic.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("cantidad", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("ClaveUnidad", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("Descripcion", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("ValorUnitario", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Importe", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Descuento", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Base", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("Impuesto", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("TipoFactor", System.Type.GetType("System.String"))
-                ssatic.Columns.Add("TasaOCuota", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("iImporte", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("cantidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ClaveUnidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("Descripcion", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ValorUnitario", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Importe", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Descuento", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Base", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("Impuesto", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("TipoFactor", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("TasaOCuota", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("iImporte", System.Type.GetType("System.Decimal"))
                 ' ImportecDesc is the concept amount minus its discount, for example 100 - 0 =
                 ' 100.
-                ssatic.Columns.Add("ImportecDesc", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("porDes", System.Type.GetType("System.Decimal"))
-                ssatic.Columns.Add("nombreunidad", System.Type.GetType("System.String"))
+                dtConceptos.Columns.Add("ImportecDesc", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("porDes", System.Type.GetType("System.Decimal"))
+                dtConceptos.Columns.Add("nombreunidad", System.Type.GetType("System.String"))
 
 
                 listaComprobante = documenfinal2.GetElementsByTagName("cfdi:Conceptos")
@@ -522,7 +521,7 @@ Partial Public Class generacionfactura
                                 ' Convert.ToDecimal parses with the current culture, while the XML
                                 ' always uses "." as the decimal separator. Val turns a missing
                                 ' Descuento attribute into 0.
-                                ssatic.Rows.Add(clave, cantidad, unidad, descripcion, Convert.ToDecimal(valorunitario), Convert.ToDecimal(importe), Convert.ToDecimal(Val(descuento2)) _
+                                dtConceptos.Rows.Add(clave, cantidad, unidad, descripcion, Convert.ToDecimal(valorunitario), Convert.ToDecimal(importe), Convert.ToDecimal(Val(descuento2)) _
                                     , Convert.ToDecimal(base), imp, TipoFactor, Convert.ToDecimal(TasaOCuota), Convert.ToDecimal(iImporte), Convert.ToDecimal(importe) - Convert.ToDecimal(Val(descuento2)) _
                                     , 0, Nombreunidad)
                             Next
@@ -554,7 +553,7 @@ Partial Public Class generacionfactura
 
                 ' The copy is renamed to DataTable1, and its column names must match the fields
                 ' the report expects.
-                DT1 = ssatic.Copy
+                DT1 = dtConceptos.Copy
 
                 DT1.TableName = "DataTable1"
                 DS.Tables.Add(DT1)
@@ -676,7 +675,6 @@ Partial Public Class generacionfactura
                 Dim nombretmppdf As Object, pdfnombre As String
                 Dim pdfnombre5 As String
                 nombretmppdf = "Fact"
-                Dim baseName As Guid = Guid.NewGuid()
                 pdfnombre = Pathsalidas + "cfdi" + comprobantesDAT.RFC.ToString + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
                 pdfnombre5 = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 Dim pdfnombre2 As String

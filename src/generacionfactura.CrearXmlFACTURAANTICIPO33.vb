@@ -34,7 +34,7 @@ Partial Public Class generacionfactura
                     .Version = Zeion.Helpers.ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     Dim dfechafac = comprobantesDAT.Fecha
                     Dim sfechafac As Date
-                    sfechafac = Convert.ToDateTime(dfechafac)
+                    sfechafac = dfechafac
                     ' Formatting to "yyyy-MM-ddTHH:mm:ss" and parsing it back drops the
                     ' sub-second part, so 10:15:30.742 becomes 10:15:30. CFDI Fecha carries
                     ' whole seconds only.
@@ -73,14 +73,8 @@ Partial Public Class generacionfactura
                     '...Conceptos
                     ReDim comprobante.Conceptos(comprobantesDAT.Conceptos.Count - 1)
                     Dim iconc As Integer = 0
-                    Dim proveedor As Object = 16
                     Dim sIvaVenta As Decimal = 0
-                    Dim sIeps As Decimal = 0
-                    Dim sIsr As Decimal = 0
-                    Dim sImporte As Decimal = 0
                     Dim sSubtotal As Decimal = 0
-                    Dim sTotal As Decimal = 0
-                    Dim sDescuento As Decimal = 0
 
                     ' This resizes the array to exactly one element and discards the sizing
                     ' from comprobantesDAT.Conceptos. An advance invoice always carries a
@@ -134,7 +128,6 @@ Partial Public Class generacionfactura
                     comprobante.Impuestos.TotalImpuestosTrasladadosSpecified = True
                     comprobante.Impuestos.TotalImpuestosTrasladados = FormatCurrency(sIvaVenta, 2, TriState.True, TriState.True, TriState.UseDefault)
 
-                    Dim sDescuentoConceptos As String = FormatCurrency(sDescuento, 6, TriState.True, TriState.True, TriState.UseDefault)
                     comprobante.DescuentoSpecified = False
                     comprobante.SubTotal = FormatCurrency(sSubtotal, 2, TriState.True, TriState.True, TriState.UseDefault)
                     comprobante.Total = FormatCurrency(sSubtotal + sIvaVenta, 2, TriState.True, TriState.True, TriState.UseDefault)
@@ -154,9 +147,8 @@ Partial Public Class generacionfactura
                 Dim digCertPath = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim derBuffer As Byte() = ReadFile(digCertPath)
                 cert = New X509Certificate2(derBuffer)
-                Dim noCert As Object = Convert.ToBase64String(cert.GetRawCertData())
                 ' Certificado is the Base64 of the DER certificate read from APL.CertFile.
-                comprobante.Certificado = noCert
+                comprobante.Certificado = Convert.ToBase64String(cert.GetRawCertData())
                 'obtiene numero de certificado
                 Dim numCertificado = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.CertNumber").ToString
                 ' NoCertificado comes from configuration, not from the certificate. It must
@@ -190,7 +182,6 @@ Partial Public Class generacionfactura
                 ' Its Base64 form goes into Sello.
                 Dim bDatos As Byte() = nuevaLlavePrivada.SignData(Encoding.UTF8.GetBytes(sCadenaOriginal), "SHA256")
                 Dim firmado As String = Convert.ToBase64String(bDatos)
-                Dim numAprovacion As String = "1"
 
                 'lo graba como un atributo Sello en el xml
                 comprobante.Sello = firmado
@@ -338,7 +329,6 @@ Partial Public Class generacionfactura
 
                 End If
                 Dim TotalImpuestosTrasladados As Object = ""
-                Dim TotalImpuestosRetenidos As Object = ""
                 ' "cfdi:Impuestos" also matches each concept's Impuestos. Those come earlier
                 ' in document order, so the last match is the invoice-level node that carries
                 ' TotalImpuestosTrasladados.
@@ -590,11 +580,8 @@ Partial Public Class generacionfactura
 
                 Dim pdfpath As Object = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.PDFPath").ToString
 
-                Dim pfecha As Object = "Fact"
                 Dim pdffilename As String = pdfpath & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
                 Dim pdfnombre As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString + comprobantesDAT.Folio.ToString + ".pdf"
-                Dim ID As Guid = Guid.NewGuid()
-                Dim nameberfile As String = pdfpath & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 Rptfactura.ExportToDisk(ExportFormatType.PortableDocFormat, pdffilename)
                 ' Closing and disposing release the report engine's resources once the PDF is

@@ -48,7 +48,7 @@ Partial Public Class generacionfactura
                 With comprobante
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString()
                     ' Local time is written without a time zone, with whole seconds only.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -87,22 +87,17 @@ Partial Public Class generacionfactura
                     End If
 
 
-                    ReDim .Conceptos(CType(comprobantesDAT.Conceptos, List(Of Nyx.Entities.Concepto)).Count - 1)
+                    ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
 
                     Dim i As Integer = 0
 
-                    Dim totalImpuestos As Object = 16
 
-                    Dim descuento As Decimal = 0
 
 
                     Dim TotalImpuestosTrasladados As Decimal = 0
 
-                    Dim descuentomercancia16 As Decimal = 0
                     Dim Importe16 As Decimal = 0
 
-                    Dim Descuentomercancia8 As Decimal = 0
-                    Dim Importe8 As Decimal = 0
 
 
                     'parva facturas 4.0'
@@ -166,7 +161,6 @@ Partial Public Class generacionfactura
 
                             .Impuestos.TotalImpuestosTrasladadosSpecified = True
                         .Impuestos.TotalImpuestosTrasladados = FormatCurrency(Importe16, 2)
-                        Dim tasaiva16 As String = FormatCurrency(descuentomercancia16, 6)
 
                         .DescuentoSpecified = False
                         .SubTotal = FormatCurrency(TotalImpuestosTrasladados, 2)
@@ -246,21 +240,19 @@ Partial Public Class generacionfactura
 
                 CreaXML(comprobante, RutaValidaXML, True)
 
-                Dim cerB64 As New X509Certificate2
+                Dim certificadoCer As New X509Certificate2
 
                 Dim rutapemcer As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString()
 
                 Dim cerData As Byte() = ReadFile(rutapemcer)
 
-                cerB64 = New X509Certificate2(cerData)
+                certificadoCer = New X509Certificate2(cerData)
 
-                Dim certificadoBase64 As Object = Convert.ToBase64String(cerB64.GetRawCertData)
+                Dim certificadoBase64 As Object = Convert.ToBase64String(certificadoCer.GetRawCertData)
 
                 comprobante.Certificado = certificadoBase64 'Cadena certificado
 
-                Dim certificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString() 'Numero certificado
-
-                comprobante.NoCertificado = certificado 'Numero certificado
+                comprobante.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString() 'Numero certificado
 
                 Dim rutaCFDI = System.IO.Path.Combine(RutaBit, "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".xml")
 
@@ -270,13 +262,13 @@ Partial Public Class generacionfactura
 
                 Dim xCadena As String = GetCadenaOriginal(rutaCFDI, xsltPath)
 
-                Dim pemPrivateKey As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
+                Dim rutaPfx As String = ResourceHelper.GetAppSetting("APL.PFXFile").ToString()
 
-                Dim pemPrivateKeyPassword As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
+                Dim clavePfx As String = ResourceHelper.GetAppSetting("APL.PFXPassword").ToString()
 
-                Dim cerAP As New System.Security.Cryptography.X509Certificates.X509Certificate2(pemPrivateKey, pemPrivateKeyPassword, X509KeyStorageFlags.Exportable)
+                Dim certificadoPfx As New System.Security.Cryptography.X509Certificates.X509Certificate2(rutaPfx, clavePfx, X509KeyStorageFlags.Exportable)
 
-                Dim key As Security.Cryptography.RSACryptoServiceProvider = cerAP.PrivateKey
+                Dim key As Security.Cryptography.RSACryptoServiceProvider = certificadoPfx.PrivateKey
 
                 Dim vRSACryptoServiceProvider As New Security.Cryptography.RSACryptoServiceProvider
 
@@ -289,7 +281,6 @@ Partial Public Class generacionfactura
 
                 Dim vSello As String = Convert.ToBase64String(firmar)
 
-                Dim sello As String = "1"
 
                 ' The seal is set only after the original string was computed, then written to the
                 ' file again.
@@ -306,15 +297,13 @@ Partial Public Class generacionfactura
 
                 _doc.Save(rutaCFDI)
 
-                Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(_doc.InnerXml)
 
-                Dim base64String As String = Convert.ToBase64String(byteArray)
 
                 Dim xWebServiceUser As String = ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString()
 
                 Dim objWS As New ServicioTimbradoWSPortTypeClient
 
-                Dim objTimbreRequest As New RespuestaTimbrado
+                Dim objTimbreRespuesta As New RespuestaTimbrado
 
                 Dim rutaxml As String = ResourceHelper.GetAppSetting("APL.XMLPath").ToString()
 
@@ -322,13 +311,12 @@ Partial Public Class generacionfactura
 
                     ' The stamping service receives the signed XML text. An empty data field means
                     ' it failed, and message then carries the reason.
-                    objTimbreRequest = objWS.timbrar(xWebServiceUser, _doc.InnerXml)
+                    objTimbreRespuesta = objWS.timbrar(xWebServiceUser, _doc.InnerXml)
 
-                    Dim myresponse As Object = objTimbreRequest
 
                     ' If data is Nothing, Length throws, and the outer Catch writes the .bit file
                     ' instead.
-                    If objTimbreRequest.data.Length = 0 Then
+                    If objTimbreRespuesta.data.Length = 0 Then
 
                         '-- SE CREA EL ARCHIVO BIT
                         Dim RutaBit2 = ResourceHelper.GetAppSetting("APL.BITPath").ToString()
@@ -336,15 +324,15 @@ Partial Public Class generacionfactura
                         ' The outer Catch reopens this same file with append False and writes only
                         ' the message. The "Error" text written here does not survive.
                         Dim fsBit As StreamWriter = New StreamWriter(RutaBit2 & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".bit", False, Encoding.UTF8)
-                        fsBit.Write(objTimbreRequest.message)
+                        fsBit.Write(objTimbreRespuesta.message)
                         fsBit.Write("Error")
                         fsBit.Close()
-                        Throw New Exception(objTimbreRequest.message)
+                        Throw New Exception(objTimbreRespuesta.message)
                     End If
 
 
                     Dim _doc2 As New XmlDocument()
-                    _doc2.LoadXml(objTimbreRequest.data)
+                    _doc2.LoadXml(objTimbreRespuesta.data)
 
                     ' The stamped document returned by the service is saved under XMLPath with the
                     ' same name as the signed one. Running again for the same receiver RFC, Serie
@@ -409,7 +397,6 @@ Partial Public Class generacionfactura
 
                 Dim descuentocomprobante As Object = ""
 
-                Dim variable As Object = ""
 
 
                 If xmlComprobante.Count > 0 Then
@@ -777,7 +764,6 @@ Partial Public Class generacionfactura
 
                 Dim pathPdf As Object = ResourceHelper.GetAppSetting("APL.PDFPath").ToString()
 
-                Dim cancelado As Object = "Fact"
                 Dim g As Guid
 
                 g = Guid.NewGuid()
@@ -785,7 +771,6 @@ Partial Public Class generacionfactura
                 Dim RutaPDF As String = pathPdf & "cfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
 
                 Dim pdfn As String = "cfdi" & comprobantesDAT.RFC & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".pdf"
-                Dim RutaPDFFI As String = RutaPDF
 
                 reporte.ExportToDisk(ExportFormatType.PortableDocFormat, RutaPDF)
 

@@ -34,7 +34,7 @@ Partial Public Class generacionfactura
                     .Version = GetAppSetting("Facturacion.VersionCFD").ToString
                     ' Fecha is written without a UTC offset, in the time of whatever value
                     ' comprobantesDAT.Fecha holds.
-                    .Fecha = Convert.ToDateTime(comprobantesDAT.Fecha).ToString("yyyy-MM-ddTHH:mm:ss")
+                    .Fecha = comprobantesDAT.Fecha.ToString("yyyy-MM-ddTHH:mm:ss")
                     .Serie = comprobantesDAT.Serie
                     .Folio = comprobantesDAT.Folio
                     .FormaPagoSpecified = True
@@ -70,13 +70,8 @@ Partial Public Class generacionfactura
                     ReDim .Conceptos((comprobantesDAT.Conceptos.Count - 1))
 
                     Dim itemConcepto As Integer = 0
-                    Dim conceptosCol = CInt(16)
                     Dim tIVA As Decimal = Decimal.Zero
-                    Dim tRetIVA As Decimal = Decimal.Zero
-                    Dim tRetISR As Decimal = Decimal.Zero
                     Dim tSubT As Decimal = Decimal.Zero
-                    Dim tDesc As Decimal = Decimal.Zero
-                    Dim tTotal As Decimal = Decimal.Zero
 
                     ' This replaces the array sized from comprobantesDAT.Conceptos just above, so
                     ' the invoice always carries exactly one concept, whatever the source concept
@@ -125,7 +120,6 @@ Partial Public Class generacionfactura
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(tIVA, 2, TriState.True, TriState.True)
                     'Descuentos
-                    Dim tDescuentos As String = FormatCurrency(tDesc, 6, TriState.True, TriState.True)
                     ' With the serializer's Specified pattern a False flag leaves Descuento out of
                     ' the XML, so the "0.00" set earlier is not written.
                     .DescuentoSpecified = False
@@ -202,7 +196,6 @@ Partial Public Class generacionfactura
                     Next
                 End If
 
-                Dim importetotal As Decimal = comprobantesDAT.Importe
                 'Asignacion de la RUTA DEL XML
 
                 Dim rutaxml As String
@@ -219,10 +212,10 @@ Partial Public Class generacionfactura
                 'Extraer Certificado
                 Dim cert As X509Certificate2 = New X509Certificate2
 
-                Dim raiz1 As String
-                raiz1 = GetAppSetting("APL.CertFile").ToString
+                Dim rutacer As String
+                rutacer = GetAppSetting("APL.CertFile").ToString
 
-                Dim datosCerEMS As Byte() = ReadFile(raiz1)
+                Dim datosCerEMS As Byte() = ReadFile(rutacer)
                 ' The .cer file at APL.CertFile supplies the Certificado attribute as base64 of
                 ' its raw DER data.
                 cert = New X509Certificate2(datosCerEMS)
@@ -282,8 +275,6 @@ Partial Public Class generacionfactura
                 bit.DocumentElement.SetAttributeNode(xmlAttrib1)
                 bit.Save(rutaxmlfirmado1)
 
-                Dim ArrayByte As Byte() = Encoding.UTF8.GetBytes(bit.InnerXml)
-                Dim strbase64 As String = Convert.ToBase64String(ArrayByte)
 
                 Dim idcliente As String = GetAppSetting("APL.Apifacturalo").ToString
                 Dim servicio As ServicioTimbradoWSPortTypeClient = New ServicioTimbradoWSPortTypeClient()
@@ -436,7 +427,7 @@ Partial Public Class generacionfactura
 
                 'Partidas del XML
                 Dim dtconceptosxml As DataTable = New DataTable()
-                Dim tipofact As String = ""
+                Dim nombreunidad As String = ""
 
                 dtconceptosxml.Columns.Add("ClaveProdser", System.Type.GetType("System.String"))
                 dtconceptosxml.Columns.Add("cantidad", System.Type.GetType("System.String"))
@@ -486,16 +477,16 @@ Partial Public Class generacionfactura
 
                                 'Nombre de la unidad
                                 If measure = "H87" Then
-                                    tipofact = "PIEZA"
+                                    nombreunidad = "PIEZA"
                                 Else
-                                    tipofact = "ACTIVIDAD"
+                                    nombreunidad = "ACTIVIDAD"
                                 End If
 
 
                                 ' Val gives 0 for a discount that does not start with a number,
                                 ' while Convert.ToDecimal would throw. ImportecDesc is Importe
                                 ' minus that discount, and porDes is always 0.
-                                dtconceptosxml.Rows.Add(clavexx, cantidad, measure, descrp, Convert.ToDecimal(vlrUnitario), Convert.ToDecimal(importex), Convert.ToDecimal(Val(descuentox)), Convert.ToDecimal(base1), impuesto, tipofactor, Convert.ToDecimal(tasacuota), Convert.ToDecimal(importextra), Convert.ToDecimal(importex) - Convert.ToDecimal(Val(descuentox)), 0, tipofact)
+                                dtconceptosxml.Rows.Add(clavexx, cantidad, measure, descrp, Convert.ToDecimal(vlrUnitario), Convert.ToDecimal(importex), Convert.ToDecimal(Val(descuentox)), Convert.ToDecimal(base1), impuesto, tipofactor, Convert.ToDecimal(tasacuota), Convert.ToDecimal(importextra), Convert.ToDecimal(importex) - Convert.ToDecimal(Val(descuentox)), 0, nombreunidad)
                             Next
                             ' This uses the last concept's values and throws DivideByZeroException
                             ' when that Importe is 0.
@@ -641,11 +632,8 @@ Partial Public Class generacionfactura
 
                 'Generamos el archivo PDF y lo guardamos en su folder.
                 Dim archpdf As Object = GetAppSetting("APL.PDFPath").ToString
-                Dim tipo As Object = "Fact"
-                Dim nombreunico As Guid = Guid.NewGuid()
                 Dim archivopdf As String = archpdf & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 Dim nompdf As String = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString() + ".pdf"
-                Dim folderPRV As String = archpdf & "cfdi" & (comprobantesDAT.RFC.ToString() + comprobantesDAT.Serie.ToString() + comprobantesDAT.Folio.ToString()) & ".pdf"
                 ' The export overwrites an existing PDF with the same name; the name depends only
                 ' on RFC, Serie and Folio.
                 rpt.ExportToDisk(CrystalDecisions.[Shared].ExportFormatType.PortableDocFormat, archivopdf)
@@ -686,8 +674,7 @@ Partial Public Class generacionfactura
                 ' a PDF name.
                 comprobantesDAT.NombrePDF = nompdf
 
-                Dim SDS As Object = comprobantesDAT
-                Return SDS
+                Return comprobantesDAT
             Catch ex As Exception
                 ' On any failure the message is written to a .bit file in APL.BITPath, replacing
                 ' an earlier one. A new exception with only that message is thrown, so the
