@@ -94,7 +94,7 @@ Partial Public Class generacionfactura
 
 
 
-                    Dim TotalImpuestosTrasladados As Decimal = 0
+                    Dim baseImpuesto As Decimal = 0
 
                     Dim Importe16 As Decimal = 0
 
@@ -139,7 +139,7 @@ Partial Public Class generacionfactura
                         ' Importe - (Importe - base) reduces to the base, so this accumulator
                         ' holds 1000, not a tax amount. It feeds both SubTotal and the summary
                         ' Base.
-                        TotalImpuestosTrasladados += ((comprobantesDAT.Importe) - (comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1))))
+                        baseImpuesto += ((comprobantesDAT.Importe) - (comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1))))
 
                         .Impuestos = New ComprobanteImpuestos
                         With .Impuestos
@@ -149,7 +149,7 @@ Partial Public Class generacionfactura
                             .Traslados(0) = New ComprobanteImpuestosTraslado
                             ' The summary Base and Importe are rounded to 2 decimals, while the
                             ' concept level keeps 6.
-                            .Traslados(0).Base = FormatCurrency(TotalImpuestosTrasladados, 2)
+                            .Traslados(0).Base = FormatCurrency(baseImpuesto, 2)
                             .Traslados(0).TasaOCuotaSpecified = True
                             .Traslados(0).ImporteSpecified = True
                             .Traslados(0).Impuesto = c_Impuesto.Item002
@@ -163,10 +163,10 @@ Partial Public Class generacionfactura
                         .Impuestos.TotalImpuestosTrasladados = FormatCurrency(Importe16, 2)
 
                         .DescuentoSpecified = False
-                        .SubTotal = FormatCurrency(TotalImpuestosTrasladados, 2)
+                        .SubTotal = FormatCurrency(baseImpuesto, 2)
                         ' Base plus tax gives back the original Importe, for example 1000 + 160 =
                         ' 1160.
-                        .Total = FormatCurrency(TotalImpuestosTrasladados + Importe16, 2)
+                        .Total = FormatCurrency(baseImpuesto + Importe16, 2)
 
                 End With
 
