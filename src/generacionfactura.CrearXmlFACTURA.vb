@@ -48,7 +48,7 @@ Partial Public Class generacionfactura
                     End If
                     Dim Indiceconcepto As Integer = 0
                     Dim sumaiva As Decimal = 0.0
-                    Dim sumaSinDescuon As Decimal = 0.0
+                    Dim sumaSinDescuento As Decimal = 0.0
                     Dim Ivatotal As Decimal = 0.0
                     Dim subtotalcalc As Decimal = 0.0
                     Dim interesesMora As Decimal = 0
@@ -93,17 +93,17 @@ Partial Public Class generacionfactura
                                 ' 50.000000. Cantidad must not be zero.
                                 .Conceptos(Indiceconcepto).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency(importeconcepto / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), .ImporteSpecified = True, .Importe = FormatCurrency(importeconcepto - (importeconcepto / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
 
-                                ' sumaSinDescuon reduces to the base, ImporteTotal / (1 + rate).
+                                ' sumaSinDescuento reduces to the base, ImporteTotal / (1 + rate).
                                 ' Both sums stay unrounded until the totals.
                                 sumaiva += importeconcepto - (importeconcepto / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                sumaSinDescuon += importeconcepto - (importeconcepto - (importeconcepto / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaSinDescuento += importeconcepto - (importeconcepto - (importeconcepto / (comprobantesDAT.PorcentajeImpuesto + 1)))
                             Else
                                 .Conceptos(Indiceconcepto).ValorUnitario = FormatCurrency((concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)) / concepto.Cantidad, 6, TriState.True, TriState.True)
                                 .Conceptos(Indiceconcepto).Importe = FormatCurrency(concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True)
                                 .Conceptos(Indiceconcepto).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency(concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True), .ImporteSpecified = True, .Importe = FormatCurrency(concepto.ImporteTotal - (concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
 
                                 sumaiva += concepto.ImporteTotal - (concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1))
-                                sumaSinDescuon += concepto.ImporteTotal - (concepto.ImporteTotal - (concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                sumaSinDescuento += concepto.ImporteTotal - (concepto.ImporteTotal - (concepto.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)))
                             End If
                         End If
 
@@ -135,9 +135,9 @@ Partial Public Class generacionfactura
                         .Conceptos(Indiceconcepto).Impuestos = New ComprobanteConceptoImpuestos With {.Traslados = {New ComprobanteConceptoImpuestosTraslado With {.Base = FormatCurrency(interesesMora, 6, TriState.True, TriState.True), .ImporteSpecified = True, .Importe = FormatCurrency(ivainteres, 6, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Impuesto = c_Impuesto.Item002}}}
                         Indiceconcepto += 1
                         sumaiva += ivainteres
-                        sumaSinDescuon += interesesMora
+                        sumaSinDescuento += interesesMora
                     End If
-                    .Impuestos = New ComprobanteImpuestos With {.Traslados = {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(sumaiva, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
+                    .Impuestos = New ComprobanteImpuestos With {.Traslados = {New ComprobanteImpuestosTraslado With {.Base = FormatCurrency(sumaSinDescuento, 2, TriState.True, TriState.True), .TasaOCuotaSpecified = True, .ImporteSpecified = True, .Impuesto = c_Impuesto.Item002, .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True), .Importe = FormatCurrency(sumaiva, 2, TriState.True, TriState.True), .TipoFactor = c_TipoFactor.Tasa}}}
                     .Impuestos.TotalImpuestosTrasladadosSpecified = True
                     .Impuestos.TotalImpuestosTrasladados = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
                     Ivatotal = FormatCurrency(sumaiva, 2, TriState.True, TriState.True)
@@ -145,13 +145,13 @@ Partial Public Class generacionfactura
                     ' With DescuentoSpecified False, the "0.00" set above is not written to the
                     ' XML, and neither are the concept-level discounts.
                     .DescuentoSpecified = False
-                    .SubTotal = FormatCurrency(sumaSinDescuon, 2, TriState.True, TriState.True)
+                    .SubTotal = FormatCurrency(sumaSinDescuento, 2, TriState.True, TriState.True)
                     ' The total is built from the two rounded figures, so it always equals
                     ' SubTotal plus TotalImpuestosTrasladados as written. Example: 86.2068965…
                     ' plus 13.7931034… rounds to 86.21 + 13.79 = 100.00. Totals come from the
                     ' unrounded sums, so they can differ slightly from adding the six-decimal
                     ' concept amounts.
-                    Dim subtotalredondeado As Decimal = Math.Round(sumaSinDescuon, 2, MidpointRounding.AwayFromZero)
+                    Dim subtotalredondeado As Decimal = Math.Round(sumaSinDescuento, 2, MidpointRounding.AwayFromZero)
                     Dim ivaredondeado As Decimal = Math.Round(sumaiva, 2, MidpointRounding.AwayFromZero)
                     .Total = FormatCurrency(subtotalredondeado + ivaredondeado, 2, TriState.True, TriState.True)
                 End With
@@ -423,69 +423,69 @@ Partial Public Class generacionfactura
                             For Each nodo2 In nodelist.Item(0)
                                 Dim elm As XmlElement
                                 elm = CType(nodo2, XmlElement)
-                                Dim claveDeProducto As String = VarXml(elm, "ClaveProdServ")
+                                Dim valoratributo As String = VarXml(elm, "ClaveProdServ")
                                 nodo2 = elm
-                                claveprodser = claveDeProducto
+                                claveprodser = valoratributo
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "Cantidad")
+                                valoratributo = VarXml(elm, "Cantidad")
                                 nodo2 = elm
-                                cantidad = claveDeProducto
+                                cantidad = valoratributo
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "ClaveUnidad")
+                                valoratributo = VarXml(elm, "ClaveUnidad")
                                 nodo2 = elm
-                                claveunidad = claveDeProducto
+                                claveunidad = valoratributo
 
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "Descripcion")
+                                valoratributo = VarXml(elm, "Descripcion")
                                 nodo2 = elm
-                                Descripcion = claveDeProducto
+                                Descripcion = valoratributo
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "ValorUnitario")
+                                valoratributo = VarXml(elm, "ValorUnitario")
                                 nodo2 = elm
-                                valorunitario = claveDeProducto
+                                valorunitario = valoratributo
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "Importe")
+                                valoratributo = VarXml(elm, "Importe")
                                 nodo2 = elm
-                                importe = claveDeProducto
+                                importe = valoratributo
 
                                 elm = CType(nodo2, XmlElement)
-                                claveDeProducto = VarXml(elm, "Descuento")
+                                valoratributo = VarXml(elm, "Descuento")
                                 nodo2 = elm
-                                descuento2 = claveDeProducto
+                                descuento2 = valoratributo
 
                                 'busqueda de impuestos de concepto
                                 For Each nodo3 In nodelist.Item(0).ChildNodes.Item(indice).ChildNodes.Item(0).ChildNodes.Item(0)
                                     Dim elmx As XmlElement
 
                                     elmx = CType(nodo3, XmlElement)
-                                    claveDeProducto = VarXml(elmx, "Base")
+                                    valoratributo = VarXml(elmx, "Base")
                                     nodo3 = elmx
-                                    Basecon = claveDeProducto
+                                    Basecon = valoratributo
 
                                     elmx = CType(nodo3, XmlElement)
-                                    claveDeProducto = VarXml(elmx, "Impuesto")
+                                    valoratributo = VarXml(elmx, "Impuesto")
                                     nodo3 = elmx
-                                    impuesto = claveDeProducto
+                                    impuesto = valoratributo
 
                                     elmx = CType(nodo3, XmlElement)
-                                    claveDeProducto = VarXml(elmx, "TipoFactor")
+                                    valoratributo = VarXml(elmx, "TipoFactor")
                                     nodo3 = elmx
-                                    tipofactor = claveDeProducto
+                                    tipofactor = valoratributo
 
                                     elmx = CType(nodo3, XmlElement)
-                                    claveDeProducto = VarXml(elmx, "TasaOCuota")
+                                    valoratributo = VarXml(elmx, "TasaOCuota")
                                     nodo3 = elmx
-                                    tasaocuota = claveDeProducto
+                                    tasaocuota = valoratributo
 
                                     elmx = CType(nodo3, XmlElement)
-                                    claveDeProducto = VarXml(elmx, "Importe")
+                                    valoratributo = VarXml(elmx, "Importe")
                                     nodo3 = elmx
-                                    Importecon = claveDeProducto
+                                    Importecon = valoratributo
 
                                 Next
                                 indice = indice + 1
