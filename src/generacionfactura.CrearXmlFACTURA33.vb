@@ -266,9 +266,9 @@ Partial Public Class generacionfactura
                 End With ' xml
 
                 '''''''guadarcadeenalocal
-                Dim x As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
+                Dim rutabit As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.BITPath").ToString()
 
-                Dim rutaxmltmp As String = Path.Combine(x, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                Dim rutaxmltmp As String = Path.Combine(rutabit, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
 
                 CreaXML(XmlDocu, rutaxmltmp, True)
@@ -287,7 +287,7 @@ Partial Public Class generacionfactura
                 ' This is the same path as the first write, and each CreaXML overwrites it. The
                 ' file written here has Certificado and NoCertificado but no Sello, and the
                 ' original chain is computed from it.
-                Dim rutaxmlcfdi As String = Path.Combine(x, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                Dim rutaxmlcfdi As String = Path.Combine(rutabit, "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 CreaXML(XmlDocu, rutaxmlcfdi, True)
                 Dim RutaxsltCfdi As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.XSLTFile").ToString()
@@ -369,7 +369,7 @@ Partial Public Class generacionfactura
 
                 Else
                     Dim docNecesario As New XmlDocument
-                    docNecesario.Load(x & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                    docNecesario.Load(rutabit & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 End If
                 ''''''''''
                 Dim xmlDoc As New XmlDocument
@@ -381,7 +381,7 @@ Partial Public Class generacionfactura
                     xmlDoc.Load(cfd_Paths & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
 
                 Else
-                    xmlDoc.Load(x & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
+                    xmlDoc.Load(rutabit & "cfdi" & comprobantesDAT.RFC.ToString() & comprobantesDAT.Serie.ToString() & comprobantesDAT.Folio.ToString() & ".xml")
                 End If
 
 

@@ -225,12 +225,12 @@ Partial Public Class generacionfactura
                 CreaXML(cfd, aNombreArchivoTmp, True)
 
                 'Cargamos el Certificado  
-                Dim key As New X509Certificates.X509Certificate2()
+                Dim cert As New X509Certificates.X509Certificate2()
                 Dim sCerFile As String = ResourceHelper.GetAppSetting("APL.CertFile").ToString
                 Dim b64cert As Object
-                key = New X509Certificate2(ReadFile(sCerFile))
+                cert = New X509Certificate2(ReadFile(sCerFile))
                 ' Certificado holds the base64 of the raw DER certificate from the .cer file.
-                b64cert = Convert.ToBase64String(key.GetRawCertData)
+                b64cert = Convert.ToBase64String(cert.GetRawCertData)
                 'Indicamos el Certificado  
                 cfd.Certificado = b64cert
                 Dim nocertificado As String = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
