@@ -21,10 +21,10 @@ Partial Public Class generacionfactura
 
             Try
 
-                Dim IMPRI As New Comprobante
+                Dim oComprobante As New Comprobante
 
 
-                With IMPRI
+                With oComprobante
                     'INFORMACIÓN DEL COMPROBANTE
                     .Version = ResourceHelper.GetAppSetting("Facturacion.VersionCFD").ToString
                     ' The date is written with a 24-hour clock, no fractional seconds and no time
@@ -134,7 +134,7 @@ Partial Public Class generacionfactura
                 ' case-insensitive file system this is the same file that destinoo later rewrites.
                 Origen = Path.Combine(EnvioXML, "Repcfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".xml")
                 'guarda el XML
-                CreaXML(IMPRI, Origen, True)
+                CreaXML(oComprobante, Origen, True)
 
                 ' Asignar certificado
                 Dim Certificado As New X509Certificate2
@@ -144,21 +144,21 @@ Partial Public Class generacionfactura
                 ' Certificado holds the Base64 of the DER bytes from APL.CertFile. NoCertificado
                 ' comes from configuration, not from this certificate, so APL.CertNumber must be
                 ' kept in step with APL.CertFile.
-                IMPRI.Certificado = Convert.ToBase64String(Certificado.GetRawCertData)
+                oComprobante.Certificado = Convert.ToBase64String(Certificado.GetRawCertData)
 
-                IMPRI.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
+                oComprobante.NoCertificado = ResourceHelper.GetAppSetting("APL.CertNumber").ToString
 
                 Dim destinoo As String
 
                 destinoo = Path.Combine(EnvioXML, "repcfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".xml")
                 'Guardamos el XML con certificado
-                CreaXML(IMPRI, destinoo, True)
+                CreaXML(oComprobante, destinoo, True)
 
                 '****************************** FIRMAR Y GENERAR SELLO ***********************
 
                 ' Obtener cadena original
                 Dim xslt As String = ResourceHelper.GetAppSetting("APL.XSLTFile").ToString
-                ' The cadena original is derived from the file on disk, not from IMPRI, so it must
+                ' The cadena original is derived from the file on disk, not from oComprobante, so it must
                 ' run after the write that added Certificado and NoCertificado and before Sello is
                 ' set. Moving this call, or any CreaXML call, changes the string being signed.
                 Dim CadenaOriginal = GetCadenaOriginal(destinoo, xslt)
@@ -176,10 +176,10 @@ Partial Public Class generacionfactura
                 SelloDigital = Convert.ToBase64String(DataSello)
 
                 ' Anexar sello al comprobante
-                IMPRI.Sello = SelloDigital
+                oComprobante.Sello = SelloDigital
                 ' This third write adds Sello to the file that was signed. Sello is applied to
-                ' IMPRI only after signing, so it is not part of the cadena original.
-                CreaXML(IMPRI, destinoo, True)
+                ' oComprobante only after signing, so it is not part of the cadena original.
+                CreaXML(oComprobante, destinoo, True)
 
                 'carga el XML para agregar al namespace
                 Dim doc As New XmlDocument
@@ -257,13 +257,13 @@ Partial Public Class generacionfactura
 
                 nodos = DocXML.GetElementsByTagName("cfdi:Emisor")
 
-                Dim nombre1 As String = ""
                 Dim rfc1 As String = ""
+                Dim nombre1 As String = ""
                 Dim regimen1 As String = ""
                 If nodos.Count > 0 Then
                     For Each nodoXML In nodos
-                        nombre1 = VarXml(nodoXML, "Rfc")
-                        rfc1 = VarXml(nodoXML, "Nombre")
+                        rfc1 = VarXml(nodoXML, "Rfc")
+                        nombre1 = VarXml(nodoXML, "Nombre")
                         regimen1 = VarXml(nodoXML, "RegimenFiscal")
                     Next
                 End If
