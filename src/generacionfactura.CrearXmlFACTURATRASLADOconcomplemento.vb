@@ -618,7 +618,7 @@ Partial Public Class generacionfactura
                 Dim total As String = ""
                 Dim moneda As String = ""
                 Dim condicionespago As String = ""
-                Dim metadopago As String = ""
+                Dim metodopago As String = ""
                 Dim usocfdi As String = ""
                 Dim strfmapago As String = ""
                 Dim lugarexpedicion As String = ""
@@ -641,7 +641,7 @@ Partial Public Class generacionfactura
                         moneda = VarXml(childnode1, "Moneda")
                         condicionespago = VarXml(childnode1, "condicionesDePago")
                         strfmapago = VarXml(childnode1, "FormaPago")
-                        metadopago = VarXml(childnode1, "MetodoPago")
+                        metodopago = VarXml(childnode1, "MetodoPago")
                         usocfdi = VarXml(childnode1, "UsoCFDI")
                         lugarexpedicion = VarXml(childnode1, "LugarExpedicion")
 
@@ -971,11 +971,11 @@ Partial Public Class generacionfactura
                 End If
 
                 Dim rpt As New ReportDocument()
-                Dim origrutaxml5 As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
+                Dim rutareportes As String = ResourceHelper.GetAppSetting("APL.RPTPath").ToString()
                 If Vemitir = True Then
-                    rpt.Load(origrutaxml5 + "facturacartaporte.rpt")
+                    rpt.Load(rutareportes + "facturacartaporte.rpt")
                 Else
-                    rpt.Load(origrutaxml5 + "facturacartaportesintimbre.rpt")
+                    rpt.Load(rutareportes + "facturacartaportesintimbre.rpt")
                 End If
 
 
@@ -1053,7 +1053,7 @@ Partial Public Class generacionfactura
                 rpt.SetParameterValue("piefoliofiscal", uuid)
                 rpt.SetParameterValue("piefechadecertificado", fechacertificado)
                 rpt.SetParameterValue("pienocertificadosat", nocertsat)
-                rpt.SetParameterValue("piecodmetododepago", metadopago)
+                rpt.SetParameterValue("piecodmetododepago", metodopago)
                 rpt.SetParameterValue("pienombremetodo", comprobantesDAT.MetodoPagoNombre)
                 rpt.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 rpt.SetParameterValue("pieregimen", "General Ley de Personas Morales")
@@ -1111,9 +1111,9 @@ Partial Public Class generacionfactura
                 ' rr, the receiver RFC from the XML; tt, the total run through Val and Str and
                 ' trimmed, so "1250.50" becomes "1250.5" and "0" stays "0"; and fe, the last eight
                 ' characters of the seal, or the whole seal if it is shorter.
-                Dim zeion = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?" + "id=" + uuid + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + rfcc + "&tt=" + Trim(Str(Val(total))) + "&fe=" + Trim(Right(sello, 8))
+                Dim cadenaqr = "https://verificacfdi.facturaelectronica.sat.gob.mx/default.aspx?" + "id=" + uuid + "&re=" + ResourceHelper.GetAppSetting("Facturacion.RFC").ToString + "&rr=" + rfcc + "&tt=" + Trim(Str(Val(total))) + "&fe=" + Trim(Right(sello, 8))
 
-                Dim qrCodigo As QrCode = qr.Encode(zeion)
+                Dim qrCodigo As QrCode = qr.Encode(cadenaqr)
                 Dim rutaqr = ResourceHelper.GetAppSetting("APL.QRPath").ToString
                 Dim nameimg = rutaqr + "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie + comprobantesDAT.Folio.ToString + ".png"
 
@@ -1170,7 +1170,7 @@ Partial Public Class generacionfactura
 
                 Dim nombrexmlfac = "cfdi" + comprobantesDAT.RFC + comprobantesDAT.Serie + comprobantesDAT.Folio.ToString() + ".xml"
 
-                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facpdf, moneda, "1.0", metadopago, "MXN", "")
+                tbfacpdf.Rows.Add(folio, serie, serie + folio.ToString(), fechacertificado, uuid, Val(subtotal), Val(Descuento2), Val(ivagra), Val(total), nombrexmlfac, facpdf, moneda, "1.0", metodopago, "MXN", "")
 
                 If Vemitir = True Then
                     comprobantesDAT.Timbre = New Nyx.Entities.Timbre() With {
