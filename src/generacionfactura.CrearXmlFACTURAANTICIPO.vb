@@ -251,13 +251,13 @@ Partial Public Class generacionfactura
 
                 Dim documentoxml As New XmlDocument
                 documentoxml.Load(FileXML)
-                Dim atributoxslt As XmlAttribute
+                Dim atributoschema As XmlAttribute
                 ' schemaLocation is added after signing. The document is saved again, and the
                 ' preview path reloads this saved file.
-                atributoxslt = documentoxml.CreateAttribute("xsi", "schemaLocation", "http://www.w3.org/2001/XMLSchema-instance")
-                atributoxslt.Value = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
+                atributoschema = documentoxml.CreateAttribute("xsi", "schemaLocation", "http://www.w3.org/2001/XMLSchema-instance")
+                atributoschema.Value = "http://www.sat.gob.mx/cfd/4 http://www.sat.gob.mx/sitio_internet/cfd/4/cfdv40.xsd"
 
-                documentoxml.DocumentElement.SetAttributeNode(atributoxslt)
+                documentoxml.DocumentElement.SetAttributeNode(atributoschema)
                 documentoxml.Save(FileXML)
                 Dim documentoxmlBytes As Byte()
                 documentoxmlBytes = System.Text.Encoding.UTF8.GetBytes(documentoxml.InnerXml)

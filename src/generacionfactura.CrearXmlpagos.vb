@@ -333,10 +333,10 @@ Partial Public Class generacionfactura
                 Dim rsa2 As System.Security.Cryptography.RSACryptoServiceProvider = DirectCast(certificate1.PrivateKey, System.Security.Cryptography.RSACryptoServiceProvider)
                 Dim rsa1 As New System.Security.Cryptography.RSACryptoServiceProvider
                 rsa1.ImportParameters(rsa2.ExportParameters(True))
-                Dim firmaLinqDelCFDI As Byte() = rsa1.SignData(System.Text.Encoding.UTF8.GetBytes(cadena_original), "SHA256")
+                Dim firmaDelCFDI As Byte() = rsa1.SignData(System.Text.Encoding.UTF8.GetBytes(cadena_original), "SHA256")
 
 
-                Dim SelloDigital As String = Convert.ToBase64String(firmaLinqDelCFDI)
+                Dim SelloDigital As String = Convert.ToBase64String(firmaDelCFDI)
 
                 ' The seal is written only after the chain has been computed, and the file is then
                 ' rewritten with it.
