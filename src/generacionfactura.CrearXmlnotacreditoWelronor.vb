@@ -29,8 +29,7 @@ Partial Public Class generacionfactura
         ''' Builds a credit note CFDI from comprobantesDAT, seals it, stamps it through the service,
         ''' saves the stamped XML, and exports the PDF and QR image. It then fills Timbre, NombrePDF
         ''' and NombreXML on the same object and returns it. Relacionado must hold at least one
-        ''' entry. FacturacionDir and Direccion must be Nyx.Entities.Direccion, since both are read
-        ''' with DirectCast.
+        ''' entry.
         ''' </summary>
         Public Shared Function CrearXmlnotacreditoWelronor(comprobantesDAT As Nyx.Entities.EmisionComprobante)
             Try
@@ -46,7 +45,7 @@ Partial Public Class generacionfactura
                     .FormaPagoSpecified = True
                     ' The payment form is copied from the first related document.
                     .FormaPago = CType(comprobantesDAT.Relacionado(0).FormaPagoEnum, c_FormaPago)
-                    .LugarExpedicion = CStr(DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal)
+                    .LugarExpedicion = comprobantesDAT.FacturacionDir.CodigoPostal
                     .MetodoPagoSpecified = True
                     .MetodoPago = CType(comprobantesDAT.Relacionado(0).MetodoPago, c_MetodoPago)
                     ' Whatever method the related document carries, the credit note is always
@@ -78,7 +77,7 @@ Partial Public Class generacionfactura
                                            .Nombre = comprobantesDAT.RazonSocial,
                                            .UsoCFDI = c_UsoCFDI.S01,
                                            .RegimenFiscalReceptor = "616",
-                                           .DomicilioFiscalReceptor = DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal.ToString.PadLeft(5, CChar("0"))
+                                           .DomicilioFiscalReceptor = comprobantesDAT.FacturacionDir.CodigoPostal.ToString.PadLeft(5, CChar("0"))
                                        }
                     Else
                         ' Named customers keep their own use, regime and postal code, taken from
@@ -89,7 +88,7 @@ Partial Public Class generacionfactura
                                                .Nombre = comprobantesDAT.RazonSocial.ToUpper,
                                                .UsoCFDI = CType(comprobantesDAT.UsoCFDI, c_UsoCFDI),
                                                .RegimenFiscalReceptor = comprobantesDAT.Regimenfiscal,
-                                               .DomicilioFiscalReceptor = DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal.ToString.PadLeft(5, CChar("0"))
+                                               .DomicilioFiscalReceptor = comprobantesDAT.Direccion.CodigoPostal.ToString.PadLeft(5, CChar("0"))
                                            }
 
                     End If
@@ -599,9 +598,9 @@ Partial Public Class generacionfactura
 
                 crDoc.SetParameterValue("titnombreexpide", comprobantesDAT.FacturacionDir.Descripcion)
                 crDoc.SetParameterValue("titdireccionexpide", comprobantesDAT.FacturacionDir.Descripcion)
-                crDoc.SetParameterValue("titciudadexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).Ciudad.Nombre)
-                crDoc.SetParameterValue("titestadoexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).Estado.Nombre)
-                crDoc.SetParameterValue("titcpexpide", DirectCast(comprobantesDAT.FacturacionDir, Nyx.Entities.Direccion).CodigoPostal)
+                crDoc.SetParameterValue("titciudadexpide", comprobantesDAT.FacturacionDir.Ciudad.Nombre)
+                crDoc.SetParameterValue("titestadoexpide", comprobantesDAT.FacturacionDir.Estado.Nombre)
+                crDoc.SetParameterValue("titcpexpide", comprobantesDAT.FacturacionDir.CodigoPostal)
                 crDoc.SetParameterValue("titcodigoexpedicion", lugarexpedicion)
                 crDoc.SetParameterValue("tittipodocumento", "egreso") 'consultado
                 crDoc.SetParameterValue("titcodrelacion", tiporelacion)
@@ -623,9 +622,9 @@ Partial Public Class generacionfactura
                 crDoc.SetParameterValue("secnombrecliente", nomrecep)
                 crDoc.SetParameterValue("secrfc", rfcrecep)
                 crDoc.SetParameterValue("secdireccion", comprobantesDAT.Direccion.Descripcion)
-                crDoc.SetParameterValue("secciudad", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Ciudad.Nombre)
-                crDoc.SetParameterValue("secestado", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).Estado.Nombre)
-                crDoc.SetParameterValue("seccp", DirectCast(comprobantesDAT.Direccion, Nyx.Entities.Direccion).CodigoPostal)
+                crDoc.SetParameterValue("secciudad", comprobantesDAT.Direccion.Ciudad.Nombre)
+                crDoc.SetParameterValue("secestado", comprobantesDAT.Direccion.Estado.Nombre)
+                crDoc.SetParameterValue("seccp", comprobantesDAT.Direccion.CodigoPostal)
                 crDoc.SetParameterValue("seccodusocfdi", usocfdi)
                 crDoc.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 crDoc.SetParameterValue("seccodformapago", formapago)

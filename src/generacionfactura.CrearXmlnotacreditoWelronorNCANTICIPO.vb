@@ -177,7 +177,7 @@ Partial Public Class generacionfactura
 
                             ' Requires Conceptos to be a List(Of Concepto). The array is sized to
                             ' its count, so an empty list produces no concepts.
-                            ReDim xComprobante.Conceptos(CType(comprobantesDAT.Conceptos, List(Of Concepto)).Count - 1)
+                            ReDim xComprobante.Conceptos(comprobantesDAT.Conceptos.Count - 1)
 
                             For Each detalleConc As Concepto In comprobantesDAT.Conceptos
                                 xComprobante.Conceptos(x) = New ComprobanteConcepto()
@@ -259,7 +259,7 @@ Partial Public Class generacionfactura
                     xComprobante.CfdiRelacionados(0).CfdiRelacionado(0) = New ComprobanteCfdiRelacionadosCfdiRelacionado()
                     ' Only the UUID of the first related voucher is referenced, and that voucher
                     ' must already carry a Timbre.
-                    xComprobante.CfdiRelacionados(0).CfdiRelacionado(0).UUID = CType(comprobantesDAT.Relacionado, List(Of EmisionComprobante))(0).Timbre.UUID
+                    xComprobante.CfdiRelacionados(0).CfdiRelacionado(0).UUID = comprobantesDAT.Relacionado(0).Timbre.UUID
 
                 End With
 
@@ -669,7 +669,7 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("secnombreusocfdi", If(comprobantesDAT.RFC = "XAXX010101000", "Sin Obligacion Fiscal", "Devoluciones,Descuentos o Bonificaciones"))
                 documento.SetParameterValue("seccodformapago", formadepago)
                 documento.SetParameterValue("secmoneda", moneda)
-                documento.SetParameterValue("cformapago", CType(comprobantesDAT.Relacionado, List(Of EmisionComprobante))(0).FormaPago)
+                documento.SetParameterValue("cformapago", comprobantesDAT.Relacionado(0).FormaPago)
                 ' The amount in words comes from the stamped Total, not from the locally computed
                 ' value.
                 documento.SetParameterValue("pieletras", Numalet.ToCardinal(total))
@@ -679,7 +679,7 @@ Partial Public Class generacionfactura
                 documento.SetParameterValue("piefechadecertificado", fechatimbrado)
                 documento.SetParameterValue("pienocertificadosat", tfdNoCertificado)
                 documento.SetParameterValue("piecodmetododepago", metododepago)
-                documento.SetParameterValue("pienombremetodo", CType(comprobantesDAT.Relacionado, List(Of EmisionComprobante))(0).MetodoPagoNombre)
+                documento.SetParameterValue("pienombremetodo", comprobantesDAT.Relacionado(0).MetodoPagoNombre)
                 documento.SetParameterValue("pienumcuenta", comprobantesDAT.CuentaPago)
                 documento.SetParameterValue("pieregimen", "General Ley de Personas Morales")
 
@@ -762,7 +762,7 @@ Partial Public Class generacionfactura
                 comprobantesDAT.Timbre = New Timbre() With {
                     .UUID = foliofiscal,
                     .Fecha = fechatimbrado,
-                    .IdComprobante = DirectCast(comprobantesDAT, Basico).Id
+                    .IdComprobante = comprobantesDAT.Id
                 }
 
                 comprobantesDAT.NombrePDF = pdfname
