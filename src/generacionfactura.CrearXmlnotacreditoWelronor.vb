@@ -124,17 +124,17 @@ Partial Public Class generacionfactura
                         ' 100 = 16. Each value is rounded to 6 decimals by formatting it as a
                         ' currency string and parsing it back with CDec, so both steps follow the
                         ' current culture.
-                        .Conceptos(ii).ValorUnitario = CDec(FormatCurrency(CDec(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)) / 1), 6, TriState.True, TriState.True, TriState.UseDefault))
-                        .Conceptos(ii).Importe = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault))
+                        .Conceptos(ii).ValorUnitario = CDec(FormatCurrency((comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)) / 1, 6, TriState.True, TriState.True, TriState.UseDefault))
+                        .Conceptos(ii).Importe = CDec(FormatCurrency(comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault))
 
 
                         .Conceptos(ii).Impuestos = New ComprobanteConceptoImpuestos With
                         {
                             .Traslados = New ComprobanteConceptoImpuestosTraslado() {
                             New ComprobanteConceptoImpuestosTraslado With {
-                            .Base = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                            .Base = CDec(FormatCurrency(comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault)),
                             .ImporteSpecified = True,
-                            .Importe = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) - CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1))), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                            .Importe = CDec(FormatCurrency(comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
                             .TasaOCuotaSpecified = True,
                             .TasaOCuota = CDec(FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault)),
                             .Impuesto = c_Impuesto.Item002
@@ -142,11 +142,11 @@ Partial Public Class generacionfactura
                             }
                         }
 
-                        ImporteIva = ImporteIva + CDec(CDec(comprobantesDAT.Importe) - CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                        ImporteIva = ImporteIva + (comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)))
                         ' The expression reduces to Importe / (1 + rate), the net amount (100 in
                         ' the 116 example). The sums stay unrounded; rounding to 2 decimals
                         ' happens once, in the header totals.
-                        subtotal = subtotal + CDec(comprobantesDAT.Importe - (CDec(comprobantesDAT.Importe - comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1))))
+                        subtotal = subtotal + (comprobantesDAT.Importe - (comprobantesDAT.Importe - comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)))
 
                     Else
                         If comprobantesDAT.TipoRelacion = 0 Then
@@ -161,17 +161,17 @@ Partial Public Class generacionfactura
                             .Conceptos(ii).ObjetoImp = c_ObjetoImp.Item02
 
                             .Conceptos(ii).DescuentoSpecified = False
-                            .Conceptos(ii).ValorUnitario = CDec(FormatCurrency(CDec(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)) / 1), 6, TriState.True, TriState.True, TriState.UseDefault))
-                            .Conceptos(ii).Importe = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault))
+                            .Conceptos(ii).ValorUnitario = CDec(FormatCurrency((comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)) / 1, 6, TriState.True, TriState.True, TriState.UseDefault))
+                            .Conceptos(ii).Importe = CDec(FormatCurrency(comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault))
 
 
                             .Conceptos(ii).Impuestos = New ComprobanteConceptoImpuestos With
                             {
                                 .Traslados = New ComprobanteConceptoImpuestosTraslado() {
                                 New ComprobanteConceptoImpuestosTraslado With {
-                                .Base = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                                .Base = CDec(FormatCurrency(comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault)),
                                 .ImporteSpecified = True,
-                                .Importe = CDec(FormatCurrency(CDec(CDec(comprobantesDAT.Importe) - CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1))), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                                .Importe = CDec(FormatCurrency(comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
                                 .TasaOCuotaSpecified = True,
                                 .TasaOCuota = CDec(FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault)),
                                 .Impuesto = c_Impuesto.Item002
@@ -179,15 +179,15 @@ Partial Public Class generacionfactura
                                 }
                             }
 
-                            ImporteIva = ImporteIva + CDec(CDec(comprobantesDAT.Importe) - CDec(CDec(comprobantesDAT.Importe) / (comprobantesDAT.PorcentajeImpuesto + 1)))
-                            subtotal = subtotal + CDec(comprobantesDAT.Importe - (CDec(comprobantesDAT.Importe - comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1))))
+                            ImporteIva = ImporteIva + (comprobantesDAT.Importe - (comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                            subtotal = subtotal + (comprobantesDAT.Importe - (comprobantesDAT.Importe - comprobantesDAT.Importe / (comprobantesDAT.PorcentajeImpuesto + 1)))
                         Else
                             ' One concept per input item. An empty Conceptos makes this ReDim to
                             ' -1, which gives a zero-length array and header totals of zero.
                             ReDim .Conceptos(comprobantesDAT.Conceptos.Count - 1)
                             For Each conceptoDAT As Nyx.Entities.Concepto In comprobantesDAT.Conceptos
                                 .Conceptos(ii) = New ComprobanteConcepto
-                                .Conceptos(ii).Cantidad = CDec(conceptoDAT.Cantidad)
+                                .Conceptos(ii).Cantidad = conceptoDAT.Cantidad
                                 ' The Clave fields are read by index while the loop walks by
                                 ' element. ii must advance exactly once per element for both to
                                 ' point at the same concept.
@@ -200,17 +200,17 @@ Partial Public Class generacionfactura
                                 ' The unit value is the net line total split over Cantidad.
                                 ' ImporteTotal 232, Cantidad 2 and rate 0.16 give 200 net and 100
                                 ' per unit. Cantidad must be non-zero.
-                                .Conceptos(ii).ValorUnitario = CDec(FormatCurrency(CDec(CDec(conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)) / conceptoDAT.Cantidad), 6, TriState.True, TriState.True, TriState.UseDefault))
-                                .Conceptos(ii).Importe = CDec(FormatCurrency(CDec(CDec(conceptoDAT.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault))
+                                .Conceptos(ii).ValorUnitario = CDec(FormatCurrency((conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)) / conceptoDAT.Cantidad, 6, TriState.True, TriState.True, TriState.UseDefault))
+                                .Conceptos(ii).Importe = CDec(FormatCurrency(conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault))
 
 
                                 .Conceptos(ii).Impuestos = New ComprobanteConceptoImpuestos With
                                 {
                                     .Traslados = New ComprobanteConceptoImpuestosTraslado() {
                                     New ComprobanteConceptoImpuestosTraslado With {
-                                    .Base = CDec(FormatCurrency(CDec(CDec(conceptoDAT.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                                    .Base = CDec(FormatCurrency(conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1), 6, TriState.True, TriState.True, TriState.UseDefault)),
                                     .ImporteSpecified = True,
-                                    .Importe = CDec(FormatCurrency(CDec(CDec(conceptoDAT.ImporteTotal) - CDec(CDec(conceptoDAT.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))), 6, TriState.True, TriState.True, TriState.UseDefault)),
+                                    .Importe = CDec(FormatCurrency(conceptoDAT.ImporteTotal - (conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True, TriState.UseDefault)),
                                     .TasaOCuotaSpecified = True,
                                     .TasaOCuota = CDec(FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True, TriState.UseDefault)),
                                     .Impuesto = c_Impuesto.Item002
@@ -218,8 +218,8 @@ Partial Public Class generacionfactura
                                     }
                                 }
                                 ii = ii + 1
-                                ImporteIva = ImporteIva + CDec(CDec(conceptoDAT.ImporteTotal) - CDec(CDec(conceptoDAT.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
-                                subtotal = subtotal + CDec(conceptoDAT.ImporteTotal - (CDec(conceptoDAT.ImporteTotal - conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1))))
+                                ImporteIva = ImporteIva + (conceptoDAT.ImporteTotal - (conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                subtotal = subtotal + (conceptoDAT.ImporteTotal - (conceptoDAT.ImporteTotal - conceptoDAT.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)))
 
                             Next
                         End If

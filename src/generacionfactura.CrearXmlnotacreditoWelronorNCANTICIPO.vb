@@ -194,16 +194,16 @@ Partial Public Class generacionfactura
                                 ' 232, Cantidad 2 and PorcentajeImpuesto 0.16 give Importe
                                 ' 200.000000, ValorUnitario 100.000000 and tax 32.000000. Cantidad
                                 ' must not be zero.
-                                xComprobante.Conceptos(x).ValorUnitario = FormatCurrency((((CDec(detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)) / detalleConc.Cantidad)), 6, TriState.True, TriState.True)
-                                xComprobante.Conceptos(x).Importe = FormatCurrency((CDec(detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True)
+                                xComprobante.Conceptos(x).ValorUnitario = FormatCurrency((((detalleConc.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)) / detalleConc.Cantidad)), 6, TriState.True, TriState.True)
+                                xComprobante.Conceptos(x).Importe = FormatCurrency((detalleConc.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True)
 
                                 With xComprobante.Conceptos(x)
                                     .Impuestos = New ComprobanteConceptoImpuestos() With {
                                         .Traslados = {
                                             New ComprobanteConceptoImpuestosTraslado() With {
-                                                .Base = FormatCurrency((CDec(detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True),
+                                                .Base = FormatCurrency((detalleConc.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True),
                                                 .ImporteSpecified = True,
-                                                .Importe = FormatCurrency(CDec(detalleConc.ImporteTotal) - (CDec(detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True),
+                                                .Importe = FormatCurrency(detalleConc.ImporteTotal - (detalleConc.ImporteTotal / (comprobantesDAT.PorcentajeImpuesto + 1)), 6, TriState.True, TriState.True),
                                                 .TasaOCuotaSpecified = True,
                                                 .TasaOCuota = FormatCurrency(comprobantesDAT.PorcentajeImpuesto, 6, TriState.True, TriState.True),
                                                 .Impuesto = c_Impuesto.Item002
@@ -212,8 +212,8 @@ Partial Public Class generacionfactura
                                     }
                                 End With
                                 x = x + 1
-                                baseiva = baseiva + ((CDec(detalleConc.ImporteTotal)) - ((CDec(detalleConc.ImporteTotal)) / (comprobantesDAT.PorcentajeImpuesto + 1)))
-                                iva = iva + ((CDec(detalleConc.ImporteTotal)) - ((CDec(detalleConc.ImporteTotal)) - ((CDec(detalleConc.ImporteTotal)) / (comprobantesDAT.PorcentajeImpuesto + 1))))
+                                baseiva = baseiva + ((detalleConc.ImporteTotal) - ((detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1)))
+                                iva = iva + ((detalleConc.ImporteTotal) - ((detalleConc.ImporteTotal) - ((detalleConc.ImporteTotal) / (comprobantesDAT.PorcentajeImpuesto + 1))))
 
                             Next
 
