@@ -233,16 +233,16 @@ Partial Public Class generacionfactura
                 rsa.ImportParameters(krsa.ExportParameters(True))
 
 
-                Dim nucleo As Byte()
+                Dim firma As Byte()
 
 
                 ' The seal is an RSA SHA-256 signature over the UTF-8 bytes of the original
                 ' string. It is stored base64-encoded in Sello, and then the file is written once
                 ' more so that the stamped document carries it.
-                nucleo = rsa.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaXml), "SHA256")
+                firma = rsa.SignData(System.Text.Encoding.UTF8.GetBytes(cadenaXml), "SHA256")
 
                 Dim base64SealFirma As String
-                base64SealFirma = Convert.ToBase64String(nucleo)
+                base64SealFirma = Convert.ToBase64String(firma)
                 Dim formaaprobacion As String
                 formaaprobacion = "1"
                 objCFDi.Sello = base64SealFirma

@@ -209,7 +209,7 @@ Partial Public Class generacionfactura
 
                 'Se toma los datos del pac'
 
-                Dim spaquete As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
+                Dim tokenfacturalo As String = Zeion.Helpers.ResourceHelper.GetAppSetting("APL.Apifacturalo").ToString
                 Dim servicio As New ServicioTimbradoWSPortTypeClient
 
                 Dim respuesta = New RespuestaTimbrado
@@ -223,7 +223,7 @@ Partial Public Class generacionfactura
 
                     ' The APL.Apifacturalo value is passed as the first argument, together
                     ' with the signed XML as text.
-                    respuesta = servicio.timbrar(spaquete, xdoc.InnerXml)
+                    respuesta = servicio.timbrar(tokenfacturalo, xdoc.InnerXml)
 
                     Dim xmlDoc As New XmlDocument
 

@@ -604,11 +604,11 @@ Partial Public Class generacionfactura
             Catch ex As Exception
 
 
-                Dim pppath As String
-                pppath = ResourceHelper.GetAppSetting("APL.BITPath").ToString
+                Dim rutabit As String
+                rutabit = ResourceHelper.GetAppSetting("APL.BITPath").ToString
                 ' The log file is opened with append set to False, so each failure for the same
                 ' folio replaces the previous log.
-                Dim sw As New StreamWriter(pppath & "repcfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".bit", False, System.Text.Encoding.UTF8)
+                Dim sw As New StreamWriter(rutabit & "repcfdi" & comprobantesDAT.RFC.ToString & comprobantesDAT.Serie.ToString & comprobantesDAT.Folio.ToString & ".bit", False, System.Text.Encoding.UTF8)
                 sw.Write(ResourceHelper.GetAppSetting("APL.PFXFile").ToString)
                 sw.Write(ex.Message)
                 sw.Close()

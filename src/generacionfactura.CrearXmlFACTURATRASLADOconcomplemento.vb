@@ -104,10 +104,10 @@ Partial Public Class generacionfactura
                         .SubTotal = 0.0
                         Dim im = CDec(FormatCurrency(ivagralo, 2, TriState.True, TriState.True, TriState.UseDefault))
 
-                        Dim ivahh16 = Math.Round(ivagralo, 2, MidpointRounding.AwayFromZero)
+                        Dim ivaredondeado = Math.Round(ivagralo, 2, MidpointRounding.AwayFromZero)
                         Dim tot = Math.Round(iva16, 2, MidpointRounding.AwayFromZero)
                         .Total = 0.0
-                        Dim tsub = CDec(FormatCurrency(ivahh16 + tot, 2, TriState.True, TriState.True, TriState.UseDefault))
+                        Dim tsub = CDec(FormatCurrency(ivaredondeado + tot, 2, TriState.True, TriState.True, TriState.UseDefault))
 
                     End With
 
